@@ -208,8 +208,45 @@ namespace Jalvaria.DBGhost.Common
         /// <summary>
         /// Deleting old directories
         /// </summary>
-        DeletingDirectory = 3000
+        DeletingDirectory = 3000,
 
+        // Kinds that are no scriptable object: progress of a whole run, and types a project file has no folder for
+        All = 4000, Instance = 4001, Server = 4002, Unknown = 4003, Back_UpDevice = 4004, Task_UserGenerated = 4005,
+        /// <summary>
+        /// User defined table type
+        /// </summary>
+        UserDefinedTableType = 109,
+
+        // Other names the callers use for the same object types (VB ignores case, so one spelling each)
+        Login = Logins,
+        Role = Roles, DatabaseRole = Roles, DATABASE_ROLE = Roles,
+        User = Users, DATABASE_USER = Users,
+        UserDefinedDatatype = UserDefinedDatatypes, USER_DEFINED_DATATYPE = UserDefinedDatatypes, DataType = UserDefinedDatatypes, UserDefinedAliasDataTypes = UserDefinedDatatypes,
+        UserDefinedDatatypeCLR = UserDefinedTypes, USER_DEFINED_DATATYPE_CLR = UserDefinedTypes, CLRDataType = UserDefinedTypes,
+        Default = Defaults, db_Default = Defaults,
+        Rule = Rules, db_Rule = Rules,
+        TABLE = Tables, db_Table = Tables,
+        VIEW = Views, db_View = Views,
+        TRIGGER = Triggers, db_Trigger = Triggers,
+        Function = UserDefinedFunctions, USERDEFINED_FUNCTION = UserDefinedFunctions, db_UserDefinedFunction = UserDefinedFunctions,
+        StoredProcedure = StoredProcedures, STORED_PROCEDURE = StoredProcedures, db_StoredProcedure = StoredProcedures,
+        FullTextCatalog = FullTextCatalogs, FULL_TEXT_CATALOG = FullTextCatalogs, db_FullTextCatalog = FullTextCatalogs,
+        ApplicationRole = ApplicationRoles, APPLICATION_ROLE = ApplicationRoles,
+        Schema = Schemas, db_Schema = Schemas,
+        PartitionScheme = PartitionSchemes, PARTITION_SCHEME = PartitionSchemes, db_PartitionSchema = PartitionSchemes,
+        PartitionFunction = PartitionFunctions, PARTITION_FUNCTION = PartitionFunctions, db_PartitionFunction = PartitionFunctions,
+        Assembly = Assemblies, db_Assembly = Assemblies,
+        Synonym = Synonyms, Synoyms = Synonyms, db_Synonym = Synonyms,
+        XMLSchemaCollection = XMLSchemaCollections, XML_SCHEMA_COLLECTION = XMLSchemaCollections, db_XMLSchemaCollection = XMLSchemaCollections,
+        DDLTrigger = DDLTriggers, DDL_TRIGGER = DDLTriggers, DatabaseTrigger = DDLTriggers, db_DDLTrigger = DDLTriggers,
+        Aggregate = AggregateFunctions, AggregateFunction = AggregateFunctions, AGGREGATED_FUNCTION = AggregateFunctions, db_AggregateFunction = AggregateFunctions,
+        ServiceBrokerService = Services, SERVICE_BROKER_SERVICE = Services, db_ServiceBrokerService = Services,
+        ServiceBrokerMessageType = MessageTypes, SERVICE_BROKER_MESSAGE_TYPE = MessageTypes, db_ServiceBrokerMessageType = MessageTypes,
+        ServiceBrokerContract = Contracts, SERVICE_BROKER_CONTRACT = Contracts, db_ServiceBrokerContract = Contracts,
+        Queue = Queues, ServiceBrokerQueue = Queues, SERVICE_BROKER_QUEUE = Queues, db_ServiceBrokerQueue = Queues,
+        ServiceBrokerRoute = Routes, SERVICE_BROKER_ROUTE = Routes, db_ServiceBrokerRoute = Routes,
+        ServiceBrokerBinding = RemoteServiceBindings, ServiceBrokerRemoteServiceBinding = RemoteServiceBindings, REMOTE_SERVICE_BINDING = RemoteServiceBindings, db_ServiceBrokerRemoteSrvBinding = RemoteServiceBindings,
+        SequenceObject = Sequences, SEQUENCE = Sequences, db_SequenceObject = Sequences
     }
 
     /// <summary>
@@ -245,6 +282,9 @@ namespace Jalvaria.DBGhost.Common
         /// Needs attention
         /// </summary>
         Attention,
+
+        // Other names the callers use for the same statuses
+        Info = Executing, Error_ = Failed, Success = Succeeded, WARNING = Attention
     }
 
     /// <summary>

@@ -204,7 +204,7 @@ Partial Friend Class AddDropOrChange
             SeperateOwnerNameFromString(SchemaUDDTName, Owner, sUDDTName)
 
             Dim SourceUDDTProperties As CompAndSync.UserDefinedDataTypeProperties
-            SourceUDDTProperties = g_oCompareDBs.get_GetSourceUserDefinedDataTypeAsStructure(Owner, sUDDTName)
+            SourceUDDTProperties = g_oCompareDBs.GetSourceUserDefinedDataTypeAsStructure(Owner, sUDDTName)
 
             'Get script using the UDDT Properties.
             If SourceUDDTProperties.is_table_type Then
@@ -271,7 +271,7 @@ Partial Friend Class AddDropOrChange
             SeperateOwnerNameFromString(SchemaDefaultName, Owner, sDefaultName)
 
             Dim DefaultDefinition As CompAndSync.DefaultRuleProperties
-            DefaultDefinition = g_oCompareDBs.get_SourceDatabaseDefaultDefinition(Owner, sDefaultName)
+            DefaultDefinition = g_oCompareDBs.SourceDatabaseDefaultDefinition(Owner, sDefaultName)
 
             ' The stored definition runs verbatim on the target. Extended properties are applied
             ' only after it succeeds.
@@ -315,7 +315,7 @@ Partial Friend Class AddDropOrChange
 
             SeperateOwnerNameFromString(SchemaRuleName, Owner, sRuleName)
 
-            Dim RuleDefinition As CompAndSync.DefaultRuleProperties = g_oCompareDBs.get_SourceDatabaseRuleDefinition(Owner, sRuleName)
+            Dim RuleDefinition As CompAndSync.DefaultRuleProperties = g_oCompareDBs.SourceDatabaseRuleDefinition(Owner, sRuleName)
 
             If Not g_oTSQL.ExecuteNoRs(TSQL.Server.Target, RuleDefinition.definition, sErr) Then
                 Return False

@@ -453,7 +453,7 @@ Partial Friend Class AddDropOrChange
                                oTriggerPair.Value.Name).Item(oTriggerPair.Key))
                        End If
 
-                       For Each oOrderExtProp In g_oCompareDBs.GetExtendedProperties(CompareDatabases.DatabaseObjectTypes.Trigger,
+                       For Each oOrderExtProp In g_oCompareDBs.GetExtendedProperties(CompareDatabases.DatabaseObjectTypes.db_Trigger,
                            oTriggerPair.Value.Schema,
                            oTriggerPair.Value.Name)
                            ' Extended property keys are folded the same way before lookup;

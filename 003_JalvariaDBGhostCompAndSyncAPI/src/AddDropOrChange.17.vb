@@ -341,10 +341,10 @@ Partial Friend Class AddDropOrChange
             End With
          End If
 
-         ' A failed execution returns Warning with the server message in ErrMessage. Only a thrown
+         ' A failed execution returns Attention with the server message in ErrMessage. Only a thrown
          ' exception returns Failed.
          If g_oTSQL.ExecuteNoRs(TSQL.Server.Target, sDropOnlySQL.ToString, ErrMessage) = False Then
-            Return CompAndSync.ProcessStatus.Warning
+            Return CompAndSync.ProcessStatus.Attention
          Else
             CaptureSQL("Dropping Table " & OwnerName, FullSQL, True)
             ' On success ErrMessage is either empty or carries the orphaned history note, so

@@ -107,7 +107,7 @@ Partial Friend Class AddDropOrChange
                 ' GENERATED ALWAYS columns are also dropped through a rebuild. Both rebuild
                 ' returns happen before BEGIN TRANSACTION, so those paths open no transaction
                 ' here. Finally still calls ResetSetOptions.
-                If td.generated_always_type <> CompAndSync.GeneratedAlwaysType.None Then
+                If td.generated_always_type <> CompAndSync.GeneratedAlwaysType.NOT_APPLICABLE Then
                     'the column can only be dropped in SQL 2016 and onwards and after changing 
                     'using ALTER TABLE xxx ADD PERIOD FOR SYSTEM_TIME COLUMNS on the table ...
                     'So do a table rebuild
@@ -397,7 +397,7 @@ Partial Friend Class AddDropOrChange
                     ' only the one matching Server is kept.
                     td = IIf(Server = TSQL.Server.Source, g_oCompareDBs.GetSourceTableColumnAsStructure(sSchema, sObjectName, sCompColumnName), g_oCompareDBs.GetTargetTableColumnAsStructure(sSchema, sObjectName, sCompColumnName))
                     'TICKET_PRJ510_FILE428_ID83 (index contains a computed column)
-                    bIsComputed = td.is_computed()
+                    bIsComputed = td.is_computed
                     If bIsComputed Then Exit For
                 Next
                 'only if the index isn't already having a computed column we check the non key included columns
@@ -405,7 +405,7 @@ Partial Friend Class AddDropOrChange
                     For Each sCompIncludedColumnName In oIP.included_columns_list
                         td = IIf(Server = TSQL.Server.Source, g_oCompareDBs.GetSourceTableColumnAsStructure(sSchema, sObjectName, sCompIncludedColumnName), g_oCompareDBs.GetTargetTableColumnAsStructure(sSchema, sObjectName, sCompIncludedColumnName))
                         'TICKET_PRJ510_FILE428_ID83 (index contains a computed column)
-                        bIsComputed = td.is_computed()
+                        bIsComputed = td.is_computed
                         If bIsComputed Then Exit For
                     Next
                 End If

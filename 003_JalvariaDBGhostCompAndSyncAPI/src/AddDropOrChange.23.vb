@@ -419,7 +419,7 @@ Partial Class AddDropOrChange
                                 If i <> 0 Then
                                     oSelect.Append(" and ")
                                 End If
-                                oSelect.Append("b.[" & the_column & "]=a.[" & oFK.rk_column_list.ToArray(i) & "]")
+                                oSelect.Append("b.[" & the_column & "]=a.[" & oFK.rk_column_list(i) & "]")
 
                                 i += 1
                             Next

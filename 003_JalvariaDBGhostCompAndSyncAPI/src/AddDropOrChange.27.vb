@@ -1,6 +1,5 @@
 Partial Friend Class AddDropOrChange
 
-    Private Property BCPExec As TSQL
 
     Friend Function AddData(ByVal SchemaTableName As String, ByRef sErr As String, ByVal DoConstraints As Boolean) As Boolean
 

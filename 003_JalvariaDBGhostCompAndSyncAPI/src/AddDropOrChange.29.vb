@@ -6,7 +6,6 @@ Imports Jalvaria.DBGhost.Features
 
 Friend Partial Class AddDropOrChange
 
-    Private mvarReservedValue As Integer
 
 #Region " XML Schema Collection support "
 

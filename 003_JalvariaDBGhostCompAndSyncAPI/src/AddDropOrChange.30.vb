@@ -115,7 +115,7 @@ Partial Friend Class AddDropOrChange
                             ' With no contracts left, the array is emptied and HasContracts is
                             ' cleared so later passes skip the target loop.
                             If colTargetContracts.Count = 0 Then
-                                SvcTarget.Contracts = New List(Of String).ToArray
+                                SvcTarget.Contracts = New String() {}
                                 SvcTarget.HasContracts = False
                             Else
                                 ' The array is rebuilt from the dictionary values, which keep the
@@ -512,7 +512,7 @@ Partial Friend Class AddDropOrChange
 
             Dim oFTIndex As CompAndSync.FullTextIndexProperties = g_oCompareDBs.SourceDatabaseFullTextIndexDefinition(sSchema, Tablename, tSchema)
             strNewSQL = g_oCompareDBs.GetFullTextIndexCreateStatements(oFTIndex)
-            For Each sql In strNewSQL
+            For Each sql As String In strNewSQL
                 If Not g_oTSQL.ExecuteNoRs(TSQL.Server.Target, sql, err) Then
                     Throw New Exception(err)
                 End If
@@ -534,7 +534,7 @@ Partial Friend Class AddDropOrChange
             ' trace in the log.
             If strNewSQL IsNot Nothing AndAlso strNewSQL.Length > 0 And AddFullTextIndex Then
                 CaptureSQL("Adding Full Text Index " & FullTextIndexName, String.Empty, False)
-                For Each sql In strNewSQL
+                For Each sql As String In strNewSQL
                     CaptureSQL(String.Empty, sql, True)
                 Next
             End If

@@ -218,7 +218,7 @@ Partial Friend Class AddDropOrChange
 
             sCol = g_oCompareDBs.GetSourceTableColumnAsStructure(sOwner, sc1, sc2)
 
-            If sCol.generated_always_type <> CompAndSync.ColumnProperties.generated_always_options.None Then
+            If sCol.generated_always_type <> CompAndSync.GeneratedAlwaysType.NOT_APPLICABLE Then
                 Dim Reason As String = "Adding the GENERATED ALWAYS column [" & sCol.name & "] requires a table rebuild."
                 Return ReCreateTableWithColumnChange(sOwner, sc1, Reason, String.Empty)
             End If

@@ -911,7 +911,7 @@ Partial Friend Class AddDropOrChange
     ''' This does nothing unless SQLCreate is set. When it is set, SQLWriter must already be
     ''' assigned.
     ''' </summary>
-    Public Sub CaptureSQL(ByVal PrintMessage As String, ByVal SQL As String, ByVal AddGo As Boolean)
+    Public Sub CaptureSQL(Optional ByVal PrintMessage As String = "", Optional ByVal SQL As String = "", Optional ByVal AddGo As Boolean = False)
 
         If Not g_oUserSettings.SQLCreate Then Exit Sub
 

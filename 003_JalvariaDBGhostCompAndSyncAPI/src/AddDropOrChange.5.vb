@@ -683,7 +683,7 @@ Partial Friend Class AddDropOrChange
             bFirst = False
             ' Permissions are read from the existing target table now. Nothing queued has run yet,
             ' and the DROP TABLE in the batch removes them along with the table.
-            For Each strCommand In GetPermissionsForObject(TSQL.Server.Target, Schema, TableName, DatabaseObjectTypes.db_Table)
+            For Each strCommand In GetPermissionsForObject(TSQL.Server.Target, Schema, TableName, CompareDatabases.DatabaseObjectTypes.db_Table)
                 If bFirst Then
                     strDefaultVals.AppendLine()
                 Else

@@ -24,15 +24,10 @@ Partial Friend Class AddDropOrChange
     'they are maintained between function calls in this module
 
 
-    Private g_oTSQL As TSQL
-    Private g_oTSQL2 As TSQL
-    Private g_oCompareDBs As CompareDatabases
     Private mvarIgnoreCollations As Boolean
     Private mvarCheckOrdinalPosition As Boolean 'ignored if mvarCreatingTargetCopyForDelta
     Private mvarCreatingTargetCopyForDelta As Boolean
 
-    Private mvarServerTargetMajorVersion As Integer
-    Private mvarServerSourceMajorVersion As Integer
 
     'here we are storing the set options for the connection. Double charcater % means default
     Private mvarConnectionSetOptions As Dictionary(Of String, String)

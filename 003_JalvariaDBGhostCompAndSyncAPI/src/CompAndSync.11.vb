@@ -388,9 +388,8 @@ Partial Public Class CompAndSync
                                                          ExtendedPropertySQLObject.exTABLE)
             ' Each extended property drop passes an ExtPropLevel one step above its matching
             ' Create and Differ cases. Here the database uses level1 where they use level0. Rules
-            ' through procedures use level2 where they use level1. Table sub-objects use level3
-            ' where they use level2. A new extended property kind should keep the same offset to
-            ' stay consistent with these cases.
+            ' through procedures use level2 where they use level1. Table sub-objects use level2,
+            ' the deepest level DropExtProp has, as their Create and Differ cases do.
             Case OperationType.DBExtPropDrop
                 blnSuccess = mvarAddDropChange.DropExtProp(ObjectName, sErrorMessage, _
                         AddDropOrChange.ExtPropLevel.level1, _
@@ -433,7 +432,7 @@ Partial Public Class CompAndSync
                         ExtendedPropertySQLObject.exPROCEDURE, retval)
             Case OperationType.TableSubObjExtPropDrop
                 blnSuccess = mvarAddDropChange.DropExtProp(ObjectName, sErrorMessage, _
-                        AddDropOrChange.ExtPropLevel.level3, _
+                        AddDropOrChange.ExtPropLevel.level2, _
                         ExtendedPropertySQLObject.exTABLE, retval)
             ' Both stored procedure operations share this Case and both pass IsRetry2. The If
             ' below chooses between update and add.

@@ -1,5 +1,5 @@
 Imports System.Data.SqlClient
-Imports Jalvaria.DBGhost.CompAndSyncAPI.Jalvaria.DBGhost.CommonVB
+Imports Jalvaria.DBGhost.CommonVB
 #Disable Warning BC42105 ' Function doesn't return a value on all code paths
 #Disable Warning BC42105 ' Function doesn't return a value on all code paths
 #Disable Warning BC42105 ' Function doesn't return a value on all code paths

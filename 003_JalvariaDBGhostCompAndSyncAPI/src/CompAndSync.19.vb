@@ -764,6 +764,13 @@ Partial Public Class CompAndSync
 		SystemVersioned = 2
 	End Enum
 	''' <summary>
+	''' The values match sys.assemblies.permission_set, as stored in AssemblyProperties.PermissionSet.
+	''' </summary>
+	Friend Enum PermissionSetType
+		SAFE = 1
+		EXTERNAL_ACCESS = 2
+	End Enum
+	''' <summary>
 	''' The values match sys.indexes.type. Heap (0) has no member here.
 	''' </summary>
 	Friend Enum IndexType
@@ -854,7 +861,7 @@ Partial Public Class CompAndSync
 
 
 	''' <summary>
-	''' Numbers are explicit and public, running from 1 to 159 with no gaps. A new operation should
+	''' Numbers are explicit and public, running from 1 to 164 with no gaps. A new operation should
 	''' take the next number rather than reuse or shift existing ones.
 	''' </summary>
 	Public Enum OperationType
@@ -1017,6 +1024,11 @@ Partial Public Class CompAndSync
 		SequenceObjectExtPropCreate = 157
 		SequenceObjectExtPropDrop = 158
 		SequenceObjectExtPropDiffer = 159
+		SpecialPermissionsTable = 160
+		SpecialPermissionsView = 161
+		SpecialPermissionsUDF = 162
+		SpecialPermissionsStoredProc = 163
+		SpecialPermissionsIndex = 164
 	End Enum
 
 	Public Structure ObjectsTypeByCount

@@ -443,7 +443,7 @@ Partial Friend Class CompareDatabases
             'and system versioning settings.
             If SourceTablePropertiesExists(sFirstSchemaFound, sFirstTableNameFound) = True Then
                 tbProp = GetSourceTableProperties(sFirstSchemaFound, sFirstTableNameFound)
-                If tbProp.uses_filestream Or tbProp.temporal_type = TemporalType.SystemVersioned Then
+                If tbProp.uses_filestream Or tbProp.temporal_type = CompAndSync.TemporalType.SystemVersioned Then
                     'Filestream is defined at the table level
                     'for now. Repoint the target table 
                     'to the filestream source.
@@ -572,7 +572,7 @@ Partial Friend Class CompareDatabases
 
                 ' SYSTEM_VERSIONING is switched on by a separate ALTER after the CREATE, once the
                 ' period columns and PERIOD clause exist.
-                If tbProp.temporal_type = TemporalType.SystemVersioned Then
+                If tbProp.temporal_type = CompAndSync.TemporalType.SystemVersioned Then
                     'Turn versioning on - save for after the create of the table and history table.
                     sbCreateTableSQL.AppendLine()
                     sbCreateTableSQL.Append(vbTab, PrefixWithTabQty - 1)

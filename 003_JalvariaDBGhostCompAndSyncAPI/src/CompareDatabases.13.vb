@@ -13,7 +13,7 @@ Partial Friend Class CompareDatabases
     ''' the extended properties read from the source server. Empty Schema, ObjectName and ChildName
     ''' mean no filter. Nothing is not accepted, because the checks below read .Length on all three.
     ''' </summary>
-    Friend Function GetExtendedProperties(ByVal ObjectType As DatabaseObjectTypes, ByVal Schema As String, ByVal ObjectName As String, ByVal ChildName As String) As Dictionary(Of String, List(Of String))
+    Friend Function GetExtendedProperties(ByVal ObjectType As DatabaseObjectTypes, ByVal Schema As String, ByVal ObjectName As String, Optional ByVal ChildName As String = "") As Dictionary(Of String, List(Of String))
 
         'This returns a list scripts to ADD extended properties to DB in mvarTSQL.Target
         Dim ExtendedProperties As New Dictionary(Of String, List(Of String))

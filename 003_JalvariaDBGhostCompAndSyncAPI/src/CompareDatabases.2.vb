@@ -96,7 +96,7 @@ Partial Friend Class CompareDatabases
                 If col.is_computed Then Continue For
                 If col.is_column_set Then Continue For
 
-                If col.generated_always_type <> CompAndSync.GeneratedAlwaysType.None Then Continue For
+                If col.generated_always_type <> CompAndSync.GeneratedAlwaysType.NOT_APPLICABLE Then Continue For
                 'Note: Above means don't sync temporal period columns either!
 
 

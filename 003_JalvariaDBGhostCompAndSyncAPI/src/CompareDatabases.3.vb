@@ -1,8 +1,6 @@
 Imports System.Text
 Partial Class CompareDatabases
 
-    Private Const SQL2012_VN As Integer = 11 'sql2012 major version number
-    Private Const SQL2016_VN As Integer = 13 'sql2016 major version number
 
     ''' <summary>
     ''' Returns True only when no table produced an entry. RowsThatDiffer is always replaced
@@ -263,7 +261,7 @@ Partial Class CompareDatabases
         End Try
     End Function
 
-    Friend ReadOnly Property GetTableRelations(ByVal GetAllRelations As Boolean) As Dictionary(Of String, List(Of String))
+    Default Friend ReadOnly Property GetTableRelations(ByVal GetAllRelations As Boolean) As Dictionary(Of String, List(Of String))
         Get
             ' The worker runs only while the cache is empty, so GetAllRelations only takes
             ' effect on the first call that finds relations; later calls get that dictionary

@@ -8,9 +8,6 @@ Partial Friend Class CompareDatabases
 
 #Region " Declarations "
 
-       Private Const SQL2008_VN As Integer = (10)
-       Private Const SQL2012_VN As Integer = (11)
-       Private Const SQL2016_VN As Integer = (13)
 
 #End Region
 

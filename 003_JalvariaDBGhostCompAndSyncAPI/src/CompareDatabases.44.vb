@@ -293,16 +293,16 @@ Partial Friend Class CompareDatabases
         ' list.
         Dim ColumnsList As New List(Of String)
 
-        Dim tmp As Jalvaria.DBGhost.CompAndSync.ColumnProperties
+        Dim tmp As CompAndSync.ColumnProperties
 
         ' Every item in the collection must be a ColumnProperties, or the loop throws
         ' InvalidCastException.
-        For Each col As Jalvaria.DBGhost.CompAndSync.ColumnProperties In colCurrentColumns
+        For Each col As CompAndSync.ColumnProperties In colCurrentColumns
             tmp = col
             ColumnsList.Add(tmp.name)
         Next
 
-        Dim Result As Dictionary(Of String, Jalvaria.DBGhost.CompAndSync.ColumnProperties)
+        Dim Result As Dictionary(Of String, CompAndSync.ColumnProperties)
         If ExecOnServer = TSQL.Server.Source Then
             Result = Me.GetSourceColumnMetaData(TableSchema, TableName, ColumnsList.ToArray, ExcludeColumns)
         Else
@@ -315,11 +315,11 @@ Partial Friend Class CompareDatabases
         End If
         ' When ExcludeColumns is True, the new columns are appended to the caller's collection.
         ' When it is False, they fill the new collection, which the caller receives through ByRef.
-        For Each tcp As Jalvaria.DBGhost.CompAndSync.ColumnProperties In Result.Values
+        For Each tcp As CompAndSync.ColumnProperties In Result.Values
             tmp = tcp
             ' Items are keyed by column name. Collection keys ignore case, and a duplicate key
             ' throws.
-            colCurrentColumns.Add(CType(tmp, Jalvaria.DBGhost.CompAndSync.ColumnProperties), tmp.name)
+            colCurrentColumns.Add(CType(tmp, CompAndSync.ColumnProperties), tmp.name)
         Next
 
     End Sub

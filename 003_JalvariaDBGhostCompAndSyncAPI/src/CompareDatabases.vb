@@ -513,7 +513,7 @@ Partial Friend Class CompareDatabases
                     ' because their values cannot be written back explicitly.
                     If BaseDataType <> "timestamp" And Not ColumnProperty.is_computed _
                         And Not ColumnProperty.is_column_set _
-                            And ColumnProperty.generated_always_type = TSQL.GeneratedAlwaysType.NotApplicable Then
+                            And ColumnProperty.generated_always_type = CompAndSync.GeneratedAlwaysType.NOT_APPLICABLE Then
                         columnIsString = IsDBGBaseDataTypeAStringType(BaseDataType)
                         columnIsBlob = IsDBGBaseDataTypeABlobType(BaseDataType)
                         Select Case BaseDataType

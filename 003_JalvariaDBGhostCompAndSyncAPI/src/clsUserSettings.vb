@@ -801,7 +801,7 @@ Friend Class clsUserSettings
             ' Candidate folder types are built from every ScriptingObjectType value except the
             ' four skipped below. Each candidate carries the display text that the folder line
             ' must match.
-            For Each objType As ScriptingObjectType In [Enum].GetValues(GetType(ScriptingObjectType))
+            For Each objType As ScriptingObjectType In [Enum].GetValues(GetType(ScriptingObjectType)).Cast(Of ScriptingObjectType).Distinct
                 Select Case objType
                     Case ScriptingObjectType.Unknown, ScriptingObjectType.Server, ScriptingObjectType.Back_UpDevice, ScriptingObjectType.Task_UserGenerated 'Ignore these    
                         Continue For

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Text
 
-Namespace Jalvaria.DBGhost.CommonVB
+Namespace Global.Jalvaria.DBGhost.CommonVB
     ''' <summary>
     ''' Helpers used by the compare-and-sync code. They are Friend, so they are visible only within
     ''' this assembly.
