@@ -714,6 +714,7 @@ Friend Class ReadInSelections
 
         xmlWriter.Flush()
         xmlWriter.Close()
+        Return True
 
     End Function
 
