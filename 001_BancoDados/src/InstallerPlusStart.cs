@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Windows.Forms;
 using Microsoft.VisualBasic;
-using Jalvaria.DBGhost.CompAndSyncAPI.CompAndSync.Definition;
+using static Jalvaria.DBGhost.CompAndSyncAPI.CompAndSync;
 
 namespace BancoDados
 {
@@ -134,10 +134,24 @@ namespace BancoDados
             }
         }
 
+        /// <summary>
+        /// The first Finish runs the process (once, as in silent mode); the next one closes the wizard.
+        /// </summary>
+        protected override void OnFinish()
+        {
+            if (IsActivated)
+                base.OnFinish();
+            else
+                ExecuteProcessSilentMode();
+        }
+
         internal PackagerOptions syncOptions
         {
             get
             {
+                // Read once, from the package's CompAndSyncSettings document.
+                if (_SyncOptions == null)
+                    _SyncOptions = new PackagerOptions(InstallerResource.GetInstallerProperty(InstallerConstants.SyncSettings));
                 return _SyncOptions;
             }
         }

@@ -1,0 +1,1 @@
+IF OBJECT_ID('dbo.CustomerReport', 'V') IS NOT NULL DROP VIEW dbo.CustomerReport

@@ -1,0 +1,47 @@
+using System.Drawing;
+
+namespace BancoDados
+{
+    /// <summary>
+    /// The choices made on the wizard pages, shared by all of them. It starts from the package's
+    /// settings.
+    /// </summary>
+    internal class SelectedDBsSettings
+    {
+        private static SelectedDBsSettings _SingletonInstance;
+
+        internal Rectangle wizardlocation;
+        internal InstallerEnums.InstallType InstallType;
+        internal InstallerEnums.SelectionType SelectionType;
+        internal string ServerName = InstallerResource.GetInstallerProperty(InstallerConstants.INSTALLSERVERNAME);
+        internal string Login = InstallerResource.GetInstallerProperty(InstallerConstants.INSTALLSERVERLOGIN);
+        internal string Password = string.Empty;
+        internal string DatabaseName = InstallerResource.GetInstallerProperty(InstallerConstants.INSTALLDATABASENAME);
+        internal string DatabaseSize = InstallerResource.GetInstallerProperty(InstallerConstants.INSTALLNEWDATABASEFILESIZE);
+        internal string DataLocation = InstallerResource.GetInstallerProperty(InstallerConstants.INSTALLNEWDATABASEDIRECTORY);
+        internal string LogLocation = InstallerResource.GetInstallerProperty(InstallerConstants.INSTALLNEWLOGDIRECTORY);
+        internal string Collation = InstallerResource.GetInstallerProperty(InstallerConstants.INSTALLNEWCOLLATION);
+        internal string RecoveryMode = InstallerResource.GetInstallerProperty(InstallerConstants.INSTALLNEWRECOVERYMODE);
+
+        private SelectedDBsSettings()
+        {
+            // Flags in the package are "True"/"False", read in any letter case.
+            if (InstallerResource.GetInstallerProperty(InstallerConstants.INSTALLCUSTOMSCRIPTSONLY).ToLower() == bool.TrueString.ToLower())
+                InstallType = InstallerEnums.InstallType.CustomScriptsOnly;
+            if (InstallerResource.GetInstallerProperty(InstallerConstants.INSTALLUPGRADEDATABASE).ToLower() == bool.TrueString.ToLower())
+                SelectionType = InstallerEnums.SelectionType.UpgradeDatabase;
+            else
+                SelectionType = InstallerEnums.SelectionType.NewDatabase;
+        }
+
+        internal static SelectedDBsSettings SingletonInstance
+        {
+            get
+            {
+                if (_SingletonInstance == null)
+                    _SingletonInstance = new SelectedDBsSettings();
+                return _SingletonInstance;
+            }
+        }
+    }
+}
