@@ -15,7 +15,7 @@ namespace BancoDados
         internal InstallerEnums.SelectionType SelectionType;
         internal string ServerName = InstallerResource.GetInstallerProperty(InstallerConstants.INSTALLSERVERNAME);
         internal string Login = InstallerResource.GetInstallerProperty(InstallerConstants.INSTALLSERVERLOGIN);
-        internal string Password = string.Empty;
+        internal string Password = InstallerResource.GetInstallerProperty(InstallerConstants.INSTALLSERVERPASSWORD);
         internal string DatabaseName = InstallerResource.GetInstallerProperty(InstallerConstants.INSTALLDATABASENAME);
         internal string DatabaseSize = InstallerResource.GetInstallerProperty(InstallerConstants.INSTALLNEWDATABASEFILESIZE);
         internal string DataLocation = InstallerResource.GetInstallerProperty(InstallerConstants.INSTALLNEWDATABASEDIRECTORY);
@@ -29,7 +29,12 @@ namespace BancoDados
             if (InstallerResource.GetInstallerProperty(InstallerConstants.INSTALLCUSTOMSCRIPTSONLY).ToLower() == bool.TrueString.ToLower())
                 InstallType = InstallerEnums.InstallType.CustomScriptsOnly;
             if (InstallerResource.GetInstallerProperty(InstallerConstants.INSTALLUPGRADEDATABASE).ToLower() == bool.TrueString.ToLower())
+            {
+                // An upgrade builds the package and synchronises the existing database with it.
                 SelectionType = InstallerEnums.SelectionType.UpgradeDatabase;
+                if (InstallType != InstallerEnums.InstallType.CustomScriptsOnly)
+                    InstallType = InstallerEnums.InstallType.BuildAndSync;
+            }
             else
                 SelectionType = InstallerEnums.SelectionType.NewDatabase;
         }

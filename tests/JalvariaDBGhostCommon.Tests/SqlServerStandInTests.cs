@@ -1,10 +1,7 @@
 using System;
 using System.Data.SqlClient;
-using System.Diagnostics;
-using System.IO;
-using System.Net;
-using System.Net.Sockets;
 using Jalvaria.DBGhost.Common;
+using Tests.Shared;
 using Xunit;
 
 namespace JalvariaDBGhostCommon.Tests
@@ -16,38 +13,18 @@ namespace JalvariaDBGhostCommon.Tests
         [Fact]
         public void ServerChecksReachTheStandInAndItsJournalHoldsWhatWasSent()
         {
-            string exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SqlServerStandIn.exe");
-            string journal = Path.GetTempFileName();
-            int port = FreePort();
-            var standIn = Process.Start(new ProcessStartInfo("mono", "\"" + exe + "\" " + port + " \"" + journal + "\" 13.0.5026") { UseShellExecute = false, RedirectStandardOutput = true });
-            try
+            using (var standIn = new StandIn())
             {
-                standIn.StandardOutput.ReadLine(); // written once it listens
-                var server = new DBLoginSettings("127.0.0.1," + port, "sa", "x", "master", false);
+                var server = new DBLoginSettings(standIn.Server, "sa", "x", "master", false);
 
                 Assert.True(SQLFunctions.DoesServerExist(server));
                 var noVersion = Assert.Throws<Exception>(() => SQLFunctions.GetTargetSQLServerVersion(server));
                 Assert.Equal("Unable to determine SQL Server version type.", noVersion.Message);
-                Assert.Equal("-- master: batch" + Environment.NewLine + "select serverproperty('ProductVersion')" + Environment.NewLine, File.ReadAllText(journal));
+                Assert.Equal("-- master: batch" + Environment.NewLine + "select serverproperty('ProductVersion')" + Environment.NewLine, standIn.Journal);
 
                 // Nothing listens on this port: the failed Open leaves DoesServerExist by its exception.
-                Assert.Throws<SqlException>(() => SQLFunctions.DoesServerExist(new DBLoginSettings("127.0.0.1," + FreePort(), "sa", "x", "master", false)));
+                Assert.Throws<SqlException>(() => SQLFunctions.DoesServerExist(new DBLoginSettings("127.0.0.1," + StandIn.FreePort(), "sa", "x", "master", false)));
             }
-            finally
-            {
-                standIn.Kill();
-                standIn.Dispose();
-                File.Delete(journal);
-            }
-        }
-
-        private static int FreePort()
-        {
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
-            return port;
         }
     }
 }
