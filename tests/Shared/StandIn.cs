@@ -8,14 +8,14 @@ namespace Tests.Shared
 {
     /// <summary>
     /// Runs the SQL Server stand-in (stubs/SqlServerStandIn) on a free loopback port for one test, with its
-    /// own journal of what it was sent. Linked into each test project that talks to a server.
+    /// own journal of what it was sent. Referenced by each test project that talks to a server.
     /// </summary>
-    internal sealed class StandIn : IDisposable
+    public sealed class StandIn : IDisposable
     {
         private readonly Process _process;
         private readonly string _journal = Path.GetTempFileName();
 
-        internal StandIn()
+        public StandIn()
         {
             string exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SqlServerStandIn.exe");
             Port = FreePort();
@@ -23,14 +23,14 @@ namespace Tests.Shared
             _process.StandardOutput.ReadLine(); // written once it listens
         }
 
-        internal int Port { get; private set; }
+        public int Port { get; private set; }
 
-        internal string Server
+        public string Server
         {
             get { return "127.0.0.1," + Port; }
         }
 
-        internal string Journal
+        public string Journal
         {
             get
             {
@@ -39,7 +39,7 @@ namespace Tests.Shared
             }
         }
 
-        internal static int FreePort()
+        public static int FreePort()
         {
             var listener = new TcpListener(IPAddress.Loopback, 0);
             listener.Start();
