@@ -3,6 +3,7 @@
 ''' WriteOutSettingsXML and ReadInSettingsXML do, with the global settings the constructor makes
 ''' once past the licence check.
 ''' </summary>
+<Collection("Globals")>
 Public Class SettingsTests
     Implements IDisposable
 
