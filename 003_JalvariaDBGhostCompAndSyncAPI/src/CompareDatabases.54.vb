@@ -48,6 +48,8 @@ Partial Friend Class CompareDatabases
         Finally
             If dr IsNot Nothing AndAlso Not dr.IsClosed Then dr.Close()
         End Try
+        ' Rows are matched on the key, so a table without one has no missing rows to find.
+        If KeyColumns.Count = 0 Then Throw New Exception("Table " & TableName & " has no primary key or unique index to match its rows on.")
         KeyList.Length -= 1
         OnClause.Length -= 5
 

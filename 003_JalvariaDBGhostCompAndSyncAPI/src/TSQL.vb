@@ -474,7 +474,6 @@ ByVal ServerRef As Server) As DataSet
         cmd = cn.CreateCommand
         cmd.CommandTimeout = 0
         cmd.CommandType = CommandType.Text
-        cmd.NotificationAutoEnlist = False
         cmd.UpdatedRowSource = UpdateRowSource.None
         cmd.CommandText = "set nocount on"
         cmd.ExecuteNonQuery()
