@@ -1,7 +1,7 @@
 namespace BancoDados
 {
     /// <summary>
-    /// Wizard page: the target server and database, and whether the database is upgraded or new.
+    /// Wizard page: the target server and database.
     /// An empty login and password mean Windows authentication.
     /// </summary>
     internal class SelectNewDBTarget : WizardPage
@@ -12,8 +12,6 @@ namespace BancoDados
             AddTextBox("SQL login", settings.Login, value => settings.Login = value);
             AddTextBox("Password", settings.Password, value => settings.Password = value).UseSystemPasswordChar = true;
             AddTextBox("Database name", settings.DatabaseName, value => settings.DatabaseName = value);
-            AddChoice("Upgrade the existing database", settings.SelectionType == InstallerEnums.SelectionType.UpgradeDatabase, () => settings.SelectionType = InstallerEnums.SelectionType.UpgradeDatabase);
-            AddChoice("Create a new database", settings.SelectionType == InstallerEnums.SelectionType.NewDatabase, () => settings.SelectionType = InstallerEnums.SelectionType.NewDatabase);
         }
     }
 }

@@ -12,7 +12,6 @@ namespace BancoDados
 
         internal Rectangle wizardlocation;
         internal InstallerEnums.InstallType InstallType;
-        internal InstallerEnums.SelectionType SelectionType;
         internal string ServerName = InstallerResource.GetInstallerProperty(InstallerConstants.INSTALLSERVERNAME);
         internal string Login = InstallerResource.GetInstallerProperty(InstallerConstants.INSTALLSERVERLOGIN);
         internal string Password = InstallerResource.GetInstallerProperty(InstallerConstants.INSTALLSERVERPASSWORD);
@@ -28,15 +27,10 @@ namespace BancoDados
             // Flags in the package are "True"/"False", read in any letter case.
             if (InstallerResource.GetInstallerProperty(InstallerConstants.INSTALLCUSTOMSCRIPTSONLY).ToLower() == bool.TrueString.ToLower())
                 InstallType = InstallerEnums.InstallType.CustomScriptsOnly;
-            if (InstallerResource.GetInstallerProperty(InstallerConstants.INSTALLUPGRADEDATABASE).ToLower() == bool.TrueString.ToLower())
-            {
-                // An upgrade builds the package and synchronises the existing database with it.
-                SelectionType = InstallerEnums.SelectionType.UpgradeDatabase;
-                if (InstallType != InstallerEnums.InstallType.CustomScriptsOnly)
-                    InstallType = InstallerEnums.InstallType.BuildAndSync;
-            }
-            else
-                SelectionType = InstallerEnums.SelectionType.NewDatabase;
+            // An upgrade builds the package and synchronises the existing database with it.
+            if (InstallerResource.GetInstallerProperty(InstallerConstants.INSTALLUPGRADEDATABASE).ToLower() == bool.TrueString.ToLower()
+                && InstallType != InstallerEnums.InstallType.CustomScriptsOnly)
+                InstallType = InstallerEnums.InstallType.BuildAndSync;
         }
 
         internal static SelectedDBsSettings SingletonInstance

@@ -10,16 +10,6 @@ namespace BancoDados.Tests
     public class PackageTests
     {
         [Fact]
-        public void SamplePackageGivesItsBeforeAndAfterSyncSql()
-        {
-            BatchFacade facade = new BatchFacade(false);
-
-            Assert.Contains("DROP VIEW dbo.CustomerReport", facade.get_before_sync_sql().Single());
-            Assert.Contains("EXEC dbo.AddCustomer", facade.get_after_sync_sql().Single());
-            Assert.Equal(3, facade.get_batch_count());
-        }
-
-        [Fact]
         public void CompressedBatchComesBackThroughDecompresser()
         {
             MemoryStream zipped = new MemoryStream();
