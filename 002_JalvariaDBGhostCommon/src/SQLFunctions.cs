@@ -284,9 +284,9 @@ namespace Jalvaria.DBGhost.Common
                         if (!databaseName.ToLower().Equals("msdb")) sb.Append(" and sta.is_ms_shipped = 0");
                         sb.Append(" and sta.name not like 'conflict_%_%'");
 
-                        // FileTables are excluded. is_filetable does not exist before SQL2008, so
+                        // FileTables are excluded. is_filetable does not exist before SQL2012, so
                         // the filter is added only from that version on.
-                        if (Version >= SQLVersion.SQL2008) sb.Append(" and isnull(sta.is_filetable,0)=0");
+                        if (Version >= SQLVersion.SQL2012) sb.Append(" and isnull(sta.is_filetable,0)=0");
                         if (Version >= SQLVersion.SQL2016) sb.Append(" and sta.temporal_type <> 1");
 
                         sb.Append(" group by schema_name(sta.[schema_id]), sta.[name]");
@@ -481,7 +481,7 @@ namespace Jalvaria.DBGhost.Common
             {
                 // The case expression adds 1 only when all six listed actions have a matching
                 // sysprotects row. The role checks can each grant access on their own.
-                stmt = "select isnull(IS_SRVROLEMEMBER('sysadmin'),0) + isnull(is_member('db_owner'),0) + isnull(is_member('db_dlladmin'),0) + case when count(*)>=6 then 1 else 0 end from sysprotects where uid=user_id() and action in (178,198,207,222,233,236) and protecttype<>206";
+                stmt = "select isnull(IS_SRVROLEMEMBER('sysadmin'),0) + isnull(is_member('db_owner'),0) + isnull(is_member('db_ddladmin'),0) + case when count(*)>=6 then 1 else 0 end from sysprotects where uid=user_id() and action in (178,198,207,222,233,236) and protecttype<>206";
             }
             else
             {
