@@ -1,8 +1,8 @@
 namespace Jalvaria.DBGhost.Common
 {
 	/// <summary>
-	/// Adds recognition of the full word PROCEDURE only; the short form PROC fails at the fifth
-	/// letter and goes to FINISH, so its name is not rewritten.
+	/// Adds recognition of the full word PROCEDURE and of its short form PROC; both are
+	/// followed by the object name.
 	/// </summary>
 	public class SprocDefinitionParser : SQLDefinitionParser
 	{
@@ -72,6 +72,12 @@ namespace Jalvaria.DBGhost.Common
 						{
 							OutputCurrentChar();
 							keywordState = VState.PROCE;
+						}
+						else if (!Letter() || Whitespace())
+						{
+							RewindNextChar();
+							CurrentState = State.EXPECTING_OBJECT_NAME;
+							return;
 						}
 						else
 						{

@@ -15,6 +15,8 @@ namespace JalvariaDBGhostCommon.Tests
                 SprocDefinitionParser.Instance.Parse(definition, "sales", "NewName"));
             Assert.Equal("ALTER PROCEDURE [sales].[NewName] @id int AS SELECT @id",
                 SprocDefinitionParser.Instance.Parse(definition, "sales", "NewName", true));
+            Assert.Equal("CREATE PROC [sales].[NewName] AS SELECT 1",
+                SprocDefinitionParser.Instance.Parse("CREATE PROC dbo.OldName AS SELECT 1", "sales", "NewName"));
         }
 
         [Fact]
