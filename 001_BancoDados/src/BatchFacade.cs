@@ -70,8 +70,8 @@ namespace BancoDados
             while(true)
             {
                 i++;
-                string filename = "file"+i;
-                string fn = get_instance_property(filename);
+                string key = "file"+i;
+                string fn = get_instance_property(key);
 
                 // The first missing or empty key ends the list, so a gap in numbering (file1,
                 // file3) hides every entry after it.
@@ -93,8 +93,8 @@ namespace BancoDados
             while (true)
             {
                 i++;
-                string filename = batchtype + i;
-                string fn = get_instance_property(filename);
+                string key = batchtype + i;
+                string fn = get_instance_property(key);
 
                 if (string.IsNullOrEmpty(fn))
                     break;
@@ -250,11 +250,11 @@ namespace BancoDados
                 // key.
                 if (_InstanceResourceProperties == null)
                 {
-                    Assembly	exea 			= System.Reflection.Assembly.GetExecutingAssembly();
-                    string 		executingname 	= exea.GetName().Name;
+                    Assembly	executingAssembly	= System.Reflection.Assembly.GetExecutingAssembly();
+                    string 		executingname 	= executingAssembly.GetName().Name;
                     string 		resourcefilename= executingname + ".InstallationSettings";
 
-                    _InstanceResourceProperties = new ResourceManager(resourcefilename, exea)   ;
+                    _InstanceResourceProperties = new ResourceManager(resourcefilename, executingAssembly)   ;
                 }
 
                 value = _InstanceResourceProperties.GetString(name);

@@ -32,12 +32,12 @@ namespace BancoDados
                 // callers through the static field.
                 if (_InstallerResourceProperties == null)
                 {
-                    Assembly ms = Assembly.GetExecutingAssembly();
-                    string strResourceAssemblyName = ms.GetName().Name;
+                    Assembly executingAssembly = Assembly.GetExecutingAssembly();
+                    string strResourceAssemblyName = executingAssembly.GetName().Name;
                     // Resource base name is "<assembly name>.InstallationSettings", e.g.
                     // "BancoDados.InstallationSettings" for an assembly named BancoDados.
                     string strResourceBaseName = strResourceAssemblyName + "." + InstallerConstants.ResourseFile;
-                    _InstallerResourceProperties = new ResourceManager(strResourceBaseName, ms);
+                    _InstallerResourceProperties = new ResourceManager(strResourceBaseName, executingAssembly);
                 }
                 // Any lookup failure, such as a missing resource, is swallowed, and the caller
                 // receives an empty string.
