@@ -59,16 +59,13 @@ namespace BancoDados
             if (!this.IsActivated)
             {
                 IsActivated = true;
-                BeginProcess _BeginProcess;
                 foreach (Control c in this.Controls)
                 {
                     // Finds the process page by control name, so BeginProcess must keep the name
                     // held in BeginProcessControl.
                     if (c.Name == BeginProcessControl)
                     {
-                        _BeginProcess = (BeginProcess)c;
-                        _BeginProcess.processFinish();
-                        _BeginProcess = null;
+                        ((BeginProcess)c).processFinish();
                         break;
                     }
                 }

@@ -898,16 +898,14 @@ namespace Jalvaria.DBGhost.Common
             var StaticTablesComparison = new Collection<StaticTables>();
 
             // Fill up and match data
-            foreach (DbTable tbl in sourceDbTables)
+            foreach (DbTable sourceTable in sourceDbTables)
             {
-                var sourceTable = tbl;
                 // The target side starts as "" with 0 rows, so a source table with no match stays
                 // in the list with an empty target.
                 staticTableComparison = new StaticTables(sourceTable.FullName, sourceTable.Rows, "", 0);
 
-                foreach (var tgt in targetDbTables)
+                foreach (var targetTable in targetDbTables)
                 {
-                    var targetTable = tgt;
                     // Names are matched ignoring case, using the current culture. When more than
                     // one target name matches, the first one wins.
                     if (targetTable.FullName.Equals(sourceTable.FullName, StringComparison.CurrentCultureIgnoreCase))
@@ -925,14 +923,12 @@ namespace Jalvaria.DBGhost.Common
             bool exists = false;
             // This second pass adds the tables that exist only in the target. Tables that were
             // matched were already added in the first pass.
-            foreach (var tgt in targetDbTables)
+            foreach (var targetTable in targetDbTables)
             {
-                var targetTable = tgt;
                 staticTableComparison = new StaticTables("", 0, targetTable.FullName, targetTable.Rows);
 
-                foreach (var source in sourceDbTables)
+                foreach (var sourceTable in sourceDbTables)
                 {
-                    var sourceTable = source;
                     if (sourceTable.FullName.Equals(targetTable.FullName, StringComparison.CurrentCultureIgnoreCase))
                     {
                         exists = true;
