@@ -357,7 +357,7 @@ Partial Friend Class AddDropOrChange
         Dim sCompColumnName As String
         Dim sCompIncludedColumnName As String
         Dim oIP As CompAndSync.IndexProperties
-        Dim td As CompAndSync.ColumnProperties     'TICKET_PRJ510_FILE428_ID83 (computed columns should be added after the backed indexes is created. Otherwise we cannot create a FAST_FORWARD_ONLY cursor
+        Dim td As CompAndSync.ColumnProperties     ' Computed columns should be added after the backed indexes is created. Otherwise we cannot create a FAST_FORWARD_ONLY cursor
         Try
             If bReturnSQL = False And UseIFNOTEXISTS = False Then
                 If DropIndex(sOwnerName, sErr) = False Then
@@ -391,12 +391,12 @@ Partial Friend Class AddDropOrChange
                 'Ignore Computed Column check
                 bIsComputed = True
             Else
-                'TICKET_PRJ510_FILE428_ID83 (computed columns should be added after the backed indexes is created. Otherwise we cannot create a FAST_FORWARD_ONLY cursor
+                ' Computed columns should be added after the backed indexes is created. Otherwise we cannot create a FAST_FORWARD_ONLY cursor
                 For Each sCompColumnName In oIP.column_list
                     ' IIf evaluates both calls, so both the source and the target lookups run;
                     ' only the one matching Server is kept.
                     td = IIf(Server = TSQL.Server.Source, g_oCompareDBs.GetSourceTableColumnAsStructure(sSchema, sObjectName, sCompColumnName), g_oCompareDBs.GetTargetTableColumnAsStructure(sSchema, sObjectName, sCompColumnName))
-                    'TICKET_PRJ510_FILE428_ID83 (index contains a computed column)
+                    ' Index contains a computed column
                     bIsComputed = td.is_computed
                     If bIsComputed Then Exit For
                 Next
@@ -404,7 +404,7 @@ Partial Friend Class AddDropOrChange
                 If Not bIsComputed Then
                     For Each sCompIncludedColumnName In oIP.included_columns_list
                         td = IIf(Server = TSQL.Server.Source, g_oCompareDBs.GetSourceTableColumnAsStructure(sSchema, sObjectName, sCompIncludedColumnName), g_oCompareDBs.GetTargetTableColumnAsStructure(sSchema, sObjectName, sCompIncludedColumnName))
-                        'TICKET_PRJ510_FILE428_ID83 (index contains a computed column)
+                        ' Index contains a computed column
                         bIsComputed = td.is_computed
                         If bIsComputed Then Exit For
                     Next
@@ -419,7 +419,7 @@ Partial Friend Class AddDropOrChange
                 System.Environment.NewLine
             End If
 
-            'TICKET_PRJ510_FILE428_ID83 (computed columns should be added after the backed indexes is created. Otherwise we cannot create a FAST_FORWARD_ONLY cursor
+            ' Computed columns should be added after the backed indexes is created. Otherwise we cannot create a FAST_FORWARD_ONLY cursor
             sSQL &= IIf(bIsComputed, "SET ARITHABORT,ANSI_PADDING ON" & System.Environment.NewLine, "") & g_oCompareDBs.GetIndexDefinition(oIP)
 
 

@@ -423,7 +423,7 @@ Partial Friend Class AddDropOrChange
                             strDefaultVals.AppendLine("IF @error = 0")
                             strDefaultVals.AppendLine("BEGIN")
                             If oColProp.uses_ansi_trim_is_null = False Then
-                                'Allow ansi padding when creating the column (#3432).  Check not null
+                                'Allow ansi padding when creating the column.  Check not null
                                 If oColProp.uses_ansi_trim = True Then
                                     strDefaultVals.AppendLine(vbTab & "SET ANSI_PADDING ON")
                                 Else

@@ -142,7 +142,6 @@ Partial Friend Class AddDropOrChange
                     CaptureSQL("Re-Creating Sequence to achieve data type change " & SchemaSequenceName, sScript, True)
                 End If
 
-                '20090708 eSHIP-298
                 If sourceSequence.start_value <> targetSequence.current_value Then
                     ' The recreated sequence is restarted at the target's previous current value,
                     ' so numbering continues. For example, a source START of 1 and a target
@@ -155,7 +154,6 @@ Partial Friend Class AddDropOrChange
                         CaptureSQL("Restarting Sequence to match its previous value " & SchemaSequenceName, sScript, True)
                     End If
                 End If
-                '20090708 eSHIP-298
 
                 'Apply permissions.
                 For Each s As String In coll_sPermissions

@@ -158,7 +158,7 @@ Partial Friend Class AddDropOrChange
             ' This is read before DropData runs the start SQL, so it captures the session
             ' state to restore afterwards.
             Dim dSetOptions As Dictionary(Of String, String) = GetCurrentSetOptions()
-            ' OSS-142-- We need to reset these options after the table INSERT is completed.
+            ' We need to reset these options after the table INSERT is completed.
             If Not dSetOptions.ContainsKey("ANSI_PADDING") Then
                 SetOptionsEndSQL = SetOptionsEndSQL & "SET ANSI_PADDING OFF "
             Else
@@ -199,7 +199,7 @@ Partial Friend Class AddDropOrChange
         End If
     End Sub
 
-    ' Bug #2049, pass the DoConstraints boolean through to the disabling of circular referencing FKs
+    ' Pass the DoConstraints boolean through to the disabling of circular referencing FKs
     Public Function DropData(ByVal SchemaTableName As String, ByRef sErr As String, ByVal DoConstraints As Boolean) As Boolean
         Dim RS As SqlDataReader = Nothing
         Dim ReturnedDataOK As Boolean
@@ -256,7 +256,7 @@ Partial Friend Class AddDropOrChange
                 'Disable constraints on the table
                 DisableFKsOnDataActions(sOwner, S, True)
                 If DoConstraints Then
-                    ' Bug #1924, disable circular reference FKs
+                    ' Disable circular reference FKs
                     '  Disable All CRFK's on other tables that relate to this table,
                     '  Shouldn't matter which DB we get theses from, the DRI will be the same on either side.
                     DisableCircularReferencingFKs(sOwner, S)
@@ -266,9 +266,9 @@ Partial Friend Class AddDropOrChange
             'Because columns returned may differ from source and target...
             ColKeyList = GetKeyColListFromSource(sOwner, S)
 
-            ' Bug #2720, if the PK is a computed column we ignore this as a key, rather just delete all rows
+            ' If the PK is a computed column we ignore this as a key, rather just delete all rows
             If ColKeyList.Count = 0 Then
-                ' Bug #1031, include this count in the global deleted count, for GUI display
+                ' Include this count in the global deleted count, for GUI display
                 '  Deletes ALL rows, ONLY when a table has no PK. ( SPECIAL CASE )
                 Dim RowsCount As Long
 

@@ -550,7 +550,6 @@ Partial Public Class CompAndSync
     ''' references.
     ''' </summary>
     Private Sub CheckForMissingKeysIndexes(ByRef OverallProcessResult As ProcessStatus)
-        'Bug DBG-171
         'When indexes or keys are switching from unique to non-unique and vice-versa
         'within the same table but one of them has PrimaryKey = true, then the code was
         'dropping the primary key in which it is used and then recreating it.

@@ -435,14 +435,13 @@ Partial Friend Class CompareDatabases
 						' Keys have different names. Check if constraint still exists with the different name in target.
 						'--------------------------------------------------------------
 						If Not CheckExists(sSchemaName, sRelativeTableName, csSource_Column_Text.Item(sTmpConstraintString)) Then
-							' Fix for WSCR-1722
 							ActionThisConstraint = True
 							' The pair is offered only when neither constraint is
 							' system-named. This is tested only when both servers report that
 							' flag.
 							If mvarServerTargetMajorVersion > 8 And mvarServerSourceMajorVersion > 8 Then
 								If bTmpIsSystemName Or csSource_Column_IsSystemNamed.Item(sTmpConstraintString) Then
-									' Fix for WSCR-1839 - if system-named, don't offer to rename
+									' If system-named, don't offer to rename
 									ActionThisConstraint = False
 								End If
 							End If

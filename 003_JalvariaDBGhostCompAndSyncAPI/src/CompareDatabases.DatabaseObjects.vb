@@ -77,7 +77,6 @@ Partial Friend Class CompareDatabases
                             GetSourceSQL = "select distinct sl.[name] from master.dbo.syslogins sl join sysusers su on su.sid=sl.sid where sl.name<>'sa'"
                         End If
                         If mvarServerTargetMajorVersion >= 9 Then
-                            '//AS174
                             If mvarServerTargetEdition = TSQL.ServerEdition.SQLAzure Then
                                 GetTargetSQL = "select sp.[name] from sys.sql_logins sp join sys.database_principals dp on dp.[sid]=sp.[sid] where sp.name<>'sa'"
                             Else
@@ -177,7 +176,7 @@ Partial Friend Class CompareDatabases
                                          "where e.major_id is null and is_ms_shipped=0 and objectproperty(p.[object_id],'IsReplProc')=0 and p.[name] not like 'sp_MSupd_%' and p.[name] not like 'sp_MSdel_%' and p.[name] not like 'sp_MSins_%' and p.[name] not like 'sp_MSsync_%' and p.[name] not like 'sp_MScft_%' order by 1,2"
                         End If
                     Else
-                        GetSourceSQL = "select schema_name=user_name(uid),[name] from sysobjects where [type]='P' and objectproperty([id],'IsReplProc')=0 and objectproperty([id],'IsMSShipped')=0 and [name] not like 'sp_MSupd_%' and [name] not like 'sp_MSdel_%' and [name] not like 'sp_MSins_%' order by 1,2" 'AM1040
+                        GetSourceSQL = "select schema_name=user_name(uid),[name] from sysobjects where [type]='P' and objectproperty([id],'IsReplProc')=0 and objectproperty([id],'IsMSShipped')=0 and [name] not like 'sp_MSupd_%' and [name] not like 'sp_MSdel_%' and [name] not like 'sp_MSins_%' order by 1,2"
                     End If
                     If mvarServerTargetMajorVersion >= 9 Then
                         If mvarServerTargetEdition = TSQL.ServerEdition.SQLAzure Then
@@ -189,7 +188,7 @@ Partial Friend Class CompareDatabases
                                          "where e.major_id is null and is_ms_shipped=0 and objectproperty(p.[object_id],'IsReplProc')=0 and p.[name] not like 'sp_MSupd_%' and p.[name] not like 'sp_MSdel_%' and p.[name] not like 'sp_MSins_%' and p.[name] not like 'sp_MSsync_%' and p.[name] not like 'sp_MScft_%' order by 1,2"
                         End If
                     Else
-                        GetTargetSQL = "select schema_name=user_name(uid),[name] from sysobjects where [type]='P' and objectproperty([id],'IsReplProc')=0 and objectproperty([id],'IsMSShipped')=0 and [name] not like 'sp_MSupd_%' and [name] not like 'sp_MSdel_%' and [name] not like 'sp_MSins_%' order by 1,2" 'AM1040
+                        GetTargetSQL = "select schema_name=user_name(uid),[name] from sysobjects where [type]='P' and objectproperty([id],'IsReplProc')=0 and objectproperty([id],'IsMSShipped')=0 and [name] not like 'sp_MSupd_%' and [name] not like 'sp_MSdel_%' and [name] not like 'sp_MSins_%' order by 1,2"
                     End If
                 Case CompareDatabases.DatabaseObjectTypes.db_Table
                     s2kSQL = "select user_name(uid),[name] from sysobjects where objectproperty(id,'IsMSShipped')=0 and type='U' union select user_name(uid),[name] from sysobjects where id=object_id('[dbo].[dtproperties]') order by 1,2" '200507 - Actually want to ensure there are no other top level users for dtproperties
@@ -197,9 +196,9 @@ Partial Friend Class CompareDatabases
                     '221111 - Exclude MS Shipped but select "not tables" created by replication, i.e. *.nosync% *_RT *_CT etc
                     s2k5SQL = "select sch.name,so.[name] from sys.objects so join sys.schemas sch on sch.[schema_id]=so.[schema_id] where is_ms_shipped=0 and type='U'"
 
-                    'GOLD-7985 added "is_filetable=0" to these
+                    'Added "is_filetable=0" to these
                     s2k12SQL = "select sch.name,so.[name] from sys.objects so join sys.schemas sch on sch.[schema_id]=so.[schema_id] join sys.tables sta on so.object_id = sta.object_id where so.is_ms_shipped=0 and so.type='U' and is_filetable=0"
-                    s2k16SQL = "select sch.name,so.[name] from sys.objects so join sys.schemas sch on sch.[schema_id]=so.[schema_id] join sys.tables sta on so.object_id = sta.object_id where so.is_ms_shipped=0 and so.type='U' and is_filetable=0 and isnull(temporal_type,0) <> 1" '200221 - DBG-425
+                    s2k16SQL = "select sch.name,so.[name] from sys.objects so join sys.schemas sch on sch.[schema_id]=so.[schema_id] join sys.tables sta on so.object_id = sta.object_id where so.is_ms_shipped=0 and so.type='U' and is_filetable=0 and isnull(temporal_type,0) <> 1"
                     ' Prefix filters must be appended before the union below. The union ends with
                     ' an "order by", so anything appended after it would fall outside the first
                     ' select.
@@ -226,17 +225,17 @@ Partial Friend Class CompareDatabases
                         Err.Raise(-2147220503, "GetDatabaseObjects", "Triggers InBothDBs are not handled in this function.")
                     End If
                     'Exclude these MS Shipped triggers: sp_MSsync_upd_trig_%
-                    s2kSQL = "select user_name(uid),[name],object_name(parent_obj) from sysobjects where xtype='TR' and objectproperty(id,'IsMSShipped')=0 and [name] not like 'MSmerge_del_%'and [name] not like 'MSmerge_ins_%'and [name] not like 'MSmerge_upd_%' order by 1,2" 'AM1040
-                    s2k5SQL = "select sch.name,so.[name],object_name(so.parent_object_id) from sys.objects so join sys.schemas sch on sch.[schema_id]=so.[schema_id] where so.is_ms_shipped=0 and so.type in ('TR','TA') and so.[name] not like 'sp_MSsync_upd_trig_%' and so.[name] not like 'MSmerge_del_%' and so.[name] not like 'MSmerge_ins_%' and so.[name] not like 'MSmerge_upd_%' and so.[name] not like 'trg_MSsync_del_%' and so.[name] not like 'trg_MSsync_ins_%' and so.[name] not like 'trg_MSsync_upd_%' and so.[name] not like 'MSmerge_disabledml_%' order by 1,2" 'AM1037; 040610 - Added name not like 'MSmerge_disabledml_%'
+                    s2kSQL = "select user_name(uid),[name],object_name(parent_obj) from sysobjects where xtype='TR' and objectproperty(id,'IsMSShipped')=0 and [name] not like 'MSmerge_del_%'and [name] not like 'MSmerge_ins_%'and [name] not like 'MSmerge_upd_%' order by 1,2"
+                    s2k5SQL = "select sch.name,so.[name],object_name(so.parent_object_id) from sys.objects so join sys.schemas sch on sch.[schema_id]=so.[schema_id] where so.is_ms_shipped=0 and so.type in ('TR','TA') and so.[name] not like 'sp_MSsync_upd_trig_%' and so.[name] not like 'MSmerge_del_%' and so.[name] not like 'MSmerge_ins_%' and so.[name] not like 'MSmerge_upd_%' and so.[name] not like 'trg_MSsync_del_%' and so.[name] not like 'trg_MSsync_ins_%' and so.[name] not like 'trg_MSsync_upd_%' and so.[name] not like 'MSmerge_disabledml_%' order by 1,2" '040610 - Added name not like 'MSmerge_disabledml_%'
                 Case CompareDatabases.DatabaseObjectTypes.db_DDLTrigger
                     If GetObjectsOptype = CompareDatabases.GetObjectsThatAre.InBothDBs Then
                         Err.Raise(-2147220503, "GetDatabaseObjects", "DDL Triggers InBothDBs are not handled in this function.")
                     End If
-                    GetTargetSQL = "select [name] from sys.triggers where is_ms_shipped=0 and [name] not like 'MSmerge_del_%'and [name] not like 'MSmerge_ins_%'and [name] not like 'MSmerge_upd_%' and parent_class = 0 order by 1" 'AM1037 and '150507 - For classic code replication MSmerge_del_etc. need to be ignored.
+                    GetTargetSQL = "select [name] from sys.triggers where is_ms_shipped=0 and [name] not like 'MSmerge_del_%'and [name] not like 'MSmerge_ins_%'and [name] not like 'MSmerge_upd_%' and parent_class = 0 order by 1" '150507 - For classic code replication MSmerge_del_etc. need to be ignored.
                     GetSourceSQL = GetTargetSQL
                 Case CompareDatabases.DatabaseObjectTypes.db_User
                     s2kSQL = "select [name] from sysusers where [name] not in ('dbo','INFORMATION_SCHEMA','sys','public')and issqlrole=0 and isapprole=0 and (hasdbaccess=1 or [name]='guest') order by 1" '110212 - Added exclusions
-                    s2k5SQL = "select [name] from sys.database_principals where is_fixed_role=0 and [type] != 'R' and [name] not like 'REPLCERTUSR_REPLCERT_%' and [name] not in ('dbo','INFORMATION_SCHEMA','sys','repllinkproxy') and [type] != 'A' order by 1" 'AM946; AM1177; AM1088; 050812 - Added Assemblies; '110212 - Added exclusions
+                    s2k5SQL = "select [name] from sys.database_principals where is_fixed_role=0 and [type] != 'R' and [name] not like 'REPLCERTUSR_REPLCERT_%' and [name] not in ('dbo','INFORMATION_SCHEMA','sys','repllinkproxy') and [type] != 'A' order by 1" '050812 - Added Assemblies; '110212 - Added exclusions
                 Case CompareDatabases.DatabaseObjectTypes.db_UserDefinedDataType
                     GetTargetSQL = "select DOMAIN_SCHEMA,DOMAIN_NAME from INFORMATION_SCHEMA.DOMAINS order by DOMAIN_SCHEMA,DOMAIN_NAME" 'Incorporates types and table types
                     GetSourceSQL = GetTargetSQL
@@ -367,7 +366,7 @@ Partial Friend Class CompareDatabases
                         ' name. Matching then ignores which table the trigger sits on, while the
                         ' value keeps all three parts for display.
                         If ObjType = CompareDatabases.DatabaseObjectTypes.db_Trigger Then
-                            'defect 83 because problem with moving triggers from one schema to another
+                            'Because of a problem with moving triggers from one schema to another
                             ' Normally allow for schema changes on move commands but
                             ' 2Col comparison objects do not change schema because trigger is on table so table must be in same schema as trigger.
                             Col3Str = "[" & rsTmp.GetValue(0) & "].[" & rsTmp.GetValue(1) & "]"
@@ -418,7 +417,7 @@ Partial Friend Class CompareDatabases
                         ' Built the same way as the target side, so trigger keys on both sides are
                         ' schema and trigger name only.
                         If ObjType = CompareDatabases.DatabaseObjectTypes.db_Trigger Then
-                            'GOLD-4919 to remove trigger name from being concatenated with trigger table 
+                            'To remove trigger name from being concatenated with trigger table
                             Col3Str = "[" & rsTmp.GetValue(0) & "].[" & rsTmp.GetValue(1) & "]"
                             Col2Str2Col1 = Col3Str & ".[" & rsTmp.GetValue(2) & "]"
                         Else
@@ -434,7 +433,7 @@ Partial Friend Class CompareDatabases
                 ' InBothDBs stores the target name in element 0 and the source name in element 1,
                 ' keyed by the shared key.
                 If GetObjectsOptype = CompareDatabases.GetObjectsThatAre.InBothDBs Then
-                    'AM063 If the source DB check makes the column count zero we do nothing. We can not give a good reason to the user unless feed back has been solicited thru
+                    'If the source DB check makes the column count zero we do nothing. We can not give a good reason to the user unless feed back has been solicited thru
                     'something like RunWhen = Compare
                     If validTargetList.ContainsKey(Col3Str) Then
                         spBits(0) = validTargetList.Item(Col3Str).ToString

@@ -23,7 +23,7 @@ Friend Module modServers
     Public Const gWARNING_START As String = "<WARNING>"
     Public Const gWARNING_END As String = "</WARNING>"
 
-    ' Bug 4289 : When set to true, triggers recheck for Missing Foriegn Key Constraints
+    ' When set to true, triggers recheck for Missing Foriegn Key Constraints
     ' Set to recheck when any FK activity take places which would cause the FK Chain to change
     Public g_bRecheckForMissingFKs As Boolean
 
@@ -179,7 +179,6 @@ Friend Module modServers
     ''' touched by this routine.
     ''' </summary>
     Friend Sub ClearDownObjectDictionaries()
-        'BUG 4287
         g_dicSourceTableRowCounts.Clear()
         g_dicTargetTableRowCounts.Clear()
         g_colServiceBrokerMessageTypesTarget.Clear()
