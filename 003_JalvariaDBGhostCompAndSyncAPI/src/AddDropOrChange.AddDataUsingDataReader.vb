@@ -88,7 +88,7 @@ Partial Friend Class AddDropOrChange
 			Dim dictHugeImageColumns As Dictionary(Of String, String)
 			Dim listHugeImageValues As List(Of String)
 			Dim sBuildValueVar As New Text.StringBuilder
-			Dim sPour As String
+			Dim sVariantBaseType As String
 			Dim sEndSQL As String
 			Dim sErrr As String
 			Dim splitValueStatements As Boolean
@@ -571,7 +571,7 @@ Partial Friend Class AddDropOrChange
 
 								If sDataType = "sql_variant" Or SQLVariantColumns.Contains(sColumn) Then
 									iColumnPointer = 5
-									sPour = CStr(IIf(IsDBNull(rs(i + 1)), String.Empty, rs(i + 1)))
+									sVariantBaseType = CStr(IIf(IsDBNull(rs(i + 1)), String.Empty, rs(i + 1)))
 									sVariantPrecision = CStr(IIf(IsDBNull(rs(i + 2)), String.Empty, rs(i + 2)))
 									sVariantScale = CStr(IIf(IsDBNull(rs(i + 3)), String.Empty, rs(i + 3)))
 									sVariantCollation = CStr(IIf(IsDBNull(rs(i + 4)), String.Empty, rs(i + 4)))
@@ -579,8 +579,8 @@ Partial Friend Class AddDropOrChange
 
 									sBuildValueVar.Length = 0
 									sBuildValueVar.Append("CONVERT(")
-									sBuildValueVar.Append(sPour.Trim)
-									Dim sBase As String = sPour.Trim
+									sBuildValueVar.Append(sVariantBaseType.Trim)
+									Dim sBase As String = sVariantBaseType.Trim
 
 									If sBase = "decimal" OrElse sBase = "numeric" Then
 										sBuildValueVar.Append("(")
@@ -606,7 +606,7 @@ Partial Friend Class AddDropOrChange
 									' Character types also get COLLATE with the stored collation.
 									sSetVar = sBuildValueVar.ToString & sSetVar & ")"
 
-									Select Case sPour.Trim
+									Select Case sVariantBaseType.Trim
 										Case "nvarchar", "nchar", "varchar", "char"
 											sSetVar += " COLLATE " + sVariantCollation
 									End Select

@@ -358,7 +358,7 @@ Partial Friend Class AddDropOrChange
   ''' Same order as GetDropDefaultStatements: column unbinds, then type unbinds, and the DROP RULE
   ''' last.
   ''' </summary>
-  Private Function GetDropRuleStatements(ByVal Schema As String, ByVal DefaultName As String, ByRef RequiresTransaction As Boolean, ByVal ColumnsBoundToRule As List(Of String()), ByVal DataTypesBoundToRule As List(Of String()), ByVal UseTab As Boolean) As String()
+  Private Function GetDropRuleStatements(ByVal Schema As String, ByVal RuleName As String, ByRef RequiresTransaction As Boolean, ByVal ColumnsBoundToRule As List(Of String()), ByVal DataTypesBoundToRule As List(Of String()), ByVal UseTab As Boolean) As String()
     Dim sqlBuilder As New List(Of String)
     Dim sqlStringString As New System.Text.StringBuilder
     For Each item As String() In ColumnsBoundToRule
@@ -385,7 +385,7 @@ Partial Friend Class AddDropOrChange
     Next
     sqlStringString.Length = 0
     If UseTab Then sqlStringString.Append(ControlChars.Tab)
-    sqlStringString.Append("DROP RULE [" & Schema & "].[" & DefaultName & "]")
+    sqlStringString.Append("DROP RULE [" & Schema & "].[" & RuleName & "]")
     sqlBuilder.Add(sqlStringString.ToString())
     Return sqlBuilder.ToArray()
   End Function

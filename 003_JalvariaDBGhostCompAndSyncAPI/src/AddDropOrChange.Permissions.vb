@@ -17,7 +17,7 @@ Partial Friend Class AddDropOrChange
         'First we need to find out which specific permission class we are going to deal with. According to the actual
         'function calls, and as supported only by SQL2005, boiled down to a manageable set instead of the possible
         'silly long list of possible liuses.
-        Dim sEmergency As String = String.Empty
+        Dim sExecErr As String = String.Empty
         Dim sName As String = String.Empty
         Dim dicAllPermissionsToApply As New Generic.Dictionary(Of String, CompareDatabases.PermissionRecord)
         Dim dicAllPermissionsToSecondRound As New Generic.Dictionary(Of String, CompareDatabases.PermissionRecord)
@@ -193,7 +193,7 @@ Partial Friend Class AddDropOrChange
             sSingleCommand = sbUniqueCommand.ToString.Substring(0, sbUniqueCommand.ToString.LastIndexOf(vbCrLf))
 
             'try a multistatement execution first
-            If g_oTSQL.ExecuteNoRs(TSQL.Server.Target, sSingleCommand, sEmergency) Then
+            If g_oTSQL.ExecuteNoRs(TSQL.Server.Target, sSingleCommand, sExecErr) Then
                 CaptureSQL("Changing permissions on " & sObjectName, sSingleCommand, True)
             Else
 
@@ -203,7 +203,7 @@ Partial Friend Class AddDropOrChange
                 Dim bNeedsHead As Boolean = True
 
                 For Each sSingleCommand In sColumns
-                    If g_oTSQL.ExecuteNoRs(TSQL.Server.Target, sSingleCommand, sEmergency) Then
+                    If g_oTSQL.ExecuteNoRs(TSQL.Server.Target, sSingleCommand, sExecErr) Then
                         If bNeedsHead Then
                             CaptureSQL("Changing permissions on " & sObjectName, String.Empty, False)
                             bNeedsHead = False
@@ -214,7 +214,7 @@ Partial Friend Class AddDropOrChange
                         bOk = False
                         ' An error text is added only if the list does not already contain it,
                         ' so repeated failures are reported once.
-                        If Not sbErrorList.ToString.Contains(sEmergency) Then sbErrorList.AppendLine(sEmergency)
+                        If Not sbErrorList.ToString.Contains(sExecErr) Then sbErrorList.AppendLine(sExecErr)
                     End If
                 Next
             End If
@@ -241,8 +241,8 @@ Partial Friend Class AddDropOrChange
     ''' τα permissions.
     ''' </summary>
     Private Function UpdatePermissions2000(ByVal ObjectType As CompareDatabases.ObjectWithPermissions, ByVal ObjectOwnerName As String, ByRef sErr As String) As Boolean
-        Dim sEmergency As String = String.Empty
-        Dim sColumnName As String = String.Empty
+        Dim sPermissionKey As String = String.Empty
+        Dim sObjectName As String = String.Empty
         Dim sOwner As String = String.Empty
         Dim dicTargetPermissions As New Generic.Dictionary(Of String, CompAndSync.ObjectPremissionProperties)
         Dim dicSourcePermissions As New Generic.Dictionary(Of String, CompAndSync.ObjectPremissionProperties)
@@ -254,10 +254,10 @@ Partial Friend Class AddDropOrChange
         Dim sColumns As List(Of String)
 
         Try
-            SeperateOwnerNameFromString(ObjectOwnerName, sOwner, sColumnName)
+            SeperateOwnerNameFromString(ObjectOwnerName, sOwner, sObjectName)
 
             For Each item As CompAndSync.ObjectPremissionProperties In _
-            g_oCompareDBs.GetPermissions(ObjectType, TSQL.Server.Target, sOwner, sColumnName)
+            g_oCompareDBs.GetPermissions(ObjectType, TSQL.Server.Target, sOwner, sObjectName)
 
                 ' Each permission is keyed as grantee.action.column. Under a case-insensitive
                 ' comparison the key is lowercased so that source and target match regardless
@@ -265,30 +265,30 @@ Partial Friend Class AddDropOrChange
                 ' "[sales].[select].[(all)]". A duplicate key makes Add throw, and the method
                 ' returns False.
                 If g_oCompareDBs.ComparisonIsCaseSensitive Then
-                    sEmergency = "[" & item.grantee & "].[" & item.action & "].[" & item.column & "]"
+                    sPermissionKey = "[" & item.grantee & "].[" & item.action & "].[" & item.column & "]"
                 Else
-                    sEmergency = ("[" & item.grantee & "].[" & item.action & "].[" & item.column & "]").ToString.ToLowerInvariant
+                    sPermissionKey = ("[" & item.grantee & "].[" & item.action & "].[" & item.column & "]").ToString.ToLowerInvariant
                 End If
 
-                dicTargetPermissions.Add(sEmergency, item)
+                dicTargetPermissions.Add(sPermissionKey, item)
             Next
             For Each item As CompAndSync.ObjectPremissionProperties In _
-            g_oCompareDBs.GetPermissions(ObjectType, TSQL.Server.Source, sOwner, sColumnName)
+            g_oCompareDBs.GetPermissions(ObjectType, TSQL.Server.Source, sOwner, sObjectName)
 
                 If g_oCompareDBs.ComparisonIsCaseSensitive Then
-                    sEmergency = "[" & item.grantee & "].[" & item.action & "].[" & item.column & "]"
+                    sPermissionKey = "[" & item.grantee & "].[" & item.action & "].[" & item.column & "]"
                 Else
-                    sEmergency = ("[" & item.grantee & "].[" & item.action & "].[" & item.column & "]").ToString.ToLowerInvariant
+                    sPermissionKey = ("[" & item.grantee & "].[" & item.action & "].[" & item.column & "]").ToString.ToLowerInvariant
                 End If
 
-                dicSourcePermissions.Add(sEmergency, item)
+                dicSourcePermissions.Add(sPermissionKey, item)
             Next
 
             ' Only tables and views have columns to expand. Other object types get an empty
             ' list.
             If (ObjectType = CompareDatabases.ObjectWithPermissions.Tables) Or _
                 (ObjectType = CompareDatabases.ObjectWithPermissions.Views) Then
-                sColumns = GetColumns(TSQL.Server.Target, sOwner, sColumnName, sErr)
+                sColumns = GetColumns(TSQL.Server.Target, sOwner, sObjectName, sErr)
 
             Else
                 sColumns = New List(Of String)
@@ -296,7 +296,7 @@ Partial Friend Class AddDropOrChange
 
             'If a permission exists in target but not in source, or differs in type, we revoke it from target
             For Each item As KeyValuePair(Of String, CompAndSync.ObjectPremissionProperties) In dicTargetPermissions
-                sEmergency = item.Key
+                sPermissionKey = item.Key
                 Dim oObjectPremissionProperties As CompAndSync.ObjectPremissionProperties = item.Value
                 sPermissionTSQL.Length = 0
                 ' Create list with columns if required
@@ -334,29 +334,29 @@ Partial Friend Class AddDropOrChange
                     ' the target. Quotes are doubled only inside the string literal. CASCADE
                     ' also removes the permission from principals the grantee passed it on to.
                     sStatementGrantWGO = "IF USER_ID('" & Replace(oObjectPremissionProperties.grantee, "'", "''") & "') IS NOT NULL REVOKE GRANT OPTION FOR " & oObjectPremissionProperties.action.ToUpperInvariant.Trim() & _
-                  " ON [" & sOwner & "].[" & sColumnName & "]" & sPermissionTSQL.ToString & " TO [" & oObjectPremissionProperties.grantee & "] CASCADE" & Environment.NewLine
+                  " ON [" & sOwner & "].[" & sObjectName & "]" & sPermissionTSQL.ToString & " TO [" & oObjectPremissionProperties.grantee & "] CASCADE" & Environment.NewLine
                 End If
 
                 ' Create revoke statement
                 sStatementGrant = "IF USER_ID('" & Replace(oObjectPremissionProperties.grantee, "'", "''") & "') IS NOT NULL REVOKE " & oObjectPremissionProperties.action.ToUpperInvariant.Trim() & _
-                 " ON [" & sOwner & "].[" & sColumnName & "]" & sPermissionTSQL.ToString & " TO [" & oObjectPremissionProperties.grantee & "]"
+                 " ON [" & sOwner & "].[" & sObjectName & "]" & sPermissionTSQL.ToString & " TO [" & oObjectPremissionProperties.grantee & "]"
                 'If permission does not exist in source, then revoke it from target.
-                If Not dicSourcePermissions.ContainsKey(sEmergency) Then
+                If Not dicSourcePermissions.ContainsKey(sPermissionKey) Then
                     ' Grant-option revokes are inserted at the front, so they run before every
                     ' plain revoke in the final script.
                     sbUniqueGrants.Insert(0, sStatementGrantWGO)
                     sbReVoke.AppendLine(sStatementGrant)
                 Else
                     'permission exists in source but has different type
-                    If oObjectPremissionProperties.protect_type <> dicSourcePermissions.Item(sEmergency).protect_type Then
+                    If oObjectPremissionProperties.protect_type <> dicSourcePermissions.Item(sPermissionKey).protect_type Then
                         sbUniqueGrants.Insert(0, sStatementGrantWGO)
                         sbReVoke.AppendLine(sStatementGrant)
-                        If dicSourcePermissions.Item(sEmergency).protect_type.ToUpperInvariant.Trim = "DENY" Then
+                        If dicSourcePermissions.Item(sPermissionKey).protect_type.ToUpperInvariant.Trim = "DENY" Then
                             'We need to deny these permissions
-                            sbDeny.AppendLine(GetDenyOrGrantSQL(oObjectPremissionProperties.grantee, dicSourcePermissions.Item(sEmergency).protect_type, oObjectPremissionProperties.action, oObjectPremissionProperties.column, sColumns, sOwner, sColumnName, ObjectType))
+                            sbDeny.AppendLine(GetDenyOrGrantSQL(oObjectPremissionProperties.grantee, dicSourcePermissions.Item(sPermissionKey).protect_type, oObjectPremissionProperties.action, oObjectPremissionProperties.column, sColumns, sOwner, sObjectName, ObjectType))
                         Else
                             'We need to grant these permissions
-                            sbGrants.AppendLine(GetDenyOrGrantSQL(oObjectPremissionProperties.grantee, dicSourcePermissions.Item(sEmergency).protect_type, oObjectPremissionProperties.action, oObjectPremissionProperties.column, sColumns, sOwner, sColumnName, ObjectType))
+                            sbGrants.AppendLine(GetDenyOrGrantSQL(oObjectPremissionProperties.grantee, dicSourcePermissions.Item(sPermissionKey).protect_type, oObjectPremissionProperties.action, oObjectPremissionProperties.column, sColumns, sOwner, sObjectName, ObjectType))
                         End If
                     End If
                 End If
@@ -364,16 +364,16 @@ Partial Friend Class AddDropOrChange
 
             'If a permission exists in source but not in target, then generate statements to add it to target.
             For Each item As KeyValuePair(Of String, CompAndSync.ObjectPremissionProperties) In dicSourcePermissions
-                sEmergency = item.Key
+                sPermissionKey = item.Key
                 Dim oObjectPremissionProperties As CompAndSync.ObjectPremissionProperties = item.Value
 
-                If Not dicTargetPermissions.ContainsKey(sEmergency) Then
-                    If dicSourcePermissions.Item(sEmergency).protect_type.ToUpperInvariant = "DENY" Then
+                If Not dicTargetPermissions.ContainsKey(sPermissionKey) Then
+                    If dicSourcePermissions.Item(sPermissionKey).protect_type.ToUpperInvariant = "DENY" Then
                         'We need to deny these permissions
-                        sbDeny.AppendLine(GetDenyOrGrantSQL(oObjectPremissionProperties.grantee, dicSourcePermissions.Item(sEmergency).protect_type, oObjectPremissionProperties.action, oObjectPremissionProperties.column, sColumns, sOwner, sColumnName, ObjectType))
+                        sbDeny.AppendLine(GetDenyOrGrantSQL(oObjectPremissionProperties.grantee, dicSourcePermissions.Item(sPermissionKey).protect_type, oObjectPremissionProperties.action, oObjectPremissionProperties.column, sColumns, sOwner, sObjectName, ObjectType))
                     Else
                         'We need to grant these permissions
-                        sbGrants.AppendLine(GetDenyOrGrantSQL(oObjectPremissionProperties.grantee, dicSourcePermissions.Item(sEmergency).protect_type, oObjectPremissionProperties.action, oObjectPremissionProperties.column, sColumns, sOwner, sColumnName, ObjectType))
+                        sbGrants.AppendLine(GetDenyOrGrantSQL(oObjectPremissionProperties.grantee, dicSourcePermissions.Item(sPermissionKey).protect_type, oObjectPremissionProperties.action, oObjectPremissionProperties.column, sColumns, sOwner, sObjectName, ObjectType))
                     End If
                 End If
             Next
@@ -442,11 +442,11 @@ Partial Friend Class AddDropOrChange
     Private Function GetTableCheckConstraints(ByVal Schema As String, ByVal TableName As String) As String()
         'Check constraints are many but return a single field
 
-        Dim sEmergency As String
+        Dim sExecErr As String
         Dim rs As SqlClient.SqlDataReader
         Dim alCheckConstraints As New List(Of String)
 
-        sEmergency = String.Empty
+        sExecErr = String.Empty
         rs = Nothing
 
         ' Quotes in the schema and table names are doubled inside the literals. Only
@@ -455,14 +455,14 @@ Partial Friend Class AddDropOrChange
         Dim sSQL As String = "select CONSTRAINT_NAME from INFORMATION_SCHEMA.TABLE_CONSTRAINTS where CONSTRAINT_TYPE='CHECK' and TABLE_SCHEMA='" & Replace(Schema, "'", "''") & "' and TABLE_NAME='" & Replace(TableName, "'", "''") & "'"
 
         Try
-            If g_oTSQL.ExecuteWithRs(TSQL.Server.Target, sSQL, sEmergency, rs) Then
+            If g_oTSQL.ExecuteWithRs(TSQL.Server.Target, sSQL, sExecErr, rs) Then
                 While rs.Read
                     alCheckConstraints.Add(CStr(rs(0)))
                 End While
             Else
                 ' There is no Catch, so the query error reaches the caller. The Finally still
                 ' closes the reader.
-                Throw New Exception(sEmergency)
+                Throw New Exception(sExecErr)
             End If
             Return alCheckConstraints.ToArray
 
@@ -483,7 +483,7 @@ Partial Friend Class AddDropOrChange
     ''' </summary>
     Private Function GetRelatedSchemaBoundViews(ByVal Schema As String, ByVal TableName As String) As List(Of String())
 
-        Dim sEmergency, sError, LogicalObjectName, sSQL As String
+        Dim sExecErr, sError, LogicalObjectName, sSQL As String
         Dim rs As SqlClient.SqlDataReader
         Dim SchemaBoundViews As New List(Of String())
 
@@ -513,10 +513,10 @@ Partial Friend Class AddDropOrChange
 
         Try
 
-            sEmergency = String.Empty
+            sExecErr = String.Empty
 
             'Try to get the array of related schema bound views
-            If g_oTSQL.ExecuteWithRs(TSQL.Server.Target, sSQL, sEmergency, rs) Then
+            If g_oTSQL.ExecuteWithRs(TSQL.Server.Target, sSQL, sExecErr, rs) Then
                 While rs.Read
                     oView(0) = CStr(rs(0))
                     oView(1) = CStr(rs(1))
@@ -527,7 +527,7 @@ Partial Friend Class AddDropOrChange
                 End While
                 rs.Close()
             Else
-                Throw New Exception(sEmergency)
+                Throw New Exception(sExecErr)
             End If
 
             'Determine which of these views must be recreated also and recreate them if necessary

@@ -56,7 +56,7 @@ Partial Friend Class AddDropOrChange
         Dim oPKUQ As IndexProperties
         Dim bIsClustered As Boolean
         Dim dictPrimaryKeys As Dictionary(Of String, Dictionary(Of String, IndexProperties))
-        Dim strQRE As String
+        Dim strKeyDefinition As String
         Dim strTempKeyName As String
         Dim bIsPrimaryKeyUsedForTemporalTable As Boolean
         Dim sTempTableName As String
@@ -500,13 +500,13 @@ Partial Friend Class AddDropOrChange
                         End If
                         oPKUQ.table_view_name = strHoldingTable
                         If bIsClustered Then
-                            strQRE = g_oCompareDBs.GetPKandUQDefinition(oPKUQ, True)
+                            strKeyDefinition = g_oCompareDBs.GetPKandUQDefinition(oPKUQ, True)
                         Else
-                            strQRE = g_oCompareDBs.GetIndexDefinition(oPKUQ)
+                            strKeyDefinition = g_oCompareDBs.GetIndexDefinition(oPKUQ)
                         End If
                         strDefaultVals.AppendLine("IF @error = 0")
                         strDefaultVals.AppendLine("BEGIN")
-                        strDefaultVals.AppendLine(vbTab & strQRE)
+                        strDefaultVals.AppendLine(vbTab & strKeyDefinition)
                         strDefaultVals.AppendLine(vbTab & "SET @error = @@error")
                         strDefaultVals.AppendLine("END")
                         strDefaultVals.AppendLine()

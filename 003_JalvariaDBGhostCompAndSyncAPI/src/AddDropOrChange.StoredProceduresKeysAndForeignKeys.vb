@@ -419,8 +419,8 @@ Partial Friend Class AddDropOrChange
 
 			' During encryption, or while building the delta copy, the function is created without
 			' any column check.
-			Dim bHMFRes As Boolean = AddUDF(sOwnerName, sErr, True, False, bGenerateEncryptedViews)
-			If Not bHMFRes Then Return CompAndSync.ProcessStatus.Failed
+			Dim bAdded As Boolean = AddUDF(sOwnerName, sErr, True, False, bGenerateEncryptedViews)
+			If Not bAdded Then Return CompAndSync.ProcessStatus.Failed
 			If g_oUserSettings.Task = CompAndSync.ProcessTasks.EncryptDatabase Then Return ps
 			If mvarCreatingTargetCopyForDelta Then Return ps
 
@@ -525,12 +525,12 @@ Partial Friend Class AddDropOrChange
 		Dim sViewOnly As String = String.Empty
 
 		Try
-			Dim bHMFRes As Boolean
+			Dim bAdded As Boolean
 
 			Dim bGenerateEncryptedViews As Boolean = (g_oUserSettings.Task = CompAndSync.ProcessTasks.EncryptDatabase)
 			'This function now assumes that sOwnerName is in the source database
-			bHMFRes = AddView(sOwnerName, sErr, True, False, False, bGenerateEncryptedViews)
-			If Not bHMFRes Then Return CompAndSync.ProcessStatus.Failed
+			bAdded = AddView(sOwnerName, sErr, True, False, False, bGenerateEncryptedViews)
+			If Not bAdded Then Return CompAndSync.ProcessStatus.Failed
 			If g_oUserSettings.Task = CompAndSync.ProcessTasks.EncryptDatabase Then
 				Return ps
 			End If

@@ -499,7 +499,7 @@ Partial Friend Class AddDropOrChange
         Dim IsFirstItem As Boolean
         Dim SQLSteps As New List(Of String)
         Dim sSQLBlock As New StringBuilder
-        Dim bDropDefaultDoesNot1012 As Boolean
+        Dim bRequiresTransaction As Boolean
 
         Try
             sSchema = String.Empty
@@ -519,7 +519,7 @@ Partial Friend Class AddDropOrChange
 
             ' Order matters: existing bindings are removed first, then the default is re-created
             ' from the source definition, then columns and types are rebound.
-            DropStatementsList = GetDropDefaultStatements(sSchema, sDefaultName, bDropDefaultDoesNot1012, ColumnsList, UDDTColumnList, False)
+            DropStatementsList = GetDropDefaultStatements(sSchema, sDefaultName, bRequiresTransaction, ColumnsList, UDDTColumnList, False)
 
             ' In spite of its name, IsFirstItem becomes True after the first item. This puts a
             ' line break before every item except the first.
@@ -655,7 +655,7 @@ Partial Friend Class AddDropOrChange
         Dim IsFirstItem As Boolean
         Dim SQLSteps As New List(Of String)
         Dim sSQLBlock As New StringBuilder
-        Dim bDropRuleDoesNot1012 As Boolean
+        Dim bRequiresTransaction As Boolean
 
         Try
             sSchema = String.Empty
@@ -671,7 +671,7 @@ Partial Friend Class AddDropOrChange
             'DROP COLUMN RULES
             sSQLBlock.Length = 0
 
-            DropStatementsList = GetDropRuleStatements(sSchema, sRuleName, bDropRuleDoesNot1012, ColumnsList, UDDTColumnList, False)
+            DropStatementsList = GetDropRuleStatements(sSchema, sRuleName, bRequiresTransaction, ColumnsList, UDDTColumnList, False)
 
             IsFirstItem = False
 

@@ -32,12 +32,12 @@ Partial Friend Class AddDropOrChange
            Dim bIsEncrypted As Boolean
            Dim iId As Integer
            Dim oRs As SqlDataReader
-           Dim sAuthor As String = String.Empty
+           Dim sOwner As String = String.Empty
            Dim sSCRIPT As String
            Dim sSourceSQL As String
            Dim oSB As System.Text.StringBuilder
            Dim oDBOpsTarget As System.Collections.Generic.List(Of String)
-           Dim sSchema As String = String.Empty
+           Dim sTriggerName As String = String.Empty
            Dim ParentName As String
            Dim sEncryptionBegin As String
            Dim sFiringDef As String
@@ -50,7 +50,7 @@ Partial Friend Class AddDropOrChange
                oSB = New System.Text.StringBuilder
                oDBOpsTarget = New System.Collections.Generic.List(Of String)
 
-               SeperateOwnerNameFromString(sOwnerName, sAuthor, sSchema)
+               SeperateOwnerNameFromString(sOwnerName, sOwner, sTriggerName)
 
                ' The lookup key must be folded the same way as the keys of g_dicTriggersSource.
                sTName = CType(IIf(g_oCompareDBs.ComparisonIsCaseSensitive, _
@@ -65,9 +65,7 @@ Partial Friend Class AddDropOrChange
 
                ' We should not drop an obeject from the target and then attempt to load it from the source DB if it was NOT there to begin with.
                oDBOpsTarget.Add("BEGIN TRANSACTION")
-               ' sAuthor holds the owner and sSchema the trigger name, as every script below uses
-               ' them.
-               sSCRIPT = "IF OBJECTPROPERTY(OBJECT_ID('" & "[" & sAuthor & "].[" & sSchema & "]'),'IsTrigger')=1 DROP TRIGGER [" & sAuthor & "].[" & sSchema & "]"
+               sSCRIPT = "IF OBJECTPROPERTY(OBJECT_ID('" & "[" & sOwner & "].[" & sTriggerName & "]'),'IsTrigger')=1 DROP TRIGGER [" & sOwner & "].[" & sTriggerName & "]"
 
                ' If the operation task is to encrypt the database we don't want to change the target here for the trigger
                ' as there are will be encrypted but all other jobs just want to drop the trigger so that it can be re-created
@@ -81,7 +79,7 @@ Partial Friend Class AddDropOrChange
                        bIsEncrypted = oTriggerDefinition.IsEncrypted
                    Else
 
-                       sSCRIPT = "select objectproperty(object_id('" & "[" & sAuthor & "].[" & sSchema & "]'),'IsEncrypted')"
+                       sSCRIPT = "select objectproperty(object_id('" & "[" & sOwner & "].[" & sTriggerName & "]'),'IsEncrypted')"
                        If Not g_oTSQL.ExecuteWithRs(TSQL.Server.Source, sSCRIPT, sErr, oRs) Then
                            Throw New System.Exception(sErr)
                        End If
@@ -106,7 +104,7 @@ Partial Friend Class AddDropOrChange
                    ' transaction. The drop is guarded by IF OBJECTPROPERTY, so it does nothing
                    ' when the trigger is absent; AlreadyDroppedTrigger stops that blind drop and
                    ' its capture from repeating.
-                   If ObjectExists(TSQL.Server.Target, sAuthor, sSchema, ObjectExistsType.Trigger) Then
+                   If ObjectExists(TSQL.Server.Target, sOwner, sTriggerName, ObjectExistsType.Trigger) Then
                        If Not g_oTSQL.ExecuteNoRs(TSQL.Server.Target, sSCRIPT, sErr) Then
                            Throw New System.Exception(sErr)
                        End If
@@ -129,7 +127,7 @@ Partial Friend Class AddDropOrChange
                If bInSource Then
                    bIsA_CLR_Type = oTriggerDefinition.IsCLR
                Else
-                   bIsA_CLR_Type = Trigger_IsA_CLR_Type(sAuthor, sSchema)
+                   bIsA_CLR_Type = Trigger_IsA_CLR_Type(sOwner, sTriggerName)
                End If
 
                If bIsA_CLR_Type Then
@@ -143,7 +141,7 @@ Partial Friend Class AddDropOrChange
                        If g_oUserSettings.Task = ProcessTasks.EncryptDatabase And g_oUserSettings.EncryptTriggers = True Then
                            Return True
                        End If
-                       sSCRIPT = Get2005TriggerCLRDefinition(sAuthor, sSchema)
+                       sSCRIPT = Get2005TriggerCLRDefinition(sOwner, sTriggerName)
                    End If
 
                    ' Each carriage-return separated line goes to the target as its own batch, so
@@ -169,7 +167,7 @@ Partial Friend Class AddDropOrChange
                    ' Run the scripts in TargetSchemaCollection and create the objects on the Target.
 
                    ' Get the Firing Definition script from the function
-                   sFiringDef = g_oCompareDBs.GetTriggerFiringOrderDef(sAuthor, sSchema, TSQL.Server.Source, String.Empty)
+                   sFiringDef = g_oCompareDBs.GetTriggerFiringOrderDef(sOwner, sTriggerName, TSQL.Server.Source, String.Empty)
 
                    If bInSource Then
                        bIsDisabled = oTriggerDefinition.ExecIsTriggerDisabled
@@ -180,7 +178,7 @@ Partial Friend Class AddDropOrChange
                        sEncryptionBegin = "SET ANSI_NULLS " & CType(IIf(oTriggerDefinition.ExecIsAnsiNullsOn = True, "ON", "OFF"), String) & " SET QUOTED_IDENTIFIER " & CType(IIf(oTriggerDefinition.ExecIsQuotedIdentOn = True, "ON", "OFF"), String)
                        ParentName = oTriggerDefinition.ParentName
                    Else
-                       sSCRIPT = "declare @id int set @id=object_id('" & "[" & sAuthor & "].[" & sSchema & "]') select isnull(objectproperty(@id,'ExecIsTriggerDisabled'),0),@id,objectproperty(@id,'ExecIsAnsiNullsOn'),objectproperty(@id,'ExecIsQuotedIdentOn')"
+                       sSCRIPT = "declare @id int set @id=object_id('" & "[" & sOwner & "].[" & sTriggerName & "]') select isnull(objectproperty(@id,'ExecIsTriggerDisabled'),0),@id,objectproperty(@id,'ExecIsAnsiNullsOn'),objectproperty(@id,'ExecIsQuotedIdentOn')"
                        If Not g_oTSQL.ExecuteWithRs(TSQL.Server.Source, sSCRIPT, sErr, oRs) Then
                            Throw New System.Exception(sErr)
                        End If
@@ -207,13 +205,13 @@ Partial Friend Class AddDropOrChange
                    End If
                    ' The parent must already exist on the target under the same owner; otherwise
                    ' the run stops here before the create is attempted.
-                   sSCRIPT = "select object_id('" & "[" & sAuthor & "].[" & ParentName & "]')"
+                   sSCRIPT = "select object_id('" & "[" & sOwner & "].[" & ParentName & "]')"
                    If Not g_oTSQL.ExecuteWithRs(TSQL.Server.Target, sSCRIPT, sErr, oRs) Then
                        Throw New System.Exception(sErr)
                    End If
                    oRs.Read()
                    If oRs.IsDBNull(0) Then
-                       sErr = "Parent [" & sAuthor & "].[" & ParentName & "] of trigger [" & sSchema & "] does not exist."
+                       sErr = "Parent [" & sOwner & "].[" & ParentName & "] of trigger [" & sTriggerName & "] does not exist."
                        Throw New System.Exception(sErr)
                    End If
                    oRs.Close()
@@ -222,7 +220,7 @@ Partial Friend Class AddDropOrChange
                        sSourceSQL = oTriggerDefinition.SQLText.ToString()
                    Else
                        If g_oTSQL.SourceServerVersion >= 9 Then
-                           sSCRIPT = "select object_definition(object_id('" & "[" & sAuthor & "].[" & sSchema & "]'))"
+                           sSCRIPT = "select object_definition(object_id('" & "[" & sOwner & "].[" & sTriggerName & "]'))"
                            If Not g_oTSQL.ExecuteWithRs(TSQL.Server.Source, sSCRIPT, sErr, oRs) Then
                                Throw New System.Exception(sErr)
                            End If
@@ -230,7 +228,7 @@ Partial Friend Class AddDropOrChange
                            sSourceSQL = oRs(0)
                            oRs.Close()
                        Else
-                           sSCRIPT = "exec sp_helptext '[" & sAuthor & "].[" & sSchema & "]'"
+                           sSCRIPT = "exec sp_helptext '[" & sOwner & "].[" & sTriggerName & "]'"
                            If Not g_oTSQL.ExecuteWithRs(TSQL.Server.Source, sSCRIPT, sErr, oRs) Then
                                Throw New System.Exception(sErr)
                            End If
@@ -260,7 +258,7 @@ Partial Friend Class AddDropOrChange
                    oDBOpsTarget.Add(sEncryptionBegin)
                    ' finally, the create/alter trigger script.
                    If g_oUserSettings.EncryptTriggers Then
-                       AddTriggerAsEncryptedProcess(sAuthor, sSchema, sSourceSQL, ParentName, oDBOpsTarget)
+                       AddTriggerAsEncryptedProcess(sOwner, sTriggerName, sSourceSQL, ParentName, oDBOpsTarget)
                    Else
                        If Not g_oTSQL.ExecuteNoRs(TSQL.Server.Target, sSourceSQL, sErr) Then
                            Throw New System.Exception(sErr)
@@ -270,7 +268,7 @@ Partial Friend Class AddDropOrChange
 
                    If bIsDisabled Then
                        ' Add a SCRIPT to disable the trigger.
-                       sSCRIPT = "ALTER TABLE [" & sAuthor & "].[" & ParentName & "] DISABLE TRIGGER [" & sSchema & "]"
+                       sSCRIPT = "ALTER TABLE [" & sOwner & "].[" & ParentName & "] DISABLE TRIGGER [" & sTriggerName & "]"
 
                        ' CREATE TRIGGER produces an enabled trigger, so the disabled state can
                        ' only be restored after the create.
@@ -370,7 +368,7 @@ Partial Friend Class AddDropOrChange
            Dim oTriggerDefinition As TriggerProperties
            Dim oRetryRecord As RetryRecord
            Dim oRs As SqlDataReader
-           Dim sAuthor As String = String.Empty
+           Dim sExecErr As String = String.Empty
            Dim sSCRIPT As String
            Dim sTriggerName As String
            Dim dicTempTriggers As Dictionary(Of String, TriggerProperties)
@@ -400,10 +398,9 @@ Partial Friend Class AddDropOrChange
                        & "from sys.triggers tr join sys.views v on v.object_id=tr.parent_id " _
                        & "where v.object_id=object_id('" & "[" & Schema & "].[" & ViewName & "]')"
                End If
-               ' sAuthor only serves as the error buffer here. This method has no Catch, so any
-               ' failure reaches the caller after the reader is closed.
-               If Not g_oTSQL.ExecuteWithRs(TSQL.Server.Target, sSCRIPT, sAuthor, oRs) Then
-                   Throw New System.Exception(sAuthor)
+               ' This method has no Catch, so any failure reaches the caller after the reader is closed.
+               If Not g_oTSQL.ExecuteWithRs(TSQL.Server.Target, sSCRIPT, sExecErr, oRs) Then
+                   Throw New System.Exception(sExecErr)
                End If
                While oRs.Read
                    oRetryRecord.FullObjectName = "[" & Schema & "].[" & oRs(0) & "]"

@@ -567,15 +567,15 @@ Friend Partial Class AddDropOrChange
 
                 ' Extended properties are re-applied inside the same transaction because dropping
                 ' the collection removed them. If any of them fails, the whole change rolls back.
-                For Each sMinionStatement As String In oXmlSchemaCollectionProperties.extended_properties
+                For Each sExtPropStatement As String In oXmlSchemaCollectionProperties.extended_properties
 
                     ' Run any additional XML Schema Collection Extended properties...
-                    If Not g_oTSQL.ExecuteNoRs(TSQL.Server.Target, sMinionStatement, sErr) Then
+                    If Not g_oTSQL.ExecuteNoRs(TSQL.Server.Target, sExtPropStatement, sErr) Then
                         Throw New Exception(sErr)
                     End If
 
                     capturedStatement(0) = ""
-                    capturedStatement(1) = sMinionStatement
+                    capturedStatement(1) = sExtPropStatement
                     capturedStatements.Add(DirectCast(capturedStatement.Clone, String()))
 
                 Next

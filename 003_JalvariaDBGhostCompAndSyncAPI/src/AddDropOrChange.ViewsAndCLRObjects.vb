@@ -17,7 +17,7 @@ Partial Friend Class AddDropOrChange
                             ByVal DropViewOnly As Boolean, ByVal PersistSQL As Boolean) As Boolean
 
         Dim lPermissions As New List(Of String)
-        Dim oTeardownDrs As SqlClient.SqlDataReader = Nothing
+        Dim drSource As SqlClient.SqlDataReader = Nothing
         Dim sDropViewStatement As String, lNewStatements As New List(Of String), lIndexNames As New List(Of String), lIndexCreate As New List(Of String)
         Dim sViewCodeText As String, sSchema As String = String.Empty, sName As String = String.Empty, lstrErr As String, sSQL As New StringBuilder
         Dim sIndexName As String, oObjectProperties As New CompAndSync.ViewProperties, sGetObjectProperties As String, bIsDbGhost As Boolean, sKey As String = String.Empty
@@ -43,21 +43,21 @@ Partial Friend Class AddDropOrChange
                     bIsEncrypted = oObjectProperties.IsEncrypted
                 Else
                     sGetObjectProperties = "select objectproperty(object_id('[" & sSchema & "].[" & sName & "]'),'IsEncrypted')"
-                    If Not g_oTSQL.ExecuteWithRs(TSQL.Server.Source, sGetObjectProperties, sErr, oTeardownDrs) Then
+                    If Not g_oTSQL.ExecuteWithRs(TSQL.Server.Source, sGetObjectProperties, sErr, drSource) Then
                         Throw New Exception(sErr)
                     End If
 
                     ' objectproperty returns NULL when object_id finds nothing, which is
                     ' treated as not encrypted.
-                    oTeardownDrs.Read()
+                    drSource.Read()
 
-                    If oTeardownDrs.IsDBNull(0) Then
+                    If drSource.IsDBNull(0) Then
                         bIsEncrypted = False
                     Else
-                        bIsEncrypted = (oTeardownDrs(0) = 1)
+                        bIsEncrypted = (drSource(0) = 1)
                     End If
 
-                    oTeardownDrs.Close()
+                    drSource.Close()
                 End If
 
                 If bIsEncrypted Then
@@ -129,28 +129,28 @@ Partial Friend Class AddDropOrChange
                 If g_oTSQL.SourceServerVersion >= 9 Then
                     sGetObjectProperties = "select object_definition(object_id('[" & sSchema & "].[" & sName & "]'))"
 
-                    If Not g_oTSQL.ExecuteWithRs(TSQL.Server.Source, sGetObjectProperties, sErr, oTeardownDrs) Then
+                    If Not g_oTSQL.ExecuteWithRs(TSQL.Server.Source, sGetObjectProperties, sErr, drSource) Then
                         Throw New Exception(sErr)
                     End If
 
-                    oTeardownDrs.Read()
-                    sViewCodeText = CType(oTeardownDrs(0), String)
-                    oTeardownDrs.Close()
+                    drSource.Read()
+                    sViewCodeText = CType(drSource(0), String)
+                    drSource.Close()
                 Else
                     sGetObjectProperties = "exec sp_helptext '[" & sSchema & "].[" & sName & "]'"
 
-                    If Not g_oTSQL.ExecuteWithRs(TSQL.Server.Source, sGetObjectProperties, sErr, oTeardownDrs) Then
+                    If Not g_oTSQL.ExecuteWithRs(TSQL.Server.Source, sGetObjectProperties, sErr, drSource) Then
                         Throw New Exception(sErr)
                     End If
 
                     sSQL.Length = 0
-                    While oTeardownDrs.Read
+                    While drSource.Read
                         ' Each row already carries its own line breaks, so the chunks are
                         ' joined without separators.
-                        sSQL.Append(oTeardownDrs(0))
+                        sSQL.Append(drSource(0))
                     End While
 
-                    oTeardownDrs.Close()
+                    drSource.Close()
 
                     sViewCodeText = sSQL.ToString
                 End If
@@ -177,15 +177,15 @@ Partial Friend Class AddDropOrChange
                 sGetObjectProperties = "select name from sys.indexes where object_id=object_id('[" & sSchema & "].[" & sName & "]') order by index_id"
             End If
 
-            If Not g_oTSQL.ExecuteWithRs(TSQL.Server.Source, sGetObjectProperties, sErr, oTeardownDrs) Then
+            If Not g_oTSQL.ExecuteWithRs(TSQL.Server.Source, sGetObjectProperties, sErr, drSource) Then
                 Throw New Exception(sErr)
             End If
 
-            While oTeardownDrs.Read
-                lIndexNames.Add(CType((oTeardownDrs(0)), String))
+            While drSource.Read
+                lIndexNames.Add(CType((drSource(0)), String))
             End While
 
-            oTeardownDrs.Close()
+            drSource.Close()
 
             For Each sIndexName In lIndexNames
                 ' Index definitions are read from the source before the view is re-created,
@@ -323,8 +323,8 @@ Partial Friend Class AddDropOrChange
         Finally
             ' Closes the shared reader if an exception left it open. The SET options issued
             ' above are then reset on every exit path.
-            If oTeardownDrs IsNot Nothing AndAlso Not oTeardownDrs.IsClosed Then
-                oTeardownDrs.Close()
+            If drSource IsNot Nothing AndAlso Not drSource.IsClosed Then
+                drSource.Close()
             End If
             ResetSetOptions()
         End Try

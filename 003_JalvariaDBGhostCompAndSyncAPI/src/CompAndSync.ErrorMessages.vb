@@ -23,8 +23,8 @@ Partial Public Class CompAndSync
             ByVal IsErrorNotWarning As Boolean) As String
         ' These two receive the user and the role split out of ObjectOwnerName for the
         ' role-membership cases. Every other case leaves them empty.
-        Dim sMokSourceServer As String = String.Empty
-        Dim sDBReference As String = String.Empty
+        Dim sUser As String = String.Empty
+        Dim sRole As String = String.Empty
         ' Every branch, Case Else included, assigns this before the Return.
         Dim sMessage As String
 
@@ -213,12 +213,12 @@ Partial Public Class CompAndSync
                 ' ObjectOwnerName carries both user and role here. The first output is shown as
                 ' the user and the second as the role, so swapping the arguments swaps the
                 ' wording.
-                UserAndRoleSeperate(sMokSourceServer, sDBReference, ObjectOwnerName)
-                sMessage = "Cannot add user " & sMokSourceServer & " to role " & sDBReference & vbCrLf & sError
+                UserAndRoleSeperate(sUser, sRole, ObjectOwnerName)
+                sMessage = "Cannot add user " & sUser & " to role " & sRole & vbCrLf & sError
 
             Case CompAndSync.OperationType.UserDeleteFromRole
-                UserAndRoleSeperate(sMokSourceServer, sDBReference, ObjectOwnerName)
-                sMessage = "Cannot drop user " & sMokSourceServer & " from role " & sDBReference & vbCrLf & sError
+                UserAndRoleSeperate(sUser, sRole, ObjectOwnerName)
+                sMessage = "Cannot drop user " & sUser & " from role " & sRole & vbCrLf & sError
 
             Case CompAndSync.OperationType.DefaultCreate
                 sMessage = "Cannot create default " & ObjectOwnerName & vbCrLf & sError

@@ -52,22 +52,22 @@ Oops:
             Dim dicOrderedScripts As New Dictionary(Of String, String)
             Dim colScriptsWithNoOrder As New Collection
             Dim strScriptFileName As String
-            Dim strScriptor As String
+            Dim strConfigFolder As String
             Dim strScriptTitle As String
             Dim x As Integer
             Dim y As Integer
 
             ' *** Reading from *** '
-            strScriptor = System.IO.Path.GetTempPath & "\DBGConfg"
+            strConfigFolder = System.IO.Path.GetTempPath & "\DBGConfg"
             ' The file name is built from the target database name, so each database has its own
             ' ordering files.
             strScriptTitle = dbTarget
 
             Select Case ObjectType
-                Case OperationType.SPCreate : strScriptFileName = strScriptor & "\" & strScriptTitle & "_StoredProcCreate.xml"
-                Case OperationType.DataCreate : strScriptFileName = strScriptor & "\" & strScriptTitle & "_DataInserts.xml"
-                Case OperationType.DataDiffer : strScriptFileName = strScriptor & "\" & strScriptTitle & "_DataUpdates.xml"
-                Case OperationType.DataDrop : strScriptFileName = strScriptor & "\" & strScriptTitle & "_DataDeletes.xml"
+                Case OperationType.SPCreate : strScriptFileName = strConfigFolder & "\" & strScriptTitle & "_StoredProcCreate.xml"
+                Case OperationType.DataCreate : strScriptFileName = strConfigFolder & "\" & strScriptTitle & "_DataInserts.xml"
+                Case OperationType.DataDiffer : strScriptFileName = strConfigFolder & "\" & strScriptTitle & "_DataUpdates.xml"
+                Case OperationType.DataDrop : strScriptFileName = strConfigFolder & "\" & strScriptTitle & "_DataDeletes.xml"
                 ' For other operation types the function returns False and the collection is left
                 ' unchanged.
                 Case Else : GoTo Oops

@@ -27,7 +27,7 @@ Friend Partial Class CompareDatabases
 		Dim ObjectName As String = String.Empty
 
 		Dim SourceExtProps As New Dictionary(Of String, Integer)
-		Dim ArrowProc(1) As Object
+		Dim ValueAndType(1) As Object
 		Dim SourceCollectionValuePosition As Integer
 		Dim SourceExtProps2 As New Collection
 		Dim ParentNames As New List(Of String)
@@ -70,12 +70,12 @@ Friend Partial Class CompareDatabases
 						End If
 				End Select
 
-				ArrowProc(0) = rsSource("property_value")
-				ArrowProc(1) = rsSource("BaseType")
-				' ArrowProc is reused for every row, so it is cloned here. Without the clone,
+				ValueAndType(0) = rsSource("property_value")
+				ValueAndType(1) = rsSource("BaseType")
+				' ValueAndType is reused for every row, so it is cloned here. Without the clone,
 				' every collection entry would point at the same array and hold the last row's
 				' value and type.
-				SourceExtProps2.Add(ArrowProc.Clone)
+				SourceExtProps2.Add(ValueAndType.Clone)
 
 				If Not mvarDBIsCaseSensitive Then
 					SourceObjectName = SourceObjectName.ToLowerInvariant

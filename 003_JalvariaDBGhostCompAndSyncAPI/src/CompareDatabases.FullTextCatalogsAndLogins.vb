@@ -282,7 +282,7 @@ Partial Friend Class CompareDatabases
         Dim strError As String = String.Empty
         Dim strParse As String
         Dim strKey As String
-        Dim strSybaseDataPath As String = String.Empty
+        Dim strMasterDataPath As String = String.Empty
         Dim serverVersion As Integer
         Dim strSB As New StringBuilder
 
@@ -390,7 +390,7 @@ Partial Friend Class CompareDatabases
                         End If
 
                         drReader.Read()
-                        strSybaseDataPath = CStr(drReader(0))
+                        strMasterDataPath = CStr(drReader(0))
 
                         drReader.Close()
                     End If
@@ -435,14 +435,14 @@ Partial Friend Class CompareDatabases
                                 End If
                             End If
                         End If
-                        If Not String.IsNullOrEmpty(strSybaseDataPath) Then
+                        If Not String.IsNullOrEmpty(strMasterDataPath) Then
                             ' This removes "DATA\master.mdf" from the master data file path to
                             ' get the instance root. For example, "E:\SQL\DATA\master.mdf"
                             ' gives "E:\SQL\". Any catalog path under that root is then
                             ' cleared, so the script does not give IN PATH for it. The replace
                             ' is case-sensitive.
-                            strSybaseDataPath = strSybaseDataPath.Replace("DATA\master.mdf", String.Empty)
-                            If objKeyValueObject.path.Contains(strSybaseDataPath) Then
+                            strMasterDataPath = strMasterDataPath.Replace("DATA\master.mdf", String.Empty)
+                            If objKeyValueObject.path.Contains(strMasterDataPath) Then
                                 objKeyValueObject.path = String.Empty
                             End If
                         End If

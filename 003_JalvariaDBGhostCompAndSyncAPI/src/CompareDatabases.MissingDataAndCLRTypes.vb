@@ -30,7 +30,7 @@ Partial Class CompareDatabases
         Dim targetCols As Boolean
 
         Dim sql_funcs As SQL_Functions
-        Dim drLoadOof As SqlDataReader = Nothing
+        Dim drValidation As SqlDataReader = Nothing
 
         Try
 
@@ -140,18 +140,18 @@ Partial Class CompareDatabases
                                 ' tested below, so it does not matter which reader fills which
                                 ' pair. The 1000-row threshold reads the pair filled by the Source
                                 ' query.
-                                If (mvarTSQL.ExecuteWithRs(TSQL.Server.Target, sSQL, sErrorMsg, drLoadOof)) Then
-                                    drLoadOof.Read()
-                                    lSourceRowcount = CType(drLoadOof.Item("expected_rowcount"), Long)
-                                    nSourceChecksum = CType(drLoadOof.Item("expected_checksum"), Double)
-                                    drLoadOof.Close()
+                                If (mvarTSQL.ExecuteWithRs(TSQL.Server.Target, sSQL, sErrorMsg, drValidation)) Then
+                                    drValidation.Read()
+                                    lSourceRowcount = CType(drValidation.Item("expected_rowcount"), Long)
+                                    nSourceChecksum = CType(drValidation.Item("expected_checksum"), Double)
+                                    drValidation.Close()
                                 End If
 
-                                If (mvarTSQL.ExecuteWithRs(TSQL.Server.Source, sSQL, sErrorMsg, drLoadOof)) Then
-                                    drLoadOof.Read()
-                                    lTargetRowcount = CType(drLoadOof.Item("expected_rowcount"), Long)
-                                    nTargetChecksum = CType(drLoadOof.Item("expected_checksum"), Double)
-                                    drLoadOof.Close()
+                                If (mvarTSQL.ExecuteWithRs(TSQL.Server.Source, sSQL, sErrorMsg, drValidation)) Then
+                                    drValidation.Read()
+                                    lTargetRowcount = CType(drValidation.Item("expected_rowcount"), Long)
+                                    nTargetChecksum = CType(drValidation.Item("expected_checksum"), Double)
+                                    drValidation.Close()
                                 End If
 
                             End If
@@ -249,8 +249,8 @@ Partial Class CompareDatabases
                 Next
             End If
         Finally
-            If Not drLoadOof Is Nothing Then
-                If Not drLoadOof.IsClosed Then drLoadOof.Close()
+            If Not drValidation Is Nothing Then
+                If Not drValidation.IsClosed Then drValidation.Close()
             End If
         End Try
 
@@ -264,11 +264,11 @@ Partial Class CompareDatabases
     ''' </summary>
     Private Function TableHasRowsMissing(ByRef lMissingRowCount As Long, ByVal InTarget As Boolean, ByRef sErrorMsg As String, ByVal tbl As CompAndSync.DataComparisonOptionsForTables) As Boolean
         Dim drMissingRows As SqlDataReader = Nothing
-        Dim bSSCServerSide As Boolean
+        Dim bRowsMissing As Boolean
         Try
             Dim sSQL As String
 
-            bSSCServerSide = False
+            bRowsMissing = False
 
             ' Every scenario other than UseDBG counts rows with one server-side query. UseSource
             ' runs it on Source, and every other such scenario runs it on Target.
@@ -288,7 +288,7 @@ Partial Class CompareDatabases
                     ' marks the table as differing.
                     lMissingRowCount = CType(drMissingRows.Item(0), Long)
                     If lMissingRowCount Then
-                        bSSCServerSide = True
+                        bRowsMissing = True
                     End If
                     drMissingRows.Close()
                 Else
@@ -379,9 +379,9 @@ Partial Class CompareDatabases
                     'problem
                     Return True
                 End If
-                bSSCServerSide = Not (lMissingRowCount = 0)
+                bRowsMissing = Not (lMissingRowCount = 0)
             End If
-            Return (bSSCServerSide)
+            Return (bRowsMissing)
 
         Finally
             If Not drMissingRows Is Nothing Then

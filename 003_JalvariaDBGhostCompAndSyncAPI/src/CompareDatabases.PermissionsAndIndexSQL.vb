@@ -240,12 +240,12 @@ Partial Friend Class CompareDatabases
     ''' schema collection permissions. Only classes both editions can hold are compared.
     ''' </summary>
     Friend Function NoPermissionsDiffer2005(ByRef oErrors As Collection) As Boolean
-        Dim SQLAsureDemands As TSQL.ServerEdition
+        Dim ComparisonEdition As TSQL.ServerEdition
         If (ServerSourceEdition = TSQL.ServerEdition.SQLAzure) Or
             (ServerTargetEdition = TSQL.ServerEdition.SQLAzure) Then
-            SQLAsureDemands = TSQL.ServerEdition.SQLAzure
+            ComparisonEdition = TSQL.ServerEdition.SQLAzure
         Else
-            SQLAsureDemands = TSQL.ServerEdition.NotApplicable
+            ComparisonEdition = TSQL.ServerEdition.NotApplicable
         End If
 
         oErrors = New Microsoft.VisualBasic.Collection
@@ -253,7 +253,7 @@ Partial Friend Class CompareDatabases
         ' before the first call. Otherwise entries from an earlier run would remain.
         g_dicPermissionParentType.Clear()
 
-        If SQLAsureDemands <> TSQL.ServerEdition.SQLAzure Then
+        If ComparisonEdition <> TSQL.ServerEdition.SQLAzure Then
             If g_oUserSettings.CheckAssemblies = True Then
                 NoPermissionsDiffer2005_SortOutDifferences(PermissionClass.ASSEMBLY, DatabaseObjectTypes.NotApplicable, oErrors, SqlObjectType.SQLObjAssemblies)
             End If
@@ -278,7 +278,7 @@ Partial Friend Class CompareDatabases
             NoPermissionsDiffer2005_SortOutDifferences(PermissionClass.DATABASE_PRINCIPAL, DatabaseObjectTypes.db_DatabaseRole, oErrors, SqlObjectType.SQLObjUser)
         End If
 
-        If SQLAsureDemands <> TSQL.ServerEdition.SQLAzure Then
+        If ComparisonEdition <> TSQL.ServerEdition.SQLAzure Then
             If g_oUserSettings.CheckFullTextCatalogs = True Then
                 NoPermissionsDiffer2005_SortOutDifferences(PermissionClass.FULLTEXT_CATALOG, DatabaseObjectTypes.NotApplicable, oErrors, SqlObjectType.SQLObjFullTextCatalogs)
             End If
@@ -316,7 +316,7 @@ Partial Friend Class CompareDatabases
             NoPermissionsDiffer2005_SortOutDifferences(PermissionClass.OBJECT_OR_COLUMN, DatabaseObjectTypes.db_SequenceObject, oErrors, SqlObjectType.SQLObjSequence)
         End If
 
-        If SQLAsureDemands <> TSQL.ServerEdition.SQLAzure Then
+        If ComparisonEdition <> TSQL.ServerEdition.SQLAzure Then
             If g_oUserSettings.CheckServiceBrokerRemoteServiceBindings = True Then
                 NoPermissionsDiffer2005_SortOutDifferences(PermissionClass.REMOTE_SERVICE_BINDING, DatabaseObjectTypes.NotApplicable, oErrors, SqlObjectType.SQLObjServiceBrokerRemoteServiceBinding)
             End If
@@ -330,7 +330,7 @@ Partial Friend Class CompareDatabases
             NoPermissionsDiffer2005_SortOutDifferences(PermissionClass.SCHEMA, DatabaseObjectTypes.NotApplicable, oErrors, SqlObjectType.SQLObjSchema)
         End If
 
-        If SQLAsureDemands <> TSQL.ServerEdition.SQLAzure Then
+        If ComparisonEdition <> TSQL.ServerEdition.SQLAzure Then
             If g_oUserSettings.CheckServiceBrokerServices = True Then
                 NoPermissionsDiffer2005_SortOutDifferences(PermissionClass.SERVICE, DatabaseObjectTypes.NotApplicable, oErrors, SqlObjectType.SQLObjServiceBrokerService)
             End If
@@ -348,7 +348,7 @@ Partial Friend Class CompareDatabases
             NoPermissionsDiffer2005_SortOutDifferences(PermissionClass.TYPE, DatabaseObjectTypes.NotApplicable, oErrors, SqlObjectType.SQLObjUserDefinedDatatype)
         End If
 
-        If SQLAsureDemands <> TSQL.ServerEdition.SQLAzure Then
+        If ComparisonEdition <> TSQL.ServerEdition.SQLAzure Then
             If g_oUserSettings.CheckXMLSchemaCollections = True Then
                 NoPermissionsDiffer2005_SortOutDifferences(PermissionClass.XML_SCHEMA_COLLECTION, DatabaseObjectTypes.NotApplicable, oErrors, SqlObjectType.SQLObjXMLSchemaCollection)
             End If

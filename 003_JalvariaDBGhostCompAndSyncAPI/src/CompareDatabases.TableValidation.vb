@@ -322,23 +322,23 @@ Partial Friend Class CompareDatabases
   ''' </summary>
   Friend Function GetAllObjectsTypesByCountFromBothDatabases() As CompAndSync.ObjectsTypeByCountFromBothDatabases()
     Dim ObjTypeByCpuntFromBothDBs As New Dictionary(Of ScriptingObjectType, CompAndSync.ObjectsTypeByCountFromBothDatabases)
-    Dim oboj As New CompAndSync.ObjectsTypeByCountFromBothDatabases
+    Dim oTypeCounts As New CompAndSync.ObjectsTypeByCountFromBothDatabases
     For Each ObjType As CompAndSync.ObjectsTypeByCount In GetAllObjectsTypesByCount(TSQL.Server.Source)
-      oboj.ObjectType = ObjType.ObjectType
-      oboj.SourceCount = ObjType.Count
-      ObjTypeByCpuntFromBothDBs.Add(ObjType.ObjectType, oboj)
+      oTypeCounts.ObjectType = ObjType.ObjectType
+      oTypeCounts.SourceCount = ObjType.Count
+      ObjTypeByCpuntFromBothDBs.Add(ObjType.ObjectType, oTypeCounts)
     Next
     For Each ObjType As CompAndSync.ObjectsTypeByCount In GetAllObjectsTypesByCount(TSQL.Server.Target)
       If ObjTypeByCpuntFromBothDBs.ContainsKey(ObjType.ObjectType) Then
-        oboj = ObjTypeByCpuntFromBothDBs(ObjType.ObjectType)
-        oboj.TargetCount = ObjType.Count
+        oTypeCounts = ObjTypeByCpuntFromBothDBs(ObjType.ObjectType)
+        oTypeCounts.TargetCount = ObjType.Count
         ' Writing the value back keeps the update even if the type is a structure.
-        ObjTypeByCpuntFromBothDBs(ObjType.ObjectType) = oboj
+        ObjTypeByCpuntFromBothDBs(ObjType.ObjectType) = oTypeCounts
       Else
-        oboj = New CompAndSync.ObjectsTypeByCountFromBothDatabases
-        oboj.ObjectType = ObjType.ObjectType
-        oboj.TargetCount = ObjType.Count
-        ObjTypeByCpuntFromBothDBs.Add(ObjType.ObjectType, oboj)
+        oTypeCounts = New CompAndSync.ObjectsTypeByCountFromBothDatabases
+        oTypeCounts.ObjectType = ObjType.ObjectType
+        oTypeCounts.TargetCount = ObjType.Count
+        ObjTypeByCpuntFromBothDBs.Add(ObjType.ObjectType, oTypeCounts)
       End If
 
     Next

@@ -2585,10 +2585,10 @@ Public Class CreateObjectScripts
 			.AppendLine()
 
 			If ViewIndexesExist Then
-				Dim stst As Dictionary(Of String, CompAndSync.IndexProperties)
+				Dim dicViewIndexes As Dictionary(Of String, CompAndSync.IndexProperties)
 
-				stst = CompDB.GetTableViewIndexMetaData(TSQL.Server.Source, vw.Schema, vw.Name, False, False)
-				If stst.Count Then
+				dicViewIndexes = CompDB.GetTableViewIndexMetaData(TSQL.Server.Source, vw.Schema, vw.Name, False, False)
+				If dicViewIndexes.Count Then
 					' An index on a view is refused unless these six options are on and
 					' NUMERIC_ROUNDABORT is off, so they are set before the view's indexes.
 					.AppendLine("SET ARITHABORT, CONCAT_NULL_YIELDS_NULL, QUOTED_IDENTIFIER, ANSI_NULLS, ANSI_PADDING, ANSI_WARNINGS ON")
@@ -2596,14 +2596,14 @@ Public Class CreateObjectScripts
 					.AppendLine("SET NUMERIC_ROUNDABORT OFF")
 					.AppendLine(BATCH_TERMINATOR)
 					.AppendLine()
-					For Each ind As CompAndSync.IndexProperties In stst.Values
+					For Each ind As CompAndSync.IndexProperties In dicViewIndexes.Values
 						.AppendLine(CompDB.GetIndexDefinition(ind))
 						.AppendLine(BATCH_TERMINATOR)
 						.AppendLine()
 					Next
 				End If
 
-				stst.Clear()
+				dicViewIndexes.Clear()
 			End If
 
 			If Me.IncludeExtendedProperties AndAlso vw.ExtendedProperties.Count Then
