@@ -122,7 +122,7 @@ Partial Friend Class AddDropOrChange
                 CaptureSQL(String.Empty, sSQLStmt, True)
             Next
 
-            'Sql2005 msdiagrams requires extended properties for the diagramming tool to work correctly.
+            'Sql2005 sysdiagrams requires extended properties for the diagramming tool to work correctly.
             If TableProperties.extended_properties.Count = 0 AndAlso sOwner = "dbo" And sName = "sysdiagrams" Then
                 AddExtProp("[" & sOwner & "].[" & sName & "].[microsoft_database_tools_support]", sErr, ExtPropLevel.level1, CompareDatabases.ExtendedPropertySQLObject.exTABLE)
             End If

@@ -274,7 +274,7 @@ Partial Friend Class CompareDatabases
                                 Case "decimal", "float", "money", "numeric", "real", "smallmoney"
                                     sChecksumPart2String.Append(" isnull([" & cvSource.name & "],0) +")
                                 Case "text", "ntext", "image", "xml"
-                                    'for these we will first use the DatalingthLength function
+                                    'for these we will first use the DATALENGTH function
                                     'and then add them together
                                     sChecksumPart2String.Append(" isnull(datalength([" & cvSource.name & "]),0) +")
                                 ' len ignores trailing spaces, so two fixed-width values that
@@ -285,7 +285,7 @@ Partial Friend Class CompareDatabases
                                     'and then add them together
                                     sChecksumPart2String.Append(" isnull(len([" & cvSource.name & "]),0) +")
                                 Case "varchar", "nvarchar"
-                                    'for these we will first use the DatalingthLength function
+                                    'for these we will first use the DATALENGTH function
                                     'and then add them together
                                     sChecksumPart2String.Append(" isnull(datalength([" & cvSource.name & "]),0) +")
                             End Select
