@@ -45,7 +45,7 @@ Partial Friend Class AddDropOrChange
            Dim oTriggerDefinition As TriggerProperties
 
            Try
-               oTriggerDefinition = CType(Nothing, TriggerProperties)
+               oTriggerDefinition = Nothing
                oRs = Nothing
                oSB = New System.Text.StringBuilder
                oDBOpsTarget = New System.Collections.Generic.List(Of String)
@@ -379,9 +379,9 @@ Partial Friend Class AddDropOrChange
 
 
            dicTempTriggers = New Dictionary(Of String, TriggerProperties)
-           oRetryRecord = CType(Nothing, RetryRecord)
+           oRetryRecord = Nothing
            oRs = Nothing
-           oTriggerDefinition = CType(Nothing, TriggerProperties)
+           oTriggerDefinition = Nothing
            oExtendedProperties = Nothing
 
            Try

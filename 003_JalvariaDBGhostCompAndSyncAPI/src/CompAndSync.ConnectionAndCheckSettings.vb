@@ -765,16 +765,12 @@ Partial Public Class CompAndSync
             g_oUserSettings.Task = value
         End Set
     End Property
-    ''' <summary>
-    ''' DirectCast throws InvalidCastException if g_oUserSettings holds anything other than a
-    ''' clsUserSettings. The constructor assigns one, so this holds unless the field is replaced.
-    ''' </summary>
     Public Property ExcludeExtendedProperties As Boolean
         Get
-            Return DirectCast(g_oUserSettings, Jalvaria.DBGhost.CompAndSyncAPI.clsUserSettings).ExcludeExtendedProperties
+            Return g_oUserSettings.ExcludeExtendedProperties
         End Get
         Set(value As Boolean)
-            DirectCast(g_oUserSettings, Jalvaria.DBGhost.CompAndSyncAPI.clsUserSettings).ExcludeExtendedProperties = value
+            g_oUserSettings.ExcludeExtendedProperties = value
         End Set
     End Property
 #End Region

@@ -11,7 +11,7 @@ Partial Public Class CompAndSync
 	Private Function GetProcessName(ObjectType As CompAndSync.OperationType) As String
 
 
-		GetProcessName = CType(ObjectType.ToString, String)
+		GetProcessName = ObjectType.ToString
 
 
 	End Function

@@ -533,10 +533,9 @@ after_add_key_300:
 
     Friend ReadOnly Property TargetTableProperties() As Dictionary(Of String, CompAndSync.TableProperties)
         Get
-            Dim vsc As New List(Of CreateObjectScripts.SchemaObjectNameType)
             ' Queries the target on every read, passing an empty list just as the unfiltered
             ' source fill does.
-            Return GetTableProperties(vsc, TSQL.Server.Target)
+            Return GetTableProperties(New List(Of CreateObjectScripts.SchemaObjectNameType), TSQL.Server.Target)
         End Get
     End Property
 

@@ -488,7 +488,7 @@ Partial Friend Class CompareDatabases
 
             For Each kSPDef As System.Collections.Generic.KeyValuePair(Of Integer, CompAndSync.SPProperties) In dicFunctionProperties
 
-                udfp = CType(kSPDef.Value, CompAndSync.SPProperties)
+                udfp = kSPDef.Value
 
                 sTemp = "[" & udfp.Schema & "].[" & udfp.SPName & "]"
 

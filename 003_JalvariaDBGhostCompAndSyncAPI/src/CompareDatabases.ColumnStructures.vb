@@ -488,8 +488,7 @@ Partial Friend Class CompareDatabases
             ' In case-insensitive mode the metadata is keyed by lowercase column name. A
             ' missing column throws on the lookup below.
             Dim key As String = CStr(IIf(mvarDBIsCaseSensitive, Column, Column.ToLowerInvariant))
-            Dim ColumnProps As CompAndSync.ColumnProperties = d(key)
-            Return ColumnProps
+            Return d(key)
         End Get
     End Property
 
@@ -498,8 +497,7 @@ Partial Friend Class CompareDatabases
             Dim arColunmNames As String() = {Column}
             Dim d As Dictionary(Of String, CompAndSync.ColumnProperties) = GetSourceColumnMetaData(Schema, TableName, arColunmNames, False)
             Dim key As String = CStr(IIf(mvarDBIsCaseSensitive, Column, Column.ToLowerInvariant))
-            Dim ColumnProps As CompAndSync.ColumnProperties = d(key)
-            Return ColumnProps
+            Return d(key)
         End Get
     End Property
 

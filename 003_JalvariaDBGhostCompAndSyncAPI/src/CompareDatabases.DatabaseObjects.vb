@@ -282,7 +282,7 @@ Partial Friend Class CompareDatabases
                     s2k5SQL = "select schema_name(schema_id),[name] from sys.views where is_ms_shipped=0 order by 1,2" '120212 - Fix schema consideration.
                 Case Else
                     ' Any object type not listed above stops the comparison here.
-                    Throw New Exception(CType(ObjType, CompareDatabases.DatabaseObjectTypes).ToString & ": Object type not handled.")
+                    Throw New Exception(ObjType.ToString & ": Object type not handled.")
             End Select
 
             ' Runs only when no case set either query directly. Each newer variant inherits the

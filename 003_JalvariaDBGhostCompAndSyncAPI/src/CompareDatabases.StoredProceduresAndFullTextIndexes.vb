@@ -165,8 +165,7 @@ Partial Friend Class CompareDatabases
             End If
 
             Dim strTable As String = "[" & Schema & "].[" & TableName & "]"
-            Dim FTIndxProps As CompAndSync.FullTextIndexProperties = g_dicFullTextsIndexesTarget(FTCatalog).Item(strTable)
-            Return FTIndxProps
+            Return g_dicFullTextsIndexesTarget(FTCatalog).Item(strTable)
         End Get
     End Property
 
@@ -191,8 +190,7 @@ Partial Friend Class CompareDatabases
             Dim strTable As String = "[" & Schema & "].[" & TableName & "]"
             ' An empty filter means that, if the source cache is still empty, it is filled with
             ' every catalog.
-            Dim FTIndxProps As CompAndSync.FullTextIndexProperties = SourceDatabaseFullTextIndexDefinitions(New List(Of String)).Item(FTCatalog).Item(strTable)
-            Return FTIndxProps
+            Return SourceDatabaseFullTextIndexDefinitions(New List(Of String)).Item(FTCatalog).Item(strTable)
         End Get
     End Property
 

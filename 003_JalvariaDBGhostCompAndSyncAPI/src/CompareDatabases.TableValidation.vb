@@ -343,8 +343,7 @@ Partial Friend Class CompareDatabases
 
     Next
 
-    Dim lst123 As New List(Of CompAndSync.ObjectsTypeByCountFromBothDatabases)(ObjTypeByCpuntFromBothDBs.Values)
-    Return lst123.ToArray()
+    Return ObjTypeByCpuntFromBothDBs.Values.ToArray()
 
   End Function
 
