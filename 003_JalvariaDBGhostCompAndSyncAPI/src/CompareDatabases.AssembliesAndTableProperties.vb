@@ -240,7 +240,7 @@ Partial Friend Class CompareDatabases
 
             ' Version 8 and below read the older system tables. Version 8 returns a collation
             ' column, while 7 and earlier leave it out of the result.
-            If DBVersion <= 8 Then
+            If DBVersion <= SQL2000_VN Then
                 .Append("select top 1")
                 .Append(" @key=name")
                 .Append(" from")
@@ -278,7 +278,7 @@ Partial Friend Class CompareDatabases
                 .Append(" c_name = sc.[name]")
                 .Append(",physical_data_type=st.[name]")
 
-                If DBVersion = 8 Then
+                If DBVersion = SQL2000_VN Then
                     .Append(",collation=isnull(sc.collation,'')")
                 End If
 
@@ -304,7 +304,7 @@ Partial Friend Class CompareDatabases
                     .Append(" select")
                     .Append(" c_name = sc.[name]")
                     .Append(",physical_data_type=st.[name]")
-                    If DBVersion = 8 Then
+                    If DBVersion = SQL2000_VN Then
                         .Append(",collation=isnull(sc.collation,'')")
                     End If
                     .Append(",is_computed=sc.iscomputed")

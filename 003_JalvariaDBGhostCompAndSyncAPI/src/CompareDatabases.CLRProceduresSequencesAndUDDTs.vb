@@ -351,7 +351,7 @@ Partial Friend Class CompareDatabases
 
             ' CREATE TYPE ... FROM needs major version 9 or later; older targets get sp_addtype
             ' instead.
-            If mvarServerTargetMajorVersion >= 9 Then
+            If mvarServerTargetMajorVersion >= SQL2005_VN Then
                 sbSQLBatch.Append("CREATE TYPE [" & UDDT.schema & "].[" & UDDT.name & "] FROM [" & UDDT.system_name & "]")
                 Select Case UDDT.system_name.ToLowerInvariant
                     Case "nchar", "nvarchar"

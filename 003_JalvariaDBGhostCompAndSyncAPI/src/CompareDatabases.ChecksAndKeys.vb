@@ -56,7 +56,7 @@ Partial Friend Class CompareDatabases
             ' Stopping between phases raises an exception rather than returning a partial result.
             If g_oUserSettings.StopProcessing Then Throw New Exception("Stopped by request.")
             ' CLR triggers are read only from version 9 and not on Azure.
-            If mvarServerTargetMajorVersion >= 9 And ServerTargetEdition <> TSQL.ServerEdition.SQLAzure Then
+            If mvarServerTargetMajorVersion >= SQL2005_VN And ServerTargetEdition <> TSQL.ServerEdition.SQLAzure Then
                 GetCLRTriggerDefinitions(String.Empty, String.Empty, TSQL.Server.Target, oCLRTrigs)
                 For Each C As Object In oCLRTrigs
                     TargetTrigger = C
@@ -153,7 +153,7 @@ Partial Friend Class CompareDatabases
             End If
             With sb
                 .Length = 0
-                If VN >= 9 Then
+                If VN >= SQL2005_VN Then
                     .Append("select schema_name(s.schema_id),object_name(s.parent_object_id),s.name,is_not_trusted,is_disabled,is_not_for_replication,definition")
                     .Append(" from sys.check_constraints s")
                     If VN >= SQL2012_VN Then
@@ -217,7 +217,7 @@ Partial Friend Class CompareDatabases
                     .extended_properties = New List(Of String)
                     ' colid is only selected by the old query, so reading it on newer servers
                     ' would fail.
-                    If VN <= 8 Then .colid = rs.Item("colid")
+                    If VN <= SQL2000_VN Then .colid = rs.Item("colid")
                 End With
 
                 ' When the database is case-insensitive both keys are lowered. Every lookup into
@@ -233,7 +233,7 @@ Partial Friend Class CompareDatabases
                 ' rows. These are joined in colid order, and colid keeps the highest value seen.
                 ' For example, colid 1 "([a]>" then colid 2 "(0))" gives "([a]>(0))" with colid 2.
                 If RetVal.ContainsKey(tname) Then
-                    If VN <= 8 Then
+                    If VN <= SQL2000_VN Then
                         If RetVal(tname).ContainsKey(cn_name) Then
                             If itm.colid > RetVal(tname)(cn_name).colid Then
                                 itm.definition = RetVal(tname)(cn_name).definition & itm.definition
@@ -514,7 +514,7 @@ Partial Friend Class CompareDatabases
 
         ' VB gives And higher precedence than Or, so the WITH ( ... ) option list is used when
         ' both servers are version 9 or later, or whenever the index is partitioned.
-        If mvarTSQL.TargetServerVersion >= 9 And mvarTSQL.SourceServerVersion >= 9 Or tConstraint.partitioning_columns.Length <> 0 Then
+        If mvarTSQL.TargetServerVersion >= SQL2005_VN And mvarTSQL.SourceServerVersion >= SQL2005_VN Or tConstraint.partitioning_columns.Length <> 0 Then
             sb.AppendLine(vbTab & "WITH")
             sb.AppendLine(vbTab & "(")
             If mvarTSQL.TargetServerEdition <> TSQL.ServerEdition.SQLAzure Then

@@ -551,7 +551,7 @@ Partial Friend Class CompareDatabases
 
     ' Major version 9 (SQL Server 2005) and later use the permission records; older servers use
     ' the 2000 style.
-    If theServersVersion >= 9 Then
+    If theServersVersion >= SQL2005_VN Then
       Return GetPermissionsList(GetPermissionsDictionaryForObject(ObjectType, SubObjectType, ObjectName, Schema, Server))
     Else
       Return GetPermissionsList2000(Server, Schema, ObjectName, SubObjectType)

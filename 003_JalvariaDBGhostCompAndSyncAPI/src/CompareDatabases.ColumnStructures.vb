@@ -127,8 +127,8 @@ Partial Friend Class CompareDatabases
 
         '...Changes in data types in SQL2005 and up. Note that SQL2000 and below
         '...are not an issue, as they would be flagged as being different.
-        If (ServerSourceMajorVersion < 9 And ServerTargetMajorVersion >= 9) Or
-            (ServerSourceMajorVersion >= 9 And ServerTargetMajorVersion < 9) Then
+        If (ServerSourceMajorVersion < SQL2005_VN And ServerTargetMajorVersion >= SQL2005_VN) Or
+            (ServerSourceMajorVersion >= SQL2005_VN And ServerTargetMajorVersion < SQL2005_VN) Then
             ' Applies only when exactly one server is major version 9 or above. For built-in
             ' types the type's schema is then ignored.
             If Not TargetColRecord.is_user_defined And Not SourceColRecord.is_user_defined Then
@@ -242,7 +242,7 @@ Partial Friend Class CompareDatabases
             mvarColumnProperties.Add(("IsComputed = " & Trim(CStr(oTargetTableColMetaData.is_computed))).TrimEnd)
             mvarColumnProperties.Add(("ComputedText = " & Trim(RemoveSpuriosCharactersFromString(oTargetTableColMetaData.cc_def))).TrimEnd)
             ' Persistence is shown only when both servers are major version 9 or above.
-            If ServerTargetMajorVersion >= 9 And ServerSourceMajorVersion >= 9 Then mvarColumnProperties.Add(("Column is Persisted = " & CStr(oTargetTableColMetaData.is_persisted)).TrimEnd)
+            If ServerTargetMajorVersion >= SQL2005_VN And ServerSourceMajorVersion >= SQL2005_VN Then mvarColumnProperties.Add(("Column is Persisted = " & CStr(oTargetTableColMetaData.is_persisted)).TrimEnd)
         Else
             mvarColumnProperties.Add(("Datatype = " & Trim(oTargetTableColMetaData.data_type)).TrimEnd)
             Select Case oTargetTableColMetaData.data_type
@@ -289,7 +289,7 @@ Partial Friend Class CompareDatabases
         End If
 
         '...SQL2005 and upwards.
-        If ServerTargetMajorVersion >= 9 And ServerSourceMajorVersion >= 9 Then
+        If ServerTargetMajorVersion >= SQL2005_VN And ServerSourceMajorVersion >= SQL2005_VN Then
             '...XML Schema Collection.
             If oTargetTableColMetaData.xml_collection_name.Length Then mvarColumnProperties.Add(("XML Schema Collection = " & oTargetTableColMetaData.xml_collection_name).TrimEnd)
 

@@ -44,7 +44,7 @@ Partial Friend Class CompareDatabases
 			Else
 				' Before major version 9 the sys catalog views do not exist, so the older
 				' system tables are read instead.
-				If mvarServerSourceMajorVersion >= 9 Then
+				If mvarServerSourceMajorVersion >= SQL2005_VN Then
 					sSQL = "select sch.name,so.name,c.[name],d.[name],d.definition " & _
 						   "from sys.default_constraints d " & _
 						   "join sys.objects so on so.[object_id]=d.[parent_object_id] and so.type='U' " & _
@@ -111,7 +111,7 @@ Partial Friend Class CompareDatabases
 					' colid is read only on servers before 9 because only that query has the
 					' column. SqlDataReader throws when asked by name for a column the query
 					' lacks.
-					If mvarServerSourceMajorVersion < 9 Then
+					If mvarServerSourceMajorVersion < SQL2005_VN Then
 						DRICNDef.colid = CType(oRS.Item("colid"), Integer)
 					End If
 					DRICNDef.SQLText = oRS(4)
@@ -145,7 +145,7 @@ Partial Friend Class CompareDatabases
 					   "and isnull(st.is_filetable,0) = 0"
 			Else
 
-				If mvarServerTargetMajorVersion >= 9 Then
+				If mvarServerTargetMajorVersion >= SQL2005_VN Then
 					sSQL = "select sch.name,so.name,c.[name],d.[name],d.definition " & _
 						   "from sys.default_constraints d " & _
 						   "join sys.objects so on so.[object_id]=d.[parent_object_id] and so.type='U' " & _
@@ -270,7 +270,7 @@ Partial Friend Class CompareDatabases
 						"and isnull(st.is_filetable,0) = 0"
 			Else
 
-				If mvarServerSourceMajorVersion >= 9 Then
+				If mvarServerSourceMajorVersion >= SQL2005_VN Then
 					sSQL = "select schema_name(schema_id),object_name(parent_object_id),[name],definition,is_system_named" & " " & _
 						   "from sys.check_constraints" & " " & _
 						   "where is_ms_shipped = 0" & " " & _
@@ -315,7 +315,7 @@ Partial Friend Class CompareDatabases
 						CkDef.SQLText = CType(objRS(3), String)
 						' Only servers from 9 on report is_system_named. Before that, colid is
 						' kept instead to order the chunks.
-						If mvarServerSourceMajorVersion >= 9 Then
+						If mvarServerSourceMajorVersion >= SQL2005_VN Then
 							CkDef.is_system_named = CType(objRS.Item("is_system_named"), Boolean)
 						Else
 							CkDef.colid = CType(objRS.Item("colid"), Integer)
@@ -336,12 +336,12 @@ Partial Friend Class CompareDatabases
 					csSource_Column_Text.Remove(sTmpConstraintString)
 					' The IsSystemNamed map is filled only for source servers above 8, which
 					' is why its lookup below sits behind the same version test.
-					If mvarServerSourceMajorVersion > 8 Then
+					If mvarServerSourceMajorVersion > SQL2000_VN Then
 						csSource_Column_IsSystemNamed.Remove(sTmpConstraintString)
 					End If
 				Else
 					csSource_Column_Text.Add(sTmpConstraintString, CkDef.ConstraintName)
-					If mvarServerSourceMajorVersion > 8 Then
+					If mvarServerSourceMajorVersion > SQL2000_VN Then
 						csSource_Column_IsSystemNamed.Add(sTmpConstraintString, CkDef.is_system_named)
 					End If
 				End If
@@ -364,7 +364,7 @@ Partial Friend Class CompareDatabases
 						"and isnull(st.is_filetable,0) = 0"
 			Else
 
-				If mvarServerTargetMajorVersion >= 9 Then
+				If mvarServerTargetMajorVersion >= SQL2005_VN Then
 					sSQL = "select schema_name(schema_id),object_name(parent_object_id),[name],definition,is_system_named" & " " & _
 						   "from sys.check_constraints" & " " & _
 						   "where is_ms_shipped = 0" & " " & _
@@ -406,7 +406,7 @@ Partial Friend Class CompareDatabases
 						dictTemp.Item(constraintKey) = CkDef
 					Else
 						CkDef.SQLText = CType(objRS(3), String)
-						If mvarServerTargetMajorVersion >= 9 Then
+						If mvarServerTargetMajorVersion >= SQL2005_VN Then
 							CkDef.is_system_named = CType(objRS.Item("is_system_named"), Boolean)
 						Else
 							CkDef.colid = CType(objRS.Item("colid"), Integer)
@@ -439,7 +439,7 @@ Partial Friend Class CompareDatabases
 							' The pair is offered only when neither constraint is
 							' system-named. This is tested only when both servers report that
 							' flag.
-							If mvarServerTargetMajorVersion > 8 And mvarServerSourceMajorVersion > 8 Then
+							If mvarServerTargetMajorVersion > SQL2000_VN And mvarServerSourceMajorVersion > SQL2000_VN Then
 								If bTmpIsSystemName Or csSource_Column_IsSystemNamed.Item(sTmpConstraintString) Then
 									' If system-named, don't offer to rename
 									ActionThisConstraint = False

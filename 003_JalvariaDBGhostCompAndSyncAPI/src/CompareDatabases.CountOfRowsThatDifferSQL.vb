@@ -437,7 +437,7 @@ Partial Friend Class CompareDatabases
                         ' The provider is chosen from the version of the server that runs this
                         ' query, which is the source in this scenario: SQLOLEDB for version 8 and
                         ' below, SQLNCLI otherwise.
-                        If ServerSourceMajorVersion <= 8 Then
+                        If ServerSourceMajorVersion <= SQL2000_VN Then
                             sTargetServerRef = "OPENROWSET('SQLOLEDB','Server=" & g_oUserSettings.ServerTargetAsIP & ";Trusted_Connection=yes','select "
                         Else
                             sTargetServerRef = "OPENROWSET('SQLNCLI','Server=" & g_oUserSettings.ServerTargetAsIP & ";Trusted_Connection=yes','select "
@@ -445,7 +445,7 @@ Partial Friend Class CompareDatabases
                     Else
                         Dim sSafeTargetUID As String = IIf(g_oUserSettings.UIDTarget.Contains("'"), g_oUserSettings.UIDTarget.Replace("'", "''"), g_oUserSettings.UIDTarget)
                         Dim sSafeTargetPWD As String = IIf(g_oUserSettings.PWDTarget.Contains("'"), g_oUserSettings.PWDTarget.Replace("'", "''"), g_oUserSettings.PWDTarget)
-                        If ServerSourceMajorVersion <= 8 Then
+                        If ServerSourceMajorVersion <= SQL2000_VN Then
                             sTargetServerRef = "OPENROWSET('SQLOLEDB','" & g_oUserSettings.ServerTargetAsIP & "';'" & sSafeTargetUID & "';'" & sSafeTargetPWD & "','select "
                         Else
                             sTargetServerRef = "OPENROWSET('SQLNCLI','Server=" & g_oUserSettings.ServerTargetAsIP & ";UID=" & sSafeTargetUID & ";PWD=" & sSafeTargetPWD & "','select "
@@ -582,7 +582,7 @@ Partial Friend Class CompareDatabases
                 Else
 
                     If g_oUserSettings.UseNTAuthenticationSource = True Then
-                        If ServerTargetMajorVersion <= 8 Then
+                        If ServerTargetMajorVersion <= SQL2000_VN Then
                             sTargetServerRef = "OPENROWSET('SQLOLEDB','Server=" & g_oUserSettings.ServerSourceAsIP & ";Trusted_Connection=yes','select "
                         Else
                             sTargetServerRef = "OPENROWSET('SQLNCLI','Server=" & g_oUserSettings.ServerSourceAsIP & ";Trusted_Connection=yes','select "
@@ -591,7 +591,7 @@ Partial Friend Class CompareDatabases
                     Else
                         Dim sSafeSourceUID As String = IIf(g_oUserSettings.UIDSource.Contains("'"), g_oUserSettings.UIDSource.Replace("'", "''"), g_oUserSettings.UIDSource)
                         Dim sSafeSourcePWD As String = IIf(g_oUserSettings.PWDSource.Contains("'"), g_oUserSettings.PWDSource.Replace("'", "''"), g_oUserSettings.PWDSource)
-                        If ServerTargetMajorVersion <= 8 Then
+                        If ServerTargetMajorVersion <= SQL2000_VN Then
                             sTargetServerRef = "OPENROWSET('SQLOLEDB','" & g_oUserSettings.ServerSourceAsIP & "';'" & sSafeSourceUID & "';'" & sSafeSourcePWD & "','select "
                         Else
                             sTargetServerRef = "OPENROWSET('SQLNCLI','Server=" & g_oUserSettings.ServerSourceAsIP & ";UID=" & sSafeSourceUID & ";PWD=" & sSafeSourcePWD & "','select "

@@ -31,7 +31,7 @@ Partial Friend Class CompareDatabases
             End If
         Else
             'Get the type
-            If Column.is_user_defined And ServerTargetMajorVersion >= 9 And ServerTargetMajorVersion >= 9 Then
+            If Column.is_user_defined And ServerTargetMajorVersion >= SQL2005_VN And ServerTargetMajorVersion >= SQL2005_VN Then
                 ' User-defined types are schema-qualified.
                 sbReturn.Append("[" & Column.data_type_schema & "].")
             End If

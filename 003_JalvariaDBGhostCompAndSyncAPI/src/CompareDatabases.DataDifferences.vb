@@ -152,7 +152,7 @@ Partial Class CompareDatabases
             sSQL = "declare @id int set @id=object_id('[" & Replace(Replace(TableSchema, "]", "]]"), "'", "''") & "].[" & Replace(Replace(TableName, "]", "]]"), "'", "''") & "]') "
             ' Major version 8 and below lack sys.tables, so the older sysobjects view is
             ' queried.
-            If IIf(Server = TSQL.Server.Source, mvarServerSourceMajorVersion, mvarServerTargetMajorVersion) <= 8 Then
+            If IIf(Server = TSQL.Server.Source, mvarServerSourceMajorVersion, mvarServerTargetMajorVersion) <= SQL2000_VN Then
                 sSQL = sSQL & "select objectproperty(id,'TableHasTextImage') from sysobjects where [id]=@id"
             Else
                 sSQL = sSQL & "select objectproperty([object_id],'TableHasTextImage') from sys.tables where [object_id]=@id"
@@ -234,7 +234,7 @@ Partial Class CompareDatabases
             Dim sError As String = String.Empty, sTableName As String, sRefTableName As String, sSQL As String
             Dim TblRelations As New Dictionary(Of String, List(Of String))
             'Establish relationship among tables
-            If ServerSourceMajorVersion <= 8 Then
+            If ServerSourceMajorVersion <= SQL2000_VN Then
                 sSQL = "select distinct user_name(objectproperty(fkeyid,'OwnerId')),object_name(fkeyid),user_name(objectproperty(rkeyid,'OwnerId')),object_name(rkeyid) from sysforeignkeys"
                 If GetAllRelations Then
                     sSQL = sSQL & " union select distinct user_name(objectproperty(rkeyid,'OwnerId')),object_name(rkeyid),user_name(objectproperty(fkeyid,'OwnerId')),object_name(fkeyid) from sysforeignkeys"
@@ -368,7 +368,7 @@ Partial Class CompareDatabases
             End If
             ' indid < 2 selects the heap or clustered-index row, which carries the table's row
             ' count. dtproperties is included explicitly despite being flagged as shipped.
-            If nServerMajorVersion <= 8 Then
+            If nServerMajorVersion <= SQL2000_VN Then
                 sSQL = "select schema_name=user_name(objectproperty(so.[id],'OwnerId')),so.[name],[rows]=isnull(rowcnt,0)" & _
                     " from sysindexes si join sysobjects so on so.[id]=si.[id]" & _
                     " where indid < 2 and so.[type] = 'U' and ((OBJECTPROPERTY(so.[id], N'IsMSShipped') = 0 and OBJECTPROPERTY(so.[id], N'IsSystemTable') = 0) or so.[id]=object_id('[dbo].[dtproperties]'))"

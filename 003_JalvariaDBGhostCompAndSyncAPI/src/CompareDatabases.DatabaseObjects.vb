@@ -45,7 +45,7 @@ Partial Friend Class CompareDatabases
                 Case CompareDatabases.DatabaseObjectTypes.db_Login
                     If GetObjectsOptype = CompareDatabases.GetObjectsThatAre.MissingInTargetDB Then
                         '//Special handling for MissingInTargetDB type option for login(s)
-                        If mvarServerSourceMajorVersion >= 9 Then
+                        If mvarServerSourceMajorVersion >= SQL2005_VN Then
                             If mvarServerSourceEdition = TSQL.ServerEdition.SQLAzure Then
                                 GetSourceSQL = "select sp.[name] from sys.sql_logins sp join sys.database_principals dp on dp.[sid]=sp.[sid] where sp.name not in ('sa','repllinkproxy') and sp.name not like 'REPLCERTLOGIN_REPLCERT_%'"
                             Else
@@ -55,7 +55,7 @@ Partial Friend Class CompareDatabases
                             '//050909 - Added "<> sa" as source login will not create a target sa.
                             GetSourceSQL = "select distinct sl.[name] from master.dbo.syslogins sl join sysusers su on su.sid=sl.sid where sl.name<>'sa'"
                         End If
-                        If mvarServerTargetMajorVersion >= 9 Then
+                        If mvarServerTargetMajorVersion >= SQL2005_VN Then
                             If mvarServerTargetEdition = TSQL.ServerEdition.SQLAzure Then
                                 GetTargetSQL = "select name from sys.sql_logins"
                             Else
@@ -66,7 +66,7 @@ Partial Friend Class CompareDatabases
                         End If
                     Else
                         '//110523 - Need to look for users
-                        If mvarServerSourceMajorVersion >= 9 Then
+                        If mvarServerSourceMajorVersion >= SQL2005_VN Then
                             If mvarServerSourceEdition = TSQL.ServerEdition.SQLAzure Then
                                 GetSourceSQL = "select sp.[name] from sys.sql_logins sp join sys.database_principals dp on dp.[sid]=sp.[sid] where sp.name<>'sa'"
                             Else
@@ -76,7 +76,7 @@ Partial Friend Class CompareDatabases
                             '//050909 - Added "<> sa" as source login will not create a target sa.
                             GetSourceSQL = "select distinct sl.[name] from master.dbo.syslogins sl join sysusers su on su.sid=sl.sid where sl.name<>'sa'"
                         End If
-                        If mvarServerTargetMajorVersion >= 9 Then
+                        If mvarServerTargetMajorVersion >= SQL2005_VN Then
                             If mvarServerTargetEdition = TSQL.ServerEdition.SQLAzure Then
                                 GetTargetSQL = "select sp.[name] from sys.sql_logins sp join sys.database_principals dp on dp.[sid]=sp.[sid] where sp.name<>'sa'"
                             Else
@@ -89,7 +89,7 @@ Partial Friend Class CompareDatabases
                     End If
                 Case CompareDatabases.DatabaseObjectTypes.db_FullTextIndex
                     '//List all FTS catalogs and table the index is on.
-                    If mvarServerSourceMajorVersion >= 9 Then
+                    If mvarServerSourceMajorVersion >= SQL2005_VN Then
                         If mvarServerSourceEdition = TSQL.ServerEdition.SQLAzure Then
                             'source code hosted in Azure does not have FTI
                             GetSourceSQL = "select '','','' where 1=2"
@@ -103,7 +103,7 @@ Partial Friend Class CompareDatabases
                                      "join sysfulltextcatalogs ftc on ftc.ftcatid=objectproperty(so.id,'TableFullTextCatalogId')"
                     End If
 
-                    If mvarServerTargetMajorVersion >= 9 Then
+                    If mvarServerTargetMajorVersion >= SQL2005_VN Then
                         If mvarServerTargetEdition = TSQL.ServerEdition.SQLAzure Then
                             'target code hosted in Azure does not have FTI
                             GetTargetSQL = "select '','','' where 1=2"
@@ -164,7 +164,7 @@ Partial Friend Class CompareDatabases
                     s2kSQL = "select schema_name=user_name(uid),[name]from sysobjects where [type]='R' order by schema_name,[name]" '120212 - Remove is shipped filter.
                     s2k5SQL = "select schema_name=sch.name,so.[name] from sys.objects so join sys.schemas sch on sch.[schema_id]=so.[schema_id] where [type]='R' order by 1,2" '120212 - Add all rules not just non-shipped.
                 Case CompareDatabases.DatabaseObjectTypes.db_StoredProcedure
-                    If mvarServerSourceMajorVersion >= 9 Then
+                    If mvarServerSourceMajorVersion >= SQL2005_VN Then
                         If mvarServerSourceEdition = TSQL.ServerEdition.SQLAzure Then
                             'Stored Procedures in source does not ignore 'search properties' because SQL Azure does not handle CLR Procedures
                             'overall filter is_shipped excludes 'not for replication' and stuff like sp_upgraddiagrams etc.
@@ -178,7 +178,7 @@ Partial Friend Class CompareDatabases
                     Else
                         GetSourceSQL = "select schema_name=user_name(uid),[name] from sysobjects where [type]='P' and objectproperty([id],'IsReplProc')=0 and objectproperty([id],'IsMSShipped')=0 and [name] not like 'sp_MSupd_%' and [name] not like 'sp_MSdel_%' and [name] not like 'sp_MSins_%' order by 1,2"
                     End If
-                    If mvarServerTargetMajorVersion >= 9 Then
+                    If mvarServerTargetMajorVersion >= SQL2005_VN Then
                         If mvarServerTargetEdition = TSQL.ServerEdition.SQLAzure Then
                             'Stored Procedures in target does not ignore 'search properties' because SQL Azure does not handle CLR Procedures
                             GetTargetSQL = "select schema_name=schema_name(p.schema_id),p.[name] from sys.procedures p where is_ms_shipped=0 order by 1,2"
@@ -251,7 +251,7 @@ Partial Friend Class CompareDatabases
                     End If
                 Case CompareDatabases.DatabaseObjectTypes.db_UserDefinedFunction
                     '091112 - Was missing types FS and FT.
-                    If mvarServerSourceMajorVersion >= 9 Then
+                    If mvarServerSourceMajorVersion >= SQL2005_VN Then
                         If mvarServerSourceEdition = TSQL.ServerEdition.SQLAzure Then
                             'Functions in source does not ignore 'search properties' because SQL Azure does not handle CLR Functions
                             GetSourceSQL = "select schema_name(so.schema_id),so.[name] from sys.objects so where so.type in (N'FN', N'IF', N'TF', N'FS', N'FT') order by 1,2"
@@ -264,7 +264,7 @@ Partial Friend Class CompareDatabases
                         '20090523 - wasn't looking for table valued functions
                         GetSourceSQL = "select p.ROUTINE_SCHEMA,p.ROUTINE_NAME from INFORMATION_SCHEMA.ROUTINES p where p.ROUTINE_TYPE='FUNCTION' order by 1,2"
                     End If
-                    If mvarServerTargetMajorVersion >= 9 Then
+                    If mvarServerTargetMajorVersion >= SQL2005_VN Then
                         If mvarServerTargetEdition = TSQL.ServerEdition.SQLAzure Then
                             'Functions in target does not ignore 'search properties' because SQL Azure does not handle CLR Functions
                             GetTargetSQL = "select schema_name(so.schema_id),so.[name] from sys.objects so where so.type in (N'FN', N'IF', N'TF', N'FS', N'FT') order by 1,2"
@@ -306,7 +306,7 @@ Partial Friend Class CompareDatabases
                     GetTargetSQL = s2k12SQL
                 ElseIf mvarServerTargetMajorVersion >= SQL2008_VN Then
                     GetTargetSQL = s2k8SQL
-                ElseIf mvarServerTargetMajorVersion >= 9 Then
+                ElseIf mvarServerTargetMajorVersion >= SQL2005_VN Then
                     GetTargetSQL = s2k5SQL
                 Else
                     GetTargetSQL = s2kSQL
@@ -324,7 +324,7 @@ Partial Friend Class CompareDatabases
                         GetSourceSQL = s2k12SQL
                     ElseIf mvarServerSourceMajorVersion >= SQL2008_VN Then
                         GetSourceSQL = s2k8SQL
-                    ElseIf mvarServerSourceMajorVersion >= 9 Then
+                    ElseIf mvarServerSourceMajorVersion >= SQL2005_VN Then
                         GetSourceSQL = s2k5SQL
                     Else
                         GetSourceSQL = s2kSQL

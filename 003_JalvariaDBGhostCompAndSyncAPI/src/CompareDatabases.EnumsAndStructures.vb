@@ -116,7 +116,7 @@ Partial Class CompareDatabases
 					Next
 
 				Else
-					If version <= 8 Then
+					If version <= SQL2000_VN Then
 						' Only logins mapped to a user in this database are listed, found by
 						' joining on sid; sa and replication logins are skipped.
 						cn = "select distinct sl.[name] from master.dbo.syslogins sl join sysusers su on su.sid=sl.sid where sl.name<>'sa' order by 1"
@@ -137,7 +137,7 @@ Partial Class CompareDatabases
 				End If
 			End If
 
-			If version <= 8 Then
+			If version <= SQL2000_VN Then
 				' guest is kept even when it has no database access, so its presence is still
 				' compared.
 				cn = "select [name] from sysusers where isapprole=0 and issqlrole=0 and [name] not in('dbo','INFORMATION_SCHEMA','sys')and (hasdbaccess=1 or name='guest') order by 1"
@@ -155,7 +155,7 @@ Partial Class CompareDatabases
 			End While
 			dr.Close()
 
-			If version <= 8 Then
+			If version <= SQL2000_VN Then
 				cn = "select [name] from sysusers where isapprole=1 order by 1"
 			Else
 				cn = "select [name] from sys.database_principals where [type] = 'A' order by 1"
@@ -168,7 +168,7 @@ Partial Class CompareDatabases
 			End While
 			dr.Close()
 
-			If version <= 8 Then
+			If version <= SQL2000_VN Then
 				' Fixed roles are excluded by name on legacy servers and by is_fixed_role on
 				' newer ones.
 				cn = "select [name] from sysusers where issqlrole=1 and gid!=0 and [name] not in('db_owner','db_accessadmin','db_securityadmin','db_ddladmin','db_backupoperator','db_datareader','db_datawriter','db_denydatareader','db_denydatawriter') order by 1"
@@ -183,7 +183,7 @@ Partial Class CompareDatabases
 			End While
 			dr.Close()
 
-			If version <= 8 Then
+			If version <= SQL2000_VN Then
 				' xtype<>xusertype keeps only alias types; the first column is the owner,
 				' which stands in for the schema on legacy servers.
 				cn = "select user_name(uid),[name] from systypes where xtype<>xusertype and xusertype=usertype order by 1,2"
@@ -199,7 +199,7 @@ Partial Class CompareDatabases
 			dr.Close()
 			' CLR types exist only from version 9 and are listed under their own type so they
 			' are not mixed with alias types.
-			If version >= 9 Then
+			If version >= SQL2005_VN Then
 				cn = "select schema_name([schema_id]),[name] from sys.types where is_user_defined=1 and is_assembly_type=1 order by 1,2"
 				If mvarTSQL.ExecuteWithRs(server, cn, mvarError, dr) = False Then
 					Throw New Exception(mvarError)
@@ -210,7 +210,7 @@ Partial Class CompareDatabases
 				dr.Close()
 			End If
 			' we need to ignore replication conflict tables
-			If version <= 8 Then
+			If version <= SQL2000_VN Then
 				' The legacy query folds IF/TF into FN and X into P, excludes constraints, and
 				' keeps dtproperties even though it is flagged as shipped.
 				cn = "select user_name(uid),name,case when type in ('IF','TF') then 'FN' when type='X' then 'P' else type end from sysobjects where [type] not in ('S','L','RF') and objectproperty(id,'IsConstraint')=0 and (objectproperty(id,'IsMSShipped')=0 or (user_name(uid)='dbo' and name='dtproperties')) order by 3,1,2"
@@ -324,7 +324,7 @@ Partial Class CompareDatabases
 
 			' Full Text Catalogs
 			If mvarSQLAzure = False Then
-				If version <= 8 Then
+				If version <= SQL2000_VN Then
 					cn = "select name from sysfulltextcatalogs order by 1"
 				Else
 					cn = "select [name] from sys.fulltext_catalogs order by 1"
@@ -339,7 +339,7 @@ Partial Class CompareDatabases
 			End If
 
 			' DDL triggers (SQL2005)
-			If version >= 9 Then
+			If version >= SQL2005_VN Then
 				cn = "select name from sys.triggers where parent_class=0 and is_ms_shipped=0 order by 1"
 				If mvarTSQL.ExecuteWithRs(server, cn, mvarError, dr) = False Then
 					Throw New Exception(mvarError)

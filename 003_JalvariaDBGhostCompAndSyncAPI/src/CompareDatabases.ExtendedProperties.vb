@@ -53,7 +53,7 @@ Partial Friend Class CompareDatabases
                     'ignore the schema
                     If Schema.Length Then Throw New Exception("Schema is required to be empty for " & ObjectType.ToString & ".")
 
-                    If mvarTSQL.SourceServerVersion >= 9 Then
+                    If mvarTSQL.SourceServerVersion >= SQL2005_VN Then
                         ' Every branch must return the same column names (epname, bin, nvar, var,
                         ' schema, name, cname, dtype, class), because the row loop reads them by
                         ' name for every object type. nvar holds the varchar(8000) conversion and
@@ -73,7 +73,7 @@ Partial Friend Class CompareDatabases
                     'ignore the schema
                     If Schema.Length Then Throw New Exception("Schema is required to be empty for " & ObjectType.ToString & ".")
 
-                    If mvarTSQL.SourceServerVersion >= 9 Then
+                    If mvarTSQL.SourceServerVersion >= SQL2005_VN Then
                         sb.Append("select epname=ep.name,bin=convert(varbinary(8000),ep.value),nvar=convert(varchar(8000),ep.value),[var]=convert(nvarchar(4000),ep.value),[schema]=null")
                         sb.Append(",sp.name,cname=null,dtype=sql_variant_property(ep.value,'BaseType'),ep.class")
                         sb.Append(" from sys.extended_properties ep join sys.assemblies sp on sp.assembly_id=ep.major_id and ep.class=5")
@@ -86,7 +86,7 @@ Partial Friend Class CompareDatabases
                     'ignore the childname
                     If ChildName.Length Then Throw New Exception("ChildName is required to be empty for " & ObjectType.ToString & ".")
 
-                    If mvarTSQL.SourceServerVersion >= 9 Then
+                    If mvarTSQL.SourceServerVersion >= SQL2005_VN Then
                         sb.Append("select epname=ep.name,bin=convert(varbinary(8000),ep.value),nvar=convert(varchar(8000),ep.value),[var]=convert(nvarchar(4000),ep.value),[schema]=schema_name(sp.schema_id)")
                         sb.Append(",sp.name,cname=null,dtype=sql_variant_property(ep.value,'BaseType'),ep.class")
                         sb.Append(" from sys.extended_properties ep join sys.xml_schema_collections sp on sp.xml_collection_id=ep.major_id and ep.class=10")
@@ -102,7 +102,7 @@ Partial Friend Class CompareDatabases
                     'ignore the schema
                     If Schema.Length Then Throw New Exception("Schema is required to be empty for " & ObjectType.ToString & ".")
 
-                    If mvarTSQL.SourceServerVersion >= 9 Then
+                    If mvarTSQL.SourceServerVersion >= SQL2005_VN Then
                         sb.Append("select epname=ep.name,bin=convert(varbinary(8000),ep.value),nvar=convert(varchar(8000),ep.value),[var]=convert(nvarchar(4000),ep.value),[schema]=null")
                         sb.Append(",sp.name,cname=null,dtype=sql_variant_property(ep.value,'BaseType'),ep.class")
                         ' This query already contains a WHERE clause. db_Schema is one of the
@@ -119,7 +119,7 @@ Partial Friend Class CompareDatabases
                     'ignore the schema
                     If Schema.Length Then Throw New Exception("Schema is required to be empty for " & ObjectType.ToString & ".")
 
-                    If mvarTSQL.SourceServerVersion >= 9 Then
+                    If mvarTSQL.SourceServerVersion >= SQL2005_VN Then
                         sb.Append("select epname=ep.name,bin=convert(varbinary(8000),ep.value),nvar=convert(varchar(8000),ep.value),[var]=convert(nvarchar(4000),ep.value),[schema]=null")
                         sb.Append(",sp.name,cname=null,dtype=sql_variant_property(ep.value,'BaseType'),ep.class")
                         ' parent_class 0 keeps database-level DDL triggers. Triggers on tables and
@@ -135,7 +135,7 @@ Partial Friend Class CompareDatabases
                     'ignore the childname
                     If ChildName.Length Then Throw New Exception("ChildName is required to be empty for " & ObjectType.ToString & ".")
 
-                    If mvarTSQL.SourceServerVersion >= 9 Then
+                    If mvarTSQL.SourceServerVersion >= SQL2005_VN Then
                         sb.Append("select epname=ep.name,bin=convert(varbinary(8000),ep.value),nvar=convert(varchar(8000),ep.value),[var]=convert(nvarchar(4000),ep.value),[schema]=schema_name(schema_id)")
                         sb.Append(",sp.name,cname=null,dtype=sql_variant_property(ep.value,'BaseType'),ep.class")
                         sb.Append(" from sys.extended_properties ep join sys.service_queues sp on sp.object_id=ep.major_id")
@@ -148,7 +148,7 @@ Partial Friend Class CompareDatabases
                     'ignore the childname
                     If ChildName.Length Then Throw New Exception("ChildName is required to be empty for " & ObjectType.ToString & ".")
 
-                    If mvarTSQL.SourceServerVersion >= 9 Then
+                    If mvarTSQL.SourceServerVersion >= SQL2005_VN Then
                         sb.Append("select epname=ep.name,bin=convert(varbinary(8000),ep.value),nvar=convert(varchar(8000),ep.value),[var]=convert(nvarchar(4000),ep.value),[schema]=schema_name(schema_id)")
                         sb.Append(",sp.name,cname=null,dtype=sql_variant_property(ep.value,'BaseType'),ep.class")
                         sb.Append(" from sys.extended_properties ep join sys.synonyms sp on sp.object_id=ep.major_id")
@@ -163,7 +163,7 @@ Partial Friend Class CompareDatabases
                     'ignore the schema
                     If Schema.Length Then Throw New Exception("Schema is required to be empty for " & ObjectType.ToString & ".")
                     
-                    If mvarTSQL.SourceServerVersion >= 9 Then
+                    If mvarTSQL.SourceServerVersion >= SQL2005_VN Then
                         sb.Append("select epname=ep.name,bin=convert(varbinary(8000),ep.value),nvar=convert(varchar(8000),ep.value),[var]=convert(nvarchar(4000),ep.value),[schema]=null")
                         sb.Append(",sp.name,cname=null,dtype=sql_variant_property(ep.value,'BaseType'),ep.class")
                         ' Types R and A are database roles and application roles. They are
@@ -183,7 +183,7 @@ Partial Friend Class CompareDatabases
                     'ignore the schema
                     If Schema.Length Then Throw New Exception("Schema is required to be empty for " & ObjectType.ToString & ".")
 
-                    If mvarTSQL.SourceServerVersion >= 9 Then
+                    If mvarTSQL.SourceServerVersion >= SQL2005_VN Then
                         sb.Append("select epname=ep.name,bin=convert(varbinary(8000),ep.value),nvar=convert(varchar(8000),ep.value),[var]=convert(nvarchar(4000),ep.value),[schema]=null")
                         sb.Append(",sp.name,cname=null,dtype=sql_variant_property(ep.value,'BaseType'),ep.class")
                         sb.Append(" from sys.extended_properties ep join sys.database_principals sp on sp.principal_id=ep.major_id and sp.[type] in ('R','A') and ep.class=4") ' sys.database_principals 
@@ -198,7 +198,7 @@ Partial Friend Class CompareDatabases
                     'ignore the childname
                     If ChildName.Length Then Throw New Exception("ChildName is required to be empty for " & ObjectType.ToString & ".")
 
-                    If mvarTSQL.SourceServerVersion >= 9 Then
+                    If mvarTSQL.SourceServerVersion >= SQL2005_VN Then
                         sb.Append("select epname=ep.name,bin=convert(varbinary(8000),ep.value),nvar=convert(varchar(8000),ep.value),[var]=convert(nvarchar(4000),ep.value),[schema]=schema_name(sp.[schema_id])")
                         sb.Append(",sp.name,cname=null,dtype=sql_variant_property(ep.value,'BaseType'),ep.class")
                         sb.Append(" from sys.extended_properties ep join sys.objects sp on sp.[object_id]=ep.major_id and sp.[type]=N'R' and sp.parent_object_id=0") 'sys.objects 
@@ -213,7 +213,7 @@ Partial Friend Class CompareDatabases
                     'ignore the childname
                     If ChildName.Length Then Throw New Exception("ChildName is required to be empty for " & ObjectType.ToString & ".")
 
-                    If mvarTSQL.SourceServerVersion >= 9 Then
+                    If mvarTSQL.SourceServerVersion >= SQL2005_VN Then
                         sb.Append("select epname=ep.name,bin=convert(varbinary(8000),ep.value),nvar=convert(varchar(8000),ep.value),[var]=convert(nvarchar(4000),ep.value),[schema]=schema_name(sp.[schema_id])")
                         sb.Append(",sp.name,cname=null,dtype=sql_variant_property(ep.value,'BaseType'),ep.class")
                         ' Standalone defaults and default constraints share type D.
@@ -231,7 +231,7 @@ Partial Friend Class CompareDatabases
                     'ignore the childname
                     If ChildName.Length Then Throw New Exception("ChildName is required to be empty for " & ObjectType.ToString & ".")
 
-                    If mvarTSQL.SourceServerVersion >= 9 Then
+                    If mvarTSQL.SourceServerVersion >= SQL2005_VN Then
                         sb.Append("select epname=ep.name,bin=convert(varbinary(8000),ep.value),nvar=convert(varchar(8000),ep.value),[var]=convert(nvarchar(4000),ep.value),[schema]=schema_name(sp.[schema_id])")
                         sb.Append(",sp.name,cname=null,dtype=sql_variant_property(ep.value,'BaseType'),ep.class")
                         sb.Append(" from sys.extended_properties ep join sys.types sp on sp.user_type_id=ep.major_id")
@@ -248,7 +248,7 @@ Partial Friend Class CompareDatabases
                     'ignore the childname
                     If ChildName.Length Then Throw New Exception("ChildName is required to be empty for " & ObjectType.ToString & ".")
 
-                    If mvarTSQL.SourceServerVersion >= 9 Then
+                    If mvarTSQL.SourceServerVersion >= SQL2005_VN Then
                         sb.Append("select epname=ep.name,bin=convert(varbinary(8000),ep.value),nvar=convert(varchar(8000),ep.value),[var]=convert(nvarchar(4000),ep.value),[schema]=schema_name(sp.[schema_id])")
                         sb.Append(",sp.name,cname=par.name,dtype=sql_variant_property(ep.value,'BaseType'),ep.class")
                         sb.Append(" from sys.extended_properties ep join sys.procedures sp on sp.[object_id]=ep.major_id left join sys.parameters par on par.[object_id]=ep.major_id and par.parameter_id=ep.minor_id")
@@ -266,7 +266,7 @@ Partial Friend Class CompareDatabases
                     'ignore the childname
                     If ChildName.Length Then Throw New Exception("ChildName is required to be empty for " & ObjectType.ToString & ".")
 
-                    If mvarTSQL.SourceServerVersion >= 9 Then
+                    If mvarTSQL.SourceServerVersion >= SQL2005_VN Then
                         sb.Append("select epname=ep.name,bin=convert(varbinary(8000),ep.value),nvar=convert(varchar(8000),ep.value),[var]=convert(nvarchar(4000),ep.value),[schema]=schema_name(sp.[schema_id])")
                         ' Class 2 rows name a parameter and other rows name a column of a
                         ' table-valued function. Both left joins key on minor_id, and the CASE
@@ -285,7 +285,7 @@ Partial Friend Class CompareDatabases
                     'ignore the childname
                     If ChildName.Length Then Throw New Exception("ChildName is required to be empty for " & ObjectType.ToString & ".")
 
-                    If mvarTSQL.SourceServerVersion >= 9 Then
+                    If mvarTSQL.SourceServerVersion >= SQL2005_VN Then
                         sb.Append("select epname=ep.name,bin=convert(varbinary(8000),ep.value),nvar=convert(varchar(8000),ep.value),[var]=convert(nvarchar(4000),ep.value),[schema]=schema_name(sp.[schema_id])")
                         sb.Append(",sp.name,cname=case when ep.class=2 then par.name else sc.name end,dtype=sql_variant_property(ep.value,'BaseType'),ep.class")
                         sb.Append(" from sys.extended_properties ep join sys.objects sp on sp.[object_id]=ep.major_id and sp.[type] in ('AF')")
@@ -297,7 +297,7 @@ Partial Friend Class CompareDatabases
                     'ignore the childname
                     If ChildName.Length Then Throw New Exception("ChildName is required to be empty for " & ObjectType.ToString & ".")
 
-                    If mvarTSQL.SourceServerVersion >= 9 Then
+                    If mvarTSQL.SourceServerVersion >= SQL2005_VN Then
                         sb.Append("select epname=ep.name,bin=convert(varbinary(8000),ep.value),nvar=convert(varchar(8000),ep.value),[var]=convert(nvarchar(4000),ep.value),[schema]=schema_name(convert(int,objectpropertyex(sp.parent_id,'SchemaId')))")
                         ' name is the parent table or view and cname is the trigger, so the
                         ' statement nests the trigger under its parent. istable decides between
@@ -315,7 +315,7 @@ Partial Friend Class CompareDatabases
                     'ignore the childname
                     If ChildName.Length Then Throw New Exception("ChildName is required to be empty for " & ObjectType.ToString & ".")
 
-                    If mvarTSQL.SourceServerVersion >= 9 Then
+                    If mvarTSQL.SourceServerVersion >= SQL2005_VN Then
                         sb.Append("select epname=ep.name,bin=convert(varbinary(8000),ep.value),nvar=convert(varchar(8000),ep.value),[var]=convert(nvarchar(4000),ep.value)")
                         ' Each left join is gated on its own class, so at most one of sc and si
                         ' matches and the CASE returns that name.
@@ -338,7 +338,7 @@ Partial Friend Class CompareDatabases
                     'ignore the childname
                     If ChildName.Length Then Throw New Exception("ChildName is required to be empty for " & ObjectType.ToString & ".")
 
-                    If mvarTSQL.SourceServerVersion >= 9 Then
+                    If mvarTSQL.SourceServerVersion >= SQL2005_VN Then
                         sb.Append("select epname=ep.name,bin=convert(varbinary(8000),ep.value),nvar=convert(varchar(8000),ep.value),[var]=convert(nvarchar(4000),ep.value)")
                         ' major_id and minor_id are selected only so that the ORDER BY after the
                         ' UNION can use them.
@@ -380,7 +380,7 @@ Partial Friend Class CompareDatabases
                 Case CompareDatabases.DatabaseObjectTypes.db_TableIndex
 
                     'used to add extended properties to TableIndexes
-                    If mvarTSQL.SourceServerVersion >= 9 Then
+                    If mvarTSQL.SourceServerVersion >= SQL2005_VN Then
                         sb.Append("select epname=ep.name,bin=convert(varbinary(8000),ep.value),nvar=convert(varchar(8000),ep.value),[var]=convert(nvarchar(4000),ep.value)")
                         ' Key constraints carry their properties on the constraint object, so they
                         ' are tagged class -1 and come out as CONSTRAINT. Indexes come from the
@@ -418,7 +418,7 @@ Partial Friend Class CompareDatabases
                         Throw New Exception("Schema, ObjectName and ChildName are required for " & ObjectType.ToString & ".")
                     End If
 
-                    If mvarTSQL.SourceServerVersion >= 9 Then
+                    If mvarTSQL.SourceServerVersion >= SQL2005_VN Then
                         sb.Append("select epname=ep.name,bin=convert(varbinary(8000),ep.value),nvar=convert(varchar(8000),ep.value),[var]=convert(nvarchar(4000),ep.value)")
                         sb.Append(",[schema]=schema_name(sp.[schema_id]),sp.name,cname=si.name,dtype=sql_variant_property(ep.value,'BaseType'),ep.class")
                         sb.Append(" from sys.extended_properties ep join sys.tables sp on sp.[object_id]=ep.major_id")
@@ -434,12 +434,12 @@ Partial Friend Class CompareDatabases
                     ' chooses it.
                     sb.Append(" where si.name='" & ChildName & "'")
                     sb.Append(" and ep.")
-                    sb.Append(IIf(mvarTSQL.SourceServerVersion >= 9, "major_id", "id"))
+                    sb.Append(IIf(mvarTSQL.SourceServerVersion >= SQL2005_VN, "major_id", "id"))
                     sb.Append("=object_id('[" & Schema & "].[" & ObjectName & "]')")
 
                 Case CompareDatabases.DatabaseObjectTypes.db_CheckConstraint
 
-                    If mvarTSQL.SourceServerVersion >= 9 Then
+                    If mvarTSQL.SourceServerVersion >= SQL2005_VN Then
                         sb.Append("select epname=ep.name,bin=convert(varbinary(8000),ep.value),nvar=convert(varchar(8000),ep.value),[var]=convert(nvarchar(4000),ep.value)")
                         sb.Append(",[schema]=schema_name(sp.[schema_id]),[name]=object_name(sp.parent_object_id),cname=sp.name,dtype=sql_variant_property(ep.value,'BaseType'),ep.class")
                         sb.Append(" from sys.extended_properties ep join sys.check_constraints sp on sp.[object_id]=ep.major_id")
@@ -456,7 +456,7 @@ Partial Friend Class CompareDatabases
 
                 Case CompareDatabases.DatabaseObjectTypes.db_ForeignKeyConstraint
 
-                    If mvarTSQL.SourceServerVersion >= 9 Then
+                    If mvarTSQL.SourceServerVersion >= SQL2005_VN Then
                         sb.Append("select epname=ep.name,bin=convert(varbinary(8000),ep.value),nvar=convert(varchar(8000),ep.value),[var]=convert(nvarchar(4000),ep.value)")
                         sb.Append(",[schema]=schema_name(sp.[schema_id]),[name]=object_name(sp.parent_object_id),cname=sp.name,dtype=sql_variant_property(ep.value,'BaseType'),ep.class")
                         sb.Append(" from sys.extended_properties ep join sys.foreign_keys sp on sp.[object_id]=ep.major_id")
@@ -474,7 +474,7 @@ Partial Friend Class CompareDatabases
                         Throw New Exception("Schema,ObjectName and ChildName are required for " & ObjectType.ToString & ".")
                     End If
 
-                    If mvarTSQL.SourceServerVersion >= 9 Then
+                    If mvarTSQL.SourceServerVersion >= SQL2005_VN Then
                         sb.Append("select epname=ep.name,bin=convert(varbinary(8000),ep.value),nvar=convert(varchar(8000),ep.value),[var]=convert(nvarchar(4000),ep.value)")
                         ' Schema and ObjectName are returned as literals instead of being read
                         ' from the catalog, so each row carries exactly the names the caller
@@ -536,7 +536,7 @@ Partial Friend Class CompareDatabases
                         ' ep.major_id=object_id('[dbo].[O''Brien]'). On SQL 2000 the column is
                         ' ep.id.
                         sb.Append(" where ep.")
-                        sb.Append(IIf(mvarTSQL.SourceServerVersion >= 9, "major_id", "id"))
+                        sb.Append(IIf(mvarTSQL.SourceServerVersion >= SQL2005_VN, "major_id", "id"))
                         sb.Append("=object_id('[" & Schema & "].[" & ObjectName & "]')")
                     Else
                         ' Setting only one of the two is rejected. Leaving both empty returns
@@ -645,7 +645,7 @@ Partial Friend Class CompareDatabases
                     Case CompareDatabases.DatabaseObjectTypes.db_ServiceBrokerMessageType
                         sb.Append("MESSAGE TYPE")
                     Case Else
-                        If mvarTSQL.SourceServerVersion >= 9 Then
+                        If mvarTSQL.SourceServerVersion >= SQL2005_VN Then
                             sb.Append("SCHEMA")
                         Else
                             'SQL 2000
@@ -664,7 +664,7 @@ Partial Friend Class CompareDatabases
                 ' These types stop at level0 with their own name there. All other types write the
                 ' schema at level0 and continue to level1. On SQL 2000 a user-defined type also
                 ' stops here, for example @level0type=N'TYPE',@level0name=N'PhoneNumber'.
-                If (ObjectType = CompareDatabases.DatabaseObjectTypes.db_UserDefinedDataType And mvarTSQL.SourceServerVersion <= 8) _
+                If (ObjectType = CompareDatabases.DatabaseObjectTypes.db_UserDefinedDataType And mvarTSQL.SourceServerVersion <= SQL2000_VN) _
                Or ObjectType = CompareDatabases.DatabaseObjectTypes.db_DatabaseRole Or ObjectType = CompareDatabases.DatabaseObjectTypes.db_User Or ObjectType = CompareDatabases.DatabaseObjectTypes.db_DDLTrigger _
                Or ObjectType = CompareDatabases.DatabaseObjectTypes.db_Schema Or ObjectType = CompareDatabases.DatabaseObjectTypes.db_Assembly Or ObjectType = CompareDatabases.DatabaseObjectTypes.db_ServiceBrokerMessageType Then
                     sb.Append(dr("name").ToString.Replace("'", "''")) 'if Schema then just putting the owner name in the <name> field

@@ -30,7 +30,7 @@ Partial Friend Class CompareDatabases
             Case ExtendedPropertySQLObject.exDATABASE
                 ' Major version 9 is SQL Server 2005, the first release with
                 ' sys.extended_properties. Older servers only have sysproperties.
-                If mvarServerTargetMajorVersion >= 9 Then
+                If mvarServerTargetMajorVersion >= SQL2005_VN Then
                     If GetValues Then
                         ' BaseType names the sql_variant base type of the value, so the stored
                         ' type is returned alongside the value itself. class=0 limits rows to
@@ -52,7 +52,7 @@ Partial Friend Class CompareDatabases
                 If mvarServerSourceMajorVersion = mvarServerTargetMajorVersion Then
                     SQL_Source = SQL_Target
                 Else
-                    If mvarServerSourceMajorVersion >= 9 Then
+                    If mvarServerSourceMajorVersion >= SQL2005_VN Then
                         If GetValues Then
                             SQL_Source = "select property_name=[name]," & "property_value=[value]," & "BaseType=convert(sysname,sql_variant_property([value],'BaseType'))" & " from sys.extended_properties where class=0"
                         Else
@@ -85,7 +85,7 @@ Partial Friend Class CompareDatabases
                     strSQL_Target = "select schema_name=user_name(so.uid)," & "[object_name]=so.[name]," & "property_name=ep.[name]" & " from sysproperties ep" & " join sysobjects so" & " on so.[id]=ep.[id]" & "where so.[type]='D'" & " and objectproperty(so.id,'IsDefault')=1"
                 End If
 
-                If mvarServerTargetMajorVersion >= 9 Then
+                If mvarServerTargetMajorVersion >= SQL2005_VN Then
                     ' Despite the names, strSQL_Source holds the catalog-view form and
                     ' strSQL_Target holds the legacy sysobjects/sysproperties form. Each server
                     ' gets the form that matches its own major version, whichever role it plays.
@@ -97,7 +97,7 @@ Partial Friend Class CompareDatabases
                 ' The source's form is chosen from its own version, independently of the target. A
                 ' 2005+ source compared with an older target runs the catalog-view query on one
                 ' side and the legacy query on the other.
-                If mvarServerSourceMajorVersion >= 9 Then
+                If mvarServerSourceMajorVersion >= SQL2005_VN Then
                     SQL_Source = strSQL_Source
                 Else
                     SQL_Source = strSQL_Target
@@ -107,7 +107,7 @@ Partial Friend Class CompareDatabases
 
                 'Scalar Function
             Case ExtendedPropertySQLObject.exFUNCTION
-                If mvarServerTargetMajorVersion >= 9 Then
+                If mvarServerTargetMajorVersion >= SQL2005_VN Then
                     If GetValues Then
                         ' FN, IF and TF are scalar, inline and multi-statement table functions; FS
                         ' and FT are their CLR counterparts. minor_id=0 drops properties on
@@ -131,7 +131,7 @@ Partial Friend Class CompareDatabases
                 If mvarServerSourceMajorVersion = mvarServerTargetMajorVersion Then
                     SQL_Source = SQL_Target
                 Else
-                    If mvarServerSourceMajorVersion >= 9 Then
+                    If mvarServerSourceMajorVersion >= SQL2005_VN Then
                         If GetValues Then
                             SQL_Source = "select schema_name=schema_name(so.schema_id)," & "[object_name]=so.[name]," & "property_name=ep.[name]," & "property_value=ep.[value]," & "BaseType=convert(sysname,sql_variant_property(ep.value,'BaseType'))" & "from sys.extended_properties ep" & " join sys.objects so" & " on so.[object_id]=ep.major_id" & " where [type]in('FN','IF','TF','FS','FT')" & "and ep.minor_id=0" & " and ep.[name]!='microsoft_database_tools_support'"
                         Else
@@ -157,7 +157,7 @@ Partial Friend Class CompareDatabases
 
                 ' CLR aggregates exist only from version 9, so only the target version is tested
                 ' and the source reuses the same text.
-                If mvarServerTargetMajorVersion >= 9 Then
+                If mvarServerTargetMajorVersion >= SQL2005_VN Then
                     If GetValues Then
                         SQL_Target = "select schema_name=schema_name(so.schema_id)," & "[object_name]=so.[name]," & "property_name=ep.[name]," & "property_value=ep.[value]," & "BaseType=convert(sysname,sql_variant_property(ep.value,'BaseType'))" & " from sys.extended_properties ep" & " join sys.objects so" & " on so.[object_id]=ep.major_id" & " where [type]in('AF')" & "and ep.minor_id=0" & " and ep.[name]!='microsoft_database_tools_support'"
                     Else
@@ -171,7 +171,7 @@ Partial Friend Class CompareDatabases
 
                 'Procedure
             Case ExtendedPropertySQLObject.exPROCEDURE
-                If mvarServerTargetMajorVersion >= 9 Then
+                If mvarServerTargetMajorVersion >= SQL2005_VN Then
                     If GetValues Then
                         ' P, PC and X cover T-SQL, CLR and extended stored procedures.
                         SQL_Target = "select schema_name=schema_name(so.schema_id)," & "[object_name]=so.[name]," & "property_name=ep.[name]," & "property_value=ep.[value]," & "BaseType=convert(sysname,sql_variant_property(ep.value,'BaseType'))" & "from sys.extended_properties ep" & " join sys.objects so" & " on so.[object_id]=ep.major_id" & " where [type]in('P','PC','X')" & "and ep.minor_id=0" & " and ep.[name]!='microsoft_database_tools_support'"
@@ -190,7 +190,7 @@ Partial Friend Class CompareDatabases
                 If mvarServerSourceMajorVersion = mvarServerTargetMajorVersion Then
                     SQL_Source = SQL_Target
                 Else
-                    If mvarServerSourceMajorVersion >= 9 Then
+                    If mvarServerSourceMajorVersion >= SQL2005_VN Then
                         If GetValues Then
                             SQL_Source = "select schema_name=schema_name(so.schema_id)," & "[object_name]=so.[name]," & "property_name=ep.[name]," & "property_value=ep.[value]," & "BaseType=convert(sysname,sql_variant_property(ep.value,'BaseType'))" & "from sys.extended_properties ep" & " join sys.objects so" & " on so.[object_id]=ep.major_id" & " where [type]in('P','PC','X')" & "and ep.minor_id=0" & " and ep.[name]!='microsoft_database_tools_support'"
                         Else
@@ -210,7 +210,7 @@ Partial Friend Class CompareDatabases
             Case ExtendedPropertySQLObject.exRULE
                 ' Rules, like defaults, get no minor_id filter, so every property whose major id
                 ' is the object is read.
-                If mvarServerTargetMajorVersion >= 9 Then
+                If mvarServerTargetMajorVersion >= SQL2005_VN Then
                     If GetValues Then
                         SQL_Target = "select schema_name=schema_name(so.schema_id)," & "[object_name]=so.[name]," & "property_name=ep.[name]," & "property_value=ep.[value]," & "BaseType=convert(sysname,sql_variant_property(ep.value,'BaseType'))" & "from sys.extended_properties ep" & " join sys.objects so" & " on so.[object_id]=ep.major_id" & " where [type]='R'"
                     Else
@@ -227,7 +227,7 @@ Partial Friend Class CompareDatabases
                 If mvarServerSourceMajorVersion = mvarServerTargetMajorVersion Then
                     SQL_Source = SQL_Target
                 Else
-                    If mvarServerSourceMajorVersion >= 9 Then
+                    If mvarServerSourceMajorVersion >= SQL2005_VN Then
                         If GetValues Then
                             SQL_Source = "select schema_name=schema_name(so.schema_id)," & "[object_name]=so.[name]," & "property_name=ep.[name]," & "property_value=ep.[value]," & "BaseType=convert(sysname,sql_variant_property(ep.value,'BaseType'))" & "from sys.extended_properties ep" & " join sys.objects so" & " on so.[object_id]=ep.major_id" & " where [type]='R'"
                         Else
@@ -250,7 +250,7 @@ Partial Friend Class CompareDatabases
                 ' indexes. The two are never combined in one query.
                 If ObjectLevel = CompareExtPropLevel.Comparelevel1 Then
                     'Table
-                    If mvarServerTargetMajorVersion >= 9 Then
+                    If mvarServerTargetMajorVersion >= SQL2005_VN Then
                         ' The query is built in pieces so the optional value columns and the
                         ' version-dependent join and filters land in the right places of one
                         ' statement.
@@ -293,7 +293,7 @@ Partial Friend Class CompareDatabases
                     If mvarServerSourceMajorVersion = mvarServerTargetMajorVersion Then
                         SQL_Source = SQL_Target
                     Else
-                        If mvarServerSourceMajorVersion >= 9 Then
+                        If mvarServerSourceMajorVersion >= SQL2005_VN Then
                             ' This mirrors the target branch, but every version test uses the
                             ' source's major version, so each server is only asked for columns it
                             ' has.
@@ -326,7 +326,7 @@ Partial Friend Class CompareDatabases
                     strOrderBy = " order by schema_name,[object_name],property_name "
                 Else
                     'All Childs
-                    If mvarServerTargetMajorVersion >= 9 Then
+                    If mvarServerTargetMajorVersion >= SQL2005_VN Then
                         If GetValues Then
                             ' Setting Nothing discards the caller's value, and &= then treats
                             ' Nothing as an empty string. Every UNION ALL branch must return the
@@ -584,7 +584,7 @@ Partial Friend Class CompareDatabases
                     If mvarServerSourceMajorVersion = mvarServerTargetMajorVersion Then
                         SQL_Source = SQL_Target
                     Else
-                        If mvarServerSourceMajorVersion >= 9 Then
+                        If mvarServerSourceMajorVersion >= SQL2005_VN Then
                             If GetValues Then
                                 SQL_Source = Nothing
                                 'Column
@@ -828,7 +828,7 @@ Partial Friend Class CompareDatabases
 
                 'User defined data type
             Case ExtendedPropertySQLObject.exUDDT
-                If mvarServerTargetMajorVersion >= 9 Then
+                If mvarServerTargetMajorVersion >= SQL2005_VN Then
                     If GetValues Then
                         ' Class 6 rows belong to types. The join on user_type_id supplies the
                         ' type's schema and name.
@@ -849,7 +849,7 @@ Partial Friend Class CompareDatabases
                 If mvarServerSourceMajorVersion = mvarServerTargetMajorVersion Then
                     SQL_Source = SQL_Target
                 Else
-                    If mvarServerSourceMajorVersion >= 9 Then
+                    If mvarServerSourceMajorVersion >= SQL2005_VN Then
                         If GetValues Then
                             SQL_Source = "select schema_name=schema_name(st.schema_id)," & "[object_name]=st.[name]," & "property_name=ep.[name]," & "property_value=ep.[value]," & "BaseType=convert(sysname,sql_variant_property(ep.[value],'BaseType'))" & "from sys.extended_properties ep" & " join sys.types st" & " on st.user_type_id=ep.major_id" & " where ep.class=6"
                         Else
@@ -890,7 +890,7 @@ Partial Friend Class CompareDatabases
 
                 'View
             Case ExtendedPropertySQLObject.exVIEW
-                If mvarServerTargetMajorVersion >= 9 Then
+                If mvarServerTargetMajorVersion >= SQL2005_VN Then
                     If GetValues Then
                         ' minor_id=0 leaves out properties on view columns.
                         SQL_Target = "select schema_name=schema_name(so.schema_id)," & "[object_name]=so.[name]," & "property_name=ep.[name]," & "property_value=ep.[value]," & "BaseType=convert(sysname,sql_variant_property(ep.value,'BaseType'))" & "from sys.extended_properties ep" & " join sys.objects so" & " on so.[object_id]=ep.major_id" & " where [type]='V'" & "and ep.minor_id=0"
@@ -908,7 +908,7 @@ Partial Friend Class CompareDatabases
                 If mvarServerSourceMajorVersion = mvarServerTargetMajorVersion Then
                     SQL_Source = SQL_Target
                 Else
-                    If mvarServerSourceMajorVersion >= 9 Then
+                    If mvarServerSourceMajorVersion >= SQL2005_VN Then
                         If GetValues Then
                             SQL_Source = "select schema_name=schema_name(so.schema_id)," & "[object_name]=so.[name]," & "property_name=ep.[name]," & "property_value=ep.[value]," & "BaseType=convert(sysname,sql_variant_property(ep.value,'BaseType'))" & "from sys.extended_properties ep" & " join sys.objects so" & " on so.[object_id]=ep.major_id" & " where [type]='V'" & "and ep.minor_id=0"
                         Else

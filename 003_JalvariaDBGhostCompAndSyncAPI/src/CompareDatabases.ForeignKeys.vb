@@ -190,7 +190,7 @@ Partial Friend Class CompareDatabases
 
             ' Version 8 and below has no sys.foreign_keys. There the cascade properties return 1
             ' or 0, so 1 still means CASCADE when the script is built.
-            If ServerVersion <= 8 Then
+            If ServerVersion <= SQL2000_VN Then
                 tSQLstring = "select fkschema=user_name(objectproperty(fkeyid,'OwnerID'))," & _
                 "fktable=object_name(fkeyid)," & _
                 "fkname=object_name(constid)," & _

@@ -28,7 +28,7 @@ Partial Friend Class CompareDatabases
         Dim lst As New List(Of String)
         ' CREATE FULLTEXT INDEX syntax is used only when both servers are version 9 or later.
         ' Otherwise the script is built from the version 8 stored procedures.
-        If ServerTargetMajorVersion >= 9 And ServerSourceMajorVersion >= 9 Then
+        If ServerTargetMajorVersion >= SQL2005_VN And ServerSourceMajorVersion >= SQL2005_VN Then
             ' SQL Server 2005 or higher.
             sb.AppendLine("CREATE FULLTEXT INDEX ON " & QuotedIdentifier(ftc_idx.table_schema) & "." & QuotedIdentifier(ftc_idx.table_name))
             If ftc_idx.column_list.Count Then
@@ -111,7 +111,7 @@ Partial Friend Class CompareDatabases
     Friend Function GetFullTextIndexDropStatement(ByVal Schema As String, ByVal TableName As String) As String
         Dim sb As New StringBuilder
         Dim objName As String = QuotedIdentifier(Schema) & "." & QuotedIdentifier(TableName)
-        If ServerTargetMajorVersion >= 9 Then
+        If ServerTargetMajorVersion >= SQL2005_VN Then
             ' SQL Server 2005 or higher.
             sb.AppendLine("IF  EXISTS (SELECT * FROM sys.fulltext_indexes WHERE object_id = OBJECT_ID(N'" & LiteralText(objName) & "'))")
             sb.AppendLine("DROP FULLTEXT INDEX ON " & objName)
@@ -126,7 +126,7 @@ Partial Friend Class CompareDatabases
     Friend Function GetFullTextIndexDisableStatement(ByVal Schema As String, ByVal TableName As String) As String
         Dim sb As New StringBuilder
         Dim objName As String = QuotedIdentifier(Schema) & "." & QuotedIdentifier(TableName)
-        If ServerTargetMajorVersion >= 9 Then
+        If ServerTargetMajorVersion >= SQL2005_VN Then
             ' SQL Server 2005 or higher.
             sb.AppendLine("IF  EXISTS (SELECT * FROM sys.fulltext_indexes WHERE object_id = OBJECT_ID(N'" & LiteralText(objName) & "'))")
             sb.AppendLine("ALTER FULLTEXT INDEX ON " & objName & " DISABLE")
@@ -154,7 +154,7 @@ Partial Friend Class CompareDatabases
         End If
 
 
-        If ServerTargetMajorVersion >= 9 Then
+        If ServerTargetMajorVersion >= SQL2005_VN Then
             ' SQL Server 2005 or higher.
             sb.AppendLine("IF  EXISTS (SELECT * FROM sys.sysfulltextcatalogs WHERE name = N'" & SQLSafe & "')")
             sb.AppendLine("DROP FULLTEXT CATALOG " & QuotedIdentifier(ftcName))
@@ -178,7 +178,7 @@ Partial Friend Class CompareDatabases
 
     Friend Function GetFullTextCatalogCreateStatement(ByVal ftc As CompAndSync.FullTextCatalogProperties) As String
         Dim sb As New StringBuilder
-        If ServerTargetMajorVersion >= 9 And ServerSourceMajorVersion >= 9 Then
+        If ServerTargetMajorVersion >= SQL2005_VN And ServerSourceMajorVersion >= SQL2005_VN Then
             ' SQL Server 2005 or higher.
             sb.AppendLine("CREATE FULLTEXT CATALOG " & QuotedIdentifier(ftc.name))
             ' An empty path leaves out IN PATH.
@@ -297,7 +297,7 @@ Partial Friend Class CompareDatabases
             If Not mvarTSQL.ExecuteNoRs(Server, "if object_id('tempdb..#a')is not null drop table #a", strError) Then
                 Throw New Exception(strError)
             End If
-            If serverVersion >= 9 Then
+            If serverVersion >= SQL2005_VN Then
                 ' SQL Server 2005 or higher.
                 strSB.Append("select [name] into #a from sys.fulltext_catalogs")
             Else
@@ -325,7 +325,7 @@ Partial Friend Class CompareDatabases
                 If Not mvarTSQL.ExecuteNoRs(Server, "if object_id('tempdb..#a')is not null drop table #a", strError) Then
                     Throw New Exception(strError)
                 End If
-                If serverVersion >= 9 Then
+                If serverVersion >= SQL2005_VN Then
                     ' The false predicate makes SELECT INTO create an empty #a with the same
                     ' column type as the catalog name column, ready for the inserts below.
                     strParse = "select [name] into #a from sys.fulltext_catalogs where 1=2"
@@ -380,9 +380,9 @@ Partial Friend Class CompareDatabases
                 If Not mvarTSQL.ExecuteNoRs(Server, strParse, strError) Then
                     Throw New Exception(strError)
                 End If
-                If serverVersion >= 9 Then
+                If serverVersion >= SQL2005_VN Then
                     ' SQL Server 2005 or higher.
-                    If serverVersion = 9 Then
+                    If serverVersion = SQL2005_VN Then
                         ' In SQL 2005 paths for full text catalogs are in the .mdf file of the master db.
                         strParse = "select physical_name from master.sys.database_files where [type]=0"
                         If Not mvarTSQL.ExecuteWithRs(Server, strParse, strError, drReader) Then
@@ -418,11 +418,11 @@ Partial Friend Class CompareDatabases
 
                     ' Above version 9 the path is never kept, so IN PATH is not scripted for
                     ' those servers.
-                    If drReader.IsDBNull(1) Or serverVersion > 9 Then
+                    If drReader.IsDBNull(1) Or serverVersion > SQL2005_VN Then
                         objKeyValueObject.path = String.Empty
                     Else
                         objKeyValueObject.path = CStr(drReader(1))
-                        If serverVersion >= 9 Then
+                        If serverVersion >= SQL2005_VN Then
                             ' SQL Server 2005 or higher.
                             If objKeyValueObject.path.Contains(objKeyValueObject.name) Then
                                 ' When the stored path ends in "\" plus the catalog name, that
@@ -492,7 +492,7 @@ Partial Friend Class CompareDatabases
         Else
             SQLSafe = login.name
         End If
-        If version >= 9 Then
+        If version >= SQL2005_VN Then
             ' SQL Server 2005 or higher.
             If ServerTargetEdition <> TSQL.ServerEdition.SQLAzure Then
                 sb.AppendLine("IF NOT EXISTS (SELECT * FROM sys.server_principals WHERE name = N'" & SQLSafe & "')")
@@ -566,7 +566,7 @@ Partial Friend Class CompareDatabases
         lst.Add(sb.ToString)
 
         ' Disabling a login is scripted only for version 9 or later.
-        If login.is_disabled And version >= 9 Then
+        If login.is_disabled And version >= SQL2005_VN Then
             ' SQL 2005 or later.
             lst.Add("ALTER LOGIN " & QuotedIdentifier(login.name) & " DISABLE")
         End If

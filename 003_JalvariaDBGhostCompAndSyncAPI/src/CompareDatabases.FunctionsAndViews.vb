@@ -17,7 +17,7 @@ Partial Friend Class CompareDatabases
     Private Sub FillSourceFunctionsDictionary(ByVal Filter As List(Of CreateObjectScripts.SchemaObjectNameType), ByVal GetColumnOutputAndReferences As Boolean)
         If g_dicFunctionsSource.Count = 0 Then
             g_dicFunctionsSource = GetSPorUDFDefinitions(True, TSQL.Server.Source, Filter)
-            If mvarServerSourceMajorVersion >= 9 And g_oUserSettings.Task <> CompAndSync.ProcessTasks.EncryptDatabase Then
+            If mvarServerSourceMajorVersion >= SQL2005_VN And g_oUserSettings.Task <> CompAndSync.ProcessTasks.EncryptDatabase Then
                 If Filter.Count <> 0 Then
                     'check if filter contained clr functions
                     If g_dicFunctionsSource.Count <> Filter.Count Then
@@ -119,7 +119,7 @@ Partial Friend Class CompareDatabases
                     ' From version 9, objects tagged with the microsoft_database_tools_support
                     ' extended property are excluded. Before 9, scalar functions ('FN') are
                     ' included too.
-                    If ServerVersion >= 9 Then
+                    If ServerVersion >= SQL2005_VN Then
                         SQL = "select id=p.[object_id] into #a from sys.objects p " & _
                               "left join (select distinct major_id from sys.extended_properties where minor_id=0 and [name]='microsoft_database_tools_support')e on e.major_id=p.[object_id] " & _
                               "where e.major_id is null and p.is_ms_shipped=0 and p.[type] in ('FT','IF','TF')"
@@ -203,7 +203,7 @@ Partial Friend Class CompareDatabases
                         Throw New System.Exception(SQLError)
                     End If
                 End If
-                If ServerVersion <= 8 Then
+                If ServerVersion <= SQL2000_VN Then
                     SQL = "select su.name,so.name,sc.name " & _
                            "from syscolumns sc " & _
                               "join sysobjects so on so.id=sc.id " & _
@@ -395,7 +395,7 @@ Partial Friend Class CompareDatabases
         End If
         ' CLR definitions are appended to the target list only for version 9 and later, not on
         ' Azure.
-        If mvarServerTargetMajorVersion >= 9 And ServerTargetEdition <> TSQL.ServerEdition.SQLAzure Then
+        If mvarServerTargetMajorVersion >= SQL2005_VN And ServerTargetEdition <> TSQL.ServerEdition.SQLAzure Then
             If IsFunction Then
                 GetCLRFunctionDefinitions(String.Empty, String.Empty, TSQL.Server.Target, dicSpsTarget, False)
             Else

@@ -175,7 +175,7 @@ Partial Friend Class CompareDatabases
 			If Not oIndex.is_statistics Then
 				' And binds tighter than Or, so this reads (both servers at version 9 or later) Or
 				' partitioned.
-				If mvarTSQL.SourceServerVersion >= 9 And mvarTSQL.TargetServerVersion >= 9 _
+				If mvarTSQL.SourceServerVersion >= SQL2005_VN And mvarTSQL.TargetServerVersion >= SQL2005_VN _
 					Or oIndex.partitioning_columns.Length <> 0 Then
 					' Featuring partitions - new syntax!
 					If oIndex.included_columns.Length Then
@@ -330,7 +330,7 @@ Partial Friend Class CompareDatabases
 		' Each version adds the columns it supports. From 11, FileTables are excluded, and from
 		' 13, temporal history tables (temporal_type 1) are excluded too. Before 9, only
 		' sysobjects is available.
-		If mvarServerTargetMajorVersion >= 9 Then
+		If mvarServerTargetMajorVersion >= SQL2005_VN Then
 			If mvarServerTargetMajorVersion >= SQL2016_VN Then 'support for new temporal_type column (2016_VN = 13)
 				strSQL = "if exists(select 1 from sys.tables where is_ms_shipped=0 and is_filetable=0 and isnull(temporal_type,0) <> 1) select 1 else select 0"
 			ElseIf mvarServerTargetMajorVersion >= SQL2012_VN Then 'support for FileTables (2012_VN = 11)
@@ -384,7 +384,7 @@ Partial Friend Class CompareDatabases
 
 					' Source
 					If Not String.IsNullOrEmpty(g_oUserSettings.dbSource) Then
-						If ServerSourceMajorVersion >= 9 And mvarServerSourceEdition <> TSQL.ServerEdition.SQLAzure Then
+						If ServerSourceMajorVersion >= SQL2005_VN And mvarServerSourceEdition <> TSQL.ServerEdition.SQLAzure Then
 
 							If Not mvarTSQL.ExecuteWithRs(TSQL.Server.Source, lstrSQL, lstrErr, lrdrReader) Then
 								Throw New Exception(lstrErr)
@@ -408,7 +408,7 @@ Partial Friend Class CompareDatabases
 
 					' Target
 					If Not String.IsNullOrEmpty(g_oUserSettings.dbTarget) Then
-						If ServerTargetMajorVersion >= 9 And mvarServerTargetEdition <> TSQL.ServerEdition.SQLAzure Then
+						If ServerTargetMajorVersion >= SQL2005_VN And mvarServerTargetEdition <> TSQL.ServerEdition.SQLAzure Then
 
 							If Not mvarTSQL.ExecuteWithRs(TSQL.Server.Target, lstrSQL, lstrErr, lrdrReader) Then
 								Throw New Exception(lstrErr)

@@ -84,7 +84,7 @@ ByVal IsTable As Boolean, ByVal IsConstraint As Boolean, ByVal Filter As List(Of
                 ' From major version 9 up the catalog views are used, and below that the SQL 2000
                 ' system tables. The Azure query runs as one statement without temp tables or data
                 ' space names.
-                If nVN >= 9 Then
+                If nVN >= SQL2005_VN Then
 
                     If ServerEdit = ServerEdition.SQLAzure Then
 
@@ -508,9 +508,9 @@ ByVal IsTable As Boolean, ByVal IsConstraint As Boolean, ByVal Filter As List(Of
 
             ' Major version 9 and up uses the catalog views, and older servers use sysusers and
             ' sysmembers.
-            Dim sSQLTarget As String = IIf(mvarServerTargetMajorVersion >= 9, sSQL2005, sSQL80)
+            Dim sSQLTarget As String = IIf(mvarServerTargetMajorVersion >= SQL2005_VN, sSQL2005, sSQL80)
             ' When both servers share a major version, the target's query is reused as is.
-            Dim sSQLSource As String = IIf(mvarServerSourceMajorVersion = mvarServerTargetMajorVersion, sSQLTarget, IIf(mvarServerSourceMajorVersion >= 9, sSQL2005, sSQL80))
+            Dim sSQLSource As String = IIf(mvarServerSourceMajorVersion = mvarServerTargetMajorVersion, sSQLTarget, IIf(mvarServerSourceMajorVersion >= SQL2005_VN, sSQL2005, sSQL80))
 
             If mvarTSQL.ExecuteWithRs(IIf(InTarget, Server.Target, Server.Source), IIf(InTarget, sSQLTarget, sSQLSource), sError, rs) = False Then
                 Throw New Exception(sError)

@@ -66,7 +66,7 @@ Partial Friend Class CompareDatabases
 								If blnReturn Then blnReturn = iksSource.is_disabled = iksTarget.is_disabled
 								' Row and page lock options are compared only when both
 								' servers are version 9 or later and the target is not Azure.
-								If ServerSourceMajorVersion >= 9 And ServerTargetMajorVersion >= 9 AndAlso Not ServerTargetEdition = TSQL.ServerEdition.SQLAzure Then
+								If ServerSourceMajorVersion >= SQL2005_VN And ServerTargetMajorVersion >= SQL2005_VN AndAlso Not ServerTargetEdition = TSQL.ServerEdition.SQLAzure Then
 									If blnReturn Then blnReturn = iksSource.allow_row_locks = iksTarget.allow_row_locks
 									If blnReturn Then blnReturn = iksSource.allow_page_locks = iksTarget.allow_page_locks
 								End If
@@ -279,7 +279,7 @@ Partial Friend Class CompareDatabases
 					strQuery = "select count(*) from sys.objects so left join sys.tables st on so.object_id = st.object_id where so.is_ms_shipped=0 and so.type='U' and isnull(st.is_filetable,0) = 0 and isnull(st.temporal_type,0) <> 1"
 				ElseIf Version >= SQL2012_VN Then
 					strQuery = "select count(*) from sys.objects so left join sys.tables st on so.object_id = st.object_id where so.is_ms_shipped=0 and so.type='U' and isnull(st.is_filetable,0) = 0"
-				ElseIf Version >= 9 Then
+				ElseIf Version >= SQL2005_VN Then
 					strQuery = "select count(*) from sys.objects where is_ms_shipped=0 and type='U'"
 				Else
 					' SQL2000 counts dtproperties as a table even though it is shipped,
@@ -343,7 +343,7 @@ Partial Friend Class CompareDatabases
 
 			Else
 				'If an errant schema only contains tables, views, sprocs, functions and inline functions, than the following does not require TSQL Statements for SQL2005
-				If Version <= 8 Then 'SQL2000
+				If Version <= SQL2000_VN Then 'SQL2000
 					Dim strQuery = "select id into #a from sysobjects where (xtype='U' and objectproperty(id,'IsMSShipped')=0) or id=object_id('[dbo].[dtproperties]')"
 					If Not mvarTSQL.ExecuteNoRs(Server, strQuery, strError) Then Throw New Exception(strError)
 				Else

@@ -54,7 +54,7 @@ Partial Friend Class CompareDatabases
                 "join sys.tables sta on so.object_id=sta.object_id " &
                 "where so.is_ms_shipped = 0 And fk.is_system_named = 0 And sta.is_filetable = 0 " &
                 "order by 1,fkc.constraint_column_id"
-        ElseIf mvarServerSourceMajorVersion >= 9 Then
+        ElseIf mvarServerSourceMajorVersion >= SQL2005_VN Then
             text = "select fk.[name],schema_name(fk.schema_id),object_name(fk.parent_object_id)" &
                 ",schema_name(so.schema_id),so.[name],col_name(fkc.parent_object_id,fkc.parent_column_id),col_name(fkc.referenced_object_id,fkc.referenced_column_id) " &
                 "from sys.foreign_keys fk " &
@@ -149,7 +149,7 @@ Partial Friend Class CompareDatabases
                 "join sys.tables sta on so.object_id=sta.object_id " &
                 "where so.is_ms_shipped = 0 And fk.is_system_named = 0 And sta.is_filetable = 0 " &
                 "order by 1,fkc.constraint_column_id"
-        ElseIf mvarServerTargetMajorVersion >= 9 Then
+        ElseIf mvarServerTargetMajorVersion >= SQL2005_VN Then
             text = "select fk.[name],schema_name(fk.schema_id),object_name(fk.parent_object_id)" &
                 ",schema_name(so.schema_id),so.[name],col_name(fkc.parent_object_id,fkc.parent_column_id),col_name(fkc.referenced_object_id,fkc.referenced_column_id) " &
                 "from sys.foreign_keys fk " &
@@ -303,7 +303,7 @@ Partial Friend Class CompareDatabases
                     "left join sys.tables st on st.object_id = cn.parent_object_id " &
                     "where cn.[type] = 'UQ' and cn.is_ms_shipped = 0 and cn.is_system_named=0 and isnull(st.is_filetable,0) = 0 " &
                     "order by 3,ic.key_ordinal"
-            ElseIf SQLServerActualMajorVN >= 9 Then
+            ElseIf SQLServerActualMajorVN >= SQL2005_VN Then
                 text = "select schema_name(cn.schema_id),object_name(cn.parent_object_id),cn.[name],sc.[name] " &
                     "from sys.key_constraints cn " &
                     "join sys.indexes si on si.[object_id] = cn.parent_object_id and si.index_id = cn.unique_index_id " &
@@ -451,7 +451,7 @@ Partial Friend Class CompareDatabases
                         "join sys.schemas sc on sc.[schema_id]=ut.[schema_id] " &
                         "left join sys.tables st on st.object_id = kc.parent_object_id " &
                     "where isnull(st.is_filetable,0) = 0"
-            ElseIf mvarServerSourceMajorVersion >= 9 Then
+            ElseIf mvarServerSourceMajorVersion >= SQL2005_VN Then
                 sql = "select sc.name,ut.name,kc.[name],kc.is_system_named " &
                     "from sys.key_constraints kc" & vbTab &
                         "join sys.objects ut on ut.[object_id]=kc.parent_object_id and ut.[type]='U' and kc.[type]='PK' and ut.is_ms_shipped=0 " &
@@ -483,7 +483,7 @@ Partial Friend Class CompareDatabases
                     dicPKSource.Add(uniKey, CStr(rs(2)))
                     ' pKIsSystemNamed is filled only for sources from version 9 onwards, which
                     ' is why the lookup below also requires both versions to be above 8.
-                    If mvarServerSourceMajorVersion > 8 Then
+                    If mvarServerSourceMajorVersion > SQL2000_VN Then
                         pKIsSystemNamed.Add(uniKey, CType(rs(3), Boolean))
                     End If
                 End If
@@ -505,7 +505,7 @@ Partial Friend Class CompareDatabases
                         "join sys.schemas sc on sc.[schema_id]=ut.[schema_id] " &
                         "left join sys.tables st on st.object_id = kc.parent_object_id " &
                     "where isnull(st.is_filetable,0) = 0"
-            ElseIf mvarServerTargetMajorVersion >= 9 Then
+            ElseIf mvarServerTargetMajorVersion >= SQL2005_VN Then
                 sql = "select sc.name,ut.name,kc.[name],kc.is_system_named " &
                     "from sys.key_constraints kc" & vbTab &
                         "join sys.objects ut on ut.[object_id]=kc.parent_object_id and ut.[type]='U' and kc.[type]='PK' and ut.is_ms_shipped=0 " &
@@ -549,7 +549,7 @@ Partial Friend Class CompareDatabases
                         ' controls only whether a rename entry is added.
                         DoRename = True
                         'Don't rename if either key is system named
-                        If mvarServerTargetMajorVersion > 8 And mvarServerSourceMajorVersion > 8 Then
+                        If mvarServerTargetMajorVersion > SQL2000_VN And mvarServerSourceMajorVersion > SQL2000_VN Then
                             ' Either key being system-named suppresses the rename.
                             If rs(3) Or pKIsSystemNamed(uniKey) Then
                                 DoRename = False

@@ -46,7 +46,7 @@ Partial Friend Class CompareDatabases
             End If
             ' Version 9 and later expose the sys catalog views. Older servers are read through
             ' master.dbo.syslogins and sysusers.
-            If iServerVersion >= 9 Then
+            If iServerVersion >= SQL2005_VN Then
                 ' Only logins that map to a user in the current database are candidates, so
                 ' server logins without a user here are never compared.
                 sStr.Append("select sp.[name] into #a from sys.server_principals sp join sys.database_principals dp on dp.[sid]=sp.[sid] where sp.name not in ('sa','repllinkproxy') and sp.name not like 'REPLCERTLOGIN_REPLCERT_%'")
@@ -76,7 +76,7 @@ Partial Friend Class CompareDatabases
                     If Not mvarTSQL.ExecuteNoRs(Server, "if object_id('tempdb..#a')is not null drop table #a", sError) Then
                         Throw New Exception(sError)
                     End If
-                    If iServerVersion >= 9 Then
+                    If iServerVersion >= SQL2005_VN Then
                         ' The 1=2 predicate returns no rows, so SELECT INTO creates an empty
                         ' #a whose [name] column takes the type of the catalog column.
                         sSQL = "select [name] into #a from sys.server_principals where 1=2"
@@ -142,7 +142,7 @@ Partial Friend Class CompareDatabases
 
                 ' Get each login's details...
                 ' 
-                If iServerVersion >= 9 Then
+                If iServerVersion >= SQL2005_VN Then
                     ' Any login with no sys.sql_logins row gets is_windows = 1. Only SQL
                     ' logins carry a password hash and policy flags.
                     sSQL = "select sp.[name],sl.password_hash,[credential]=c.name,sp.default_database_name,sp.default_language_name,sl.is_expiration_checked,sl.is_policy_checked,is_windows=case when sl.principal_id is null then 1 else 0 end,sp.is_disabled " &
@@ -224,7 +224,7 @@ Partial Friend Class CompareDatabases
 
                 ' Get login role membership(s), if any...
                 ' 
-                If iServerVersion >= 9 Then
+                If iServerVersion >= SQL2005_VN Then
                     ' Members are limited to the rows in #a, the same set the detail query
                     ' loaded, so the lookup below finds an entry for each member.
                     sSQL = "select sp2.name,sp1.name " &
@@ -250,7 +250,7 @@ Partial Friend Class CompareDatabases
                     Else
                         strCaseSensitivePropertyName = dtrData.Item(0).ToString.ToLowerInvariant
                     End If
-                    If iServerVersion >= 9 Then
+                    If iServerVersion >= SQL2005_VN Then
                         dicLogics.Item(strCaseSensitivePropertyName).role_membership.Add(dtrData.Item(1))
                     Else
 
@@ -408,7 +408,7 @@ Partial Friend Class CompareDatabases
                 sStr.Append("select count(*) from sys.database_principals where[type]not in('R','A')and [name]not in('dbo','INFORMATION_SCHEMA','sys')")
                 sSQL = sStr.ToString()
             Else
-                If iServerVersion >= 9 Then
+                If iServerVersion >= SQL2005_VN Then
                     sStr.Append("select [name] into #a from sys.database_principals where[type]not in('R','A')and [name]not in('dbo','INFORMATION_SCHEMA','sys')")
                 Else
                     sStr.Append("select [name] into #a from sysusers where isapprole=0 and issqlrole=0 and [name]not in('dbo','INFORMATION_SCHEMA','sys') and (hasdbaccess=1 or name='guest')")
@@ -447,7 +447,7 @@ Partial Friend Class CompareDatabases
                         If Not mvarTSQL.ExecuteNoRs(Server, "if object_id('tempdb..#a')is not null drop table #a", sError) Then
                             Throw New Exception(sError)
                         End If
-                        If iServerVersion >= 9 Then
+                        If iServerVersion >= SQL2005_VN Then
                             sSQL = "select [name] into #a from sys.database_principals where 1=2"
                         Else
                             sSQL = "select [name] into #a from sysusers where 1=2"
@@ -530,7 +530,7 @@ Partial Friend Class CompareDatabases
 
                 ' Get each user details...
                 ' 
-                If iServerVersion >= 9 Then
+                If iServerVersion >= SQL2005_VN Then
                     If iServer = TSQL.ServerEdition.SQLAzure Then
                         ' Different logic (ref:  https://msdn.microsoft.com/en-us/library/ff929080.aspx)
                         '  
@@ -639,7 +639,7 @@ Partial Friend Class CompareDatabases
 
                 ' Get user role membership(s), if any...
                 ' 
-                If iServerVersion >= 9 Then
+                If iServerVersion >= SQL2005_VN Then
                     sSQL = "select user_name(r.member_principal_id),user_name(r.role_principal_id) " &
                            "from sys.database_role_members r"
                     If bIsAzure Then

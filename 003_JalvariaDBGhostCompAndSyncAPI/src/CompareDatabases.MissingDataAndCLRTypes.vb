@@ -448,7 +448,7 @@ Partial Class CompareDatabases
 
             ' sys.objects does not exist before major version 9, so older servers always report
             ' False without being queried.
-            If IIf(ExecuteOn = TSQL.Server.Source, mvarServerSourceMajorVersion, mvarServerTargetMajorVersion) < 9 Then
+            If IIf(ExecuteOn = TSQL.Server.Source, mvarServerSourceMajorVersion, mvarServerTargetMajorVersion) < SQL2005_VN Then
                 Return False
             End If
 

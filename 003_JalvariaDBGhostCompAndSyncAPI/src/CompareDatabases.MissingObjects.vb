@@ -463,7 +463,7 @@ Partial Friend Class CompareDatabases
 
         ' If either server's major version is below 9, catalogs are not compared and True is
         ' returned with an empty collection.
-        If ServerSourceMajorVersion >= 9 And ServerTargetMajorVersion >= 9 Then
+        If ServerSourceMajorVersion >= SQL2005_VN And ServerTargetMajorVersion >= SQL2005_VN Then
 
             If SourceDatabaseFullTextCatalogDefinitions(New List(Of String)).Count = 0 Then
                 'no source database full-text-catalogs?

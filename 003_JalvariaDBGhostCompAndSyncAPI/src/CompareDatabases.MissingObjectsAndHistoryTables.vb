@@ -288,7 +288,7 @@ Partial Friend Class CompareDatabases
                     ' Columns come back in descending column_id order within each table, and
                     ' missing columns are reported in that order.
                     sTSQL = sTSQL & " order by 1,2,sc.column_id desc"
-                ElseIf MajorVersion >= 9 Then
+                ElseIf MajorVersion >= SQL2005_VN Then
                     sTSQL = "select [owner]=sch.name,table_name=so.name,COLUMN_NAME=sc.name " & _
                                 "from sys.columns sc " & _
                                 "join sys.objects so on so.[object_id]=sc.[object_id] and so.type='U' " & _
@@ -316,7 +316,7 @@ Partial Friend Class CompareDatabases
             Case CompAndSync.SqlObjectType.SQLObjCheck
                 ' Unlike columns, checks and keys ignore sOwnerObjectName and always list every
                 ' table.
-                If MajorVersion <= 8 Then
+                If MajorVersion <= SQL2000_VN Then
                     sTSQL = objSQL.Get_AllChecks()
                 Else
                     sTSQL = "select [owner]=sch.name,table_name=so2.name,CONSTRAINT_NAME=so1.[name]" & _
@@ -342,7 +342,7 @@ Partial Friend Class CompareDatabases
                 Select Case KeyType
                     Case KeyTypes.ForeignKey
                         'SET UP SQL TO GET LIST OF NOT MISSING TARGET FOREIGN KEYS
-                        If MajorVersion <= 8 Then
+                        If MajorVersion <= SQL2000_VN Then
                             sTSQL = objSQL.Get_Keys("'FOREIGN KEY'")
                         Else
                             sTSQL = "select [owner]=sch.name,table_name=so2.name,CONSTRAINT_NAME=so1.[name]" & _
@@ -362,7 +362,7 @@ Partial Friend Class CompareDatabases
                         End If
                     Case KeyTypes.PrimaryKey
                         'SET UP SQL TO GET LIST OF NOT MISSING TARGET PRIMARY KEYS
-                        If MajorVersion <= 8 Then
+                        If MajorVersion <= SQL2000_VN Then
                             sTSQL = objSQL.Get_Keys("'PRIMARY KEY'")
                         Else
                             sTSQL = "select [owner]=sch.name,table_name=so2.name,CONSTRAINT_NAME=so1.[name]" & _
@@ -386,7 +386,7 @@ Partial Friend Class CompareDatabases
                     ' ('UQ').
                     Case Else
                         'SET UP SQL TO GET LIST OF NOT MISSING TARGET UNIQUE KEYS
-                        If MajorVersion <= 8 Then
+                        If MajorVersion <= SQL2000_VN Then
                             sTSQL = objSQL.Get_Keys("'UNIQUE'")
                         Else
                             sTSQL = "select [owner]=sch.name,table_name=so2.name,CONSTRAINT_NAME=so1.[name]" & _

@@ -148,7 +148,7 @@ Partial Friend Class CompareDatabases
             Dim UID As String = CStr(IIf(RunOnSource, .UIDTarget, .UIDSource)).Replace("'", "''")
             Dim PWD As String = CStr(IIf(RunOnSource, .PWDTarget, .PWDSource)).Replace("'", "''")
             ' The provider follows the version of the server that runs the query.
-            Dim OldProvider As Boolean = IIf(RunOnSource, ServerSourceMajorVersion, ServerTargetMajorVersion) <= 8
+            Dim OldProvider As Boolean = IIf(RunOnSource, ServerSourceMajorVersion, ServerTargetMajorVersion) <= SQL2000_VN
             Dim Query As String = "select " & SelectList & " from " & Other
             If Not String.IsNullOrEmpty(Filter) Then Query &= " where " & Filter
             Query = Query.Replace("'", "''")

@@ -27,7 +27,7 @@ Partial Friend Class CompareDatabases
             ' fall back to sp_helptext. The version is taken from whichever server the text is
             ' read from.
             nServerVersion = CInt(IIf(FromServer = TSQL.Server.Source, Me.ServerSourceMajorVersion, Me.ServerTargetMajorVersion))
-            If nServerVersion >= 9 Then
+            If nServerVersion >= SQL2005_VN Then
                 'Uses the functionality of sys.sql_modules
                 sSQL = "select object_definition(object_id('[" & _
                        Replace(Replace(Schema, "]", "]]"), "'", "''") & "].[" & _

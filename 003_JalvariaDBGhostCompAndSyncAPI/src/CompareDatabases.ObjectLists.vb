@@ -38,7 +38,7 @@ Partial Friend Class CompareDatabases
 
             ' Versions up to 8 have no sys catalog views, so the older system tables are queried
             ' instead. The same test recurs for each kind below.
-            If serverVersion <= 8 Then
+            If serverVersion <= SQL2000_VN Then
                 mvarSQL = "select count(*) from sysusers where isapprole=0 and issqlrole=0 " & _
                             "and [name] not in('dbo','INFORMATION_SCHEMA','sys')and (hasdbaccess=1 or name='guest')"
             Else
@@ -60,7 +60,7 @@ Partial Friend Class CompareDatabases
             list.Add(oData)
             rs.Close()
 
-            If serverVersion <= 8 Then
+            If serverVersion <= SQL2000_VN Then
                 mvarSQL = "select count(*) from sysusers where isapprole=1"
             Else
                 mvarSQL = "select count(*) from sys.database_principals where [type] = 'A'"
@@ -74,7 +74,7 @@ Partial Friend Class CompareDatabases
             list.Add(oData)
             rs.Close()
 
-            If serverVersion <= 8 Then
+            If serverVersion <= SQL2000_VN Then
                 ' The name list removes the fixed database roles, so only user-defined roles are
                 ' counted, as in the newer branch.
                 mvarSQL = "select count(*) from sysusers where issqlrole=1 and gid!=0 and [name] not in('db_owner','db_accessadmin'," & _
@@ -95,7 +95,7 @@ Partial Friend Class CompareDatabases
             rs.Close()
 
             'User-defined data types
-            If serverVersion <= 8 Then
+            If serverVersion <= SQL2000_VN Then
                 mvarSQL = "select count(*) from systypes where xtype<>xusertype and xusertype=usertype"
             Else
                 'does not include CLR types
@@ -111,7 +111,7 @@ Partial Friend Class CompareDatabases
             rs.Close()
 
             'User-defined CLR data types
-            If serverVersion >= 9 Then
+            If serverVersion >= SQL2005_VN Then
                 mvarSQL = "select count(*) from sys.types where is_user_defined=1 and is_assembly_type=1"
                 If Not mvarTSQL.ExecuteWithRs(server, mvarSQL, mvarMessage, rs) Then
                     Throw New Exception(mvarMessage)
@@ -124,7 +124,7 @@ Partial Friend Class CompareDatabases
             End If
 
             'Tables, functions, views and stored procedures
-            If serverVersion <= 8 Then
+            If serverVersion <= SQL2000_VN Then
                 'includes inline and table funcions!
                 mvarSQL = "select count(*),type from (select type=case when type in ('IF','TF') then 'FN' " & _
                                     "when type='X' then 'P' else type end from sysobjects where [type] " & _
@@ -307,7 +307,7 @@ Partial Friend Class CompareDatabases
             'Full-text catalogs
             If Not serverEdition = TSQL.ServerEdition.SQLAzure Then
                 'SQL Azure Edition does not support Full-text catalogs
-                If serverVersion <= 8 Then
+                If serverVersion <= SQL2000_VN Then
                     mvarSQL = "select count(*) from sysfulltextcatalogs"
                 Else
                     mvarSQL = "select count(*) from sys.fulltext_catalogs"
@@ -323,7 +323,7 @@ Partial Friend Class CompareDatabases
             End If
 
             ' Everything in this block uses catalog views that exist only from version 9.
-            If serverVersion >= 9 Then
+            If serverVersion >= SQL2005_VN Then
 
                 'Database triggers
                 mvarSQL = "select count(*) from sys.triggers where parent_class=0 and is_ms_shipped=0"

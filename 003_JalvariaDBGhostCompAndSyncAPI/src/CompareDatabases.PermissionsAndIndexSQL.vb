@@ -123,7 +123,7 @@ Partial Friend Class CompareDatabases
             Dim strSQL As String
             ' Major version 9 and above read sys.all_objects. Older servers fall back to
             ' sysobjects with objectproperty.
-            If iSQLVersion >= 9 Then
+            If iSQLVersion >= SQL2005_VN Then
                 strSQL = "select convert(bit,is_ms_shipped) from sys.all_objects where object_id=object_id('[" & Replace(schema, "'", "''") & "].[" & Replace(objectName, "'", "''") & "]')"
             Else
                 strSQL = "select convert(bit,objectproperty(id,'IsMSShipped')) from sysobjects where id=object_id('[" & Replace(schema, "'", "''") & "].[" & Replace(objectName, "'", "''") & "]')"
@@ -503,7 +503,7 @@ Partial Friend Class CompareDatabases
             SQL_Target = SQL_Target_110_V11.ToString
         ElseIf mvarServerTargetMajorVersion >= SQL2012_VN Then
             SQL_Target = SQL_Target_110_V11.ToString
-        ElseIf mvarServerTargetMajorVersion >= 9 Then
+        ElseIf mvarServerTargetMajorVersion >= SQL2005_VN Then
             SQL_Target = SQL_Target_080.ToString
         Else
             SQL_Target = SQL_Target_old.ToString
@@ -513,7 +513,7 @@ Partial Friend Class CompareDatabases
             SQL_Source = SQL_Source_110_V11.ToString
         ElseIf mvarServerSourceMajorVersion >= SQL2012_VN Then
             SQL_Source = SQL_Source_110_V11.ToString
-        ElseIf mvarServerSourceMajorVersion >= 9 Then
+        ElseIf mvarServerSourceMajorVersion >= SQL2005_VN Then
             SQL_Source = SQL_Source_080.ToString
         Else
             SQL_Source = SQL_Source_old.ToString

@@ -296,7 +296,7 @@ Partial Friend Class CompareDatabases
                             ' version 9, source newer). The syssegments exclusion is therefore
                             ' added only when the side being read is version 9 and the other
                             ' side is newer.
-                            If Server = TSQL.Server.Source And mvarTSQL.SourceServerVersion = 9 And mvarTSQL.TargetServerVersion > 9 Or Server = TSQL.Server.Target And mvarTSQL.TargetServerVersion = 9 And mvarTSQL.SourceServerVersion > 9 Then
+                            If Server = TSQL.Server.Source And mvarTSQL.SourceServerVersion = SQL2005_VN And mvarTSQL.TargetServerVersion > SQL2005_VN Or Server = TSQL.Server.Target And mvarTSQL.TargetServerVersion = SQL2005_VN And mvarTSQL.SourceServerVersion > SQL2005_VN Then
                                 sql += " and sa.[object_id]<>object_id('[sys].[syssegments]')"
                             End If
                         Case DatabaseObjectTypes.db_StoredProcedure

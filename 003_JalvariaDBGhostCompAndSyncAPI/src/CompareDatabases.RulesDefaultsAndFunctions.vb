@@ -61,7 +61,7 @@ Partial Friend Class CompareDatabases
 					Throw New Exception(sOut)
 				End If
 
-				If ServerVersion >= 9 Then
+				If ServerVersion >= SQL2005_VN Then
 					Sql.Append("select [name] into #a from sys.database_principals where [type] in('R','A')and is_fixed_role=0 and [name]!='public'")
 				Else
 					' Before version 9 there is no is_fixed_role column, so the fixed roles
@@ -102,7 +102,7 @@ Partial Friend Class CompareDatabases
 						Throw New Exception(sOut)
 					End If
 
-					If ServerVersion >= 9 Then
+					If ServerVersion >= SQL2005_VN Then
 						' "where 1=2" creates an empty #a whose name column has the same type
 						' as the catalog column, so the filter rows can be inserted and joined
 						' without conversion.
@@ -174,7 +174,7 @@ Partial Friend Class CompareDatabases
 						Throw New Exception(sOut)
 					End If
 
-					If ServerVersion >= 9 Then
+					If ServerVersion >= SQL2005_VN Then
 						unformattedSql = "select s.[name],case when [type]='A' then 1 else 0 end,default_schema_name,user_name(owning_principal_id) from sys.database_principals s join #a on #a.[name]=s.[name]"
 					Else
 						unformattedSql = "select s.[name],s.isapprole,null,null from sysusers s join #a on #a.[name]=s.[name]"
@@ -232,7 +232,7 @@ Partial Friend Class CompareDatabases
 					unformattedSql = "select user_name(r.member_principal_id),user_name(r.role_principal_id) from sys.database_role_members r join sys.database_principals p on r.member_principal_id = p.principal_id where p.[type] in('R','A')and p.is_fixed_role=0 and p.[name]!='public' order by 1,2"
 				Else
 					' Get members
-					If ServerVersion >= 9 Then
+					If ServerVersion >= SQL2005_VN Then
 						unformattedSql = "select user_name(r.member_principal_id),user_name(r.role_principal_id) from sys.database_role_members r join #a on #a.[name]=user_name(r.member_principal_id)order by 1,2"
 					Else
 						unformattedSql = "select user_name(r.memberuid),user_name(r.groupuid) from sysmembers r join #a on #a.[name]=user_name(r.memberuid)order by 1,2"
@@ -467,7 +467,7 @@ Partial Friend Class CompareDatabases
 				' constraints that belong to a table.
 				Sql.Append("SELECT count(*) FROM sys.objects WHERE [type]=N'" & type & "' and parent_object_id=0")
 			Else
-				If ServerVersion >= 9 Then
+				If ServerVersion >= SQL2005_VN Then
 					' The column is named id so that the joins below use #a.id on every server
 					' version.
 					Sql.Append("SELECT id=[object_id]into #a FROM sys.objects WHERE [type]=N'" & type & "' and parent_object_id=0")
@@ -564,7 +564,7 @@ Partial Friend Class CompareDatabases
 
 				End If
 
-				If ServerVersion >= 9 Then
+				If ServerVersion >= SQL2005_VN Then
 					unformattedSql = "SELECT SCHEMA_NAME(obj.[schema_id]),obj.name,smobj.[definition]FROM sys.objects obj JOIN sys.sql_modules smobj ON smobj.[object_id]=obj.[object_id]"
 					If ServerEdition <> TSQL.ServerEdition.SQLAzure Then
 						unformattedSql += " join #a on #a.id=obj.[object_id]"
@@ -618,7 +618,7 @@ Partial Friend Class CompareDatabases
 							' Only the syscomments query has a colid column. On version 9 and
 							' later, sys.sql_modules returns one row per object, so the append
 							' branch above is reached only on older servers.
-							If ServerVersion < 9 Then
+							If ServerVersion < SQL2005_VN Then
 								sp.colid = dr("colid")
 							End If
 
@@ -769,7 +769,7 @@ Partial Friend Class CompareDatabases
 		If g_dicAggregateFunctionsSource.Count = 0 Then
 
 			' SQL 2005 and higher only! Collect CLR's first!
-			If mvarServerSourceMajorVersion >= 9 And Not g_oUserSettings.Task = ProcessTasks.EncryptDatabase Then
+			If mvarServerSourceMajorVersion >= SQL2005_VN And Not g_oUserSettings.Task = ProcessTasks.EncryptDatabase Then
 
 				If Filter.Count Then
 

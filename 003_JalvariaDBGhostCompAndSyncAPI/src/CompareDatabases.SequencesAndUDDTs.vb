@@ -46,7 +46,7 @@ Partial Friend Class CompareDatabases
 
             ' Major version 9 and above use the catalog-view queries, and Azure gets its own
             ' query. Anything lower takes the 2000 query.
-            If version >= 9 Then
+            If version >= SQL2005_VN Then
                 If edition = TSQL.ServerEdition.SQLAzure Then
                     strSQL = GetTableMetaDataSQL_Azure(version, Server, Schema, TableName, Columns, ExcludeColumns, Filter)
                     For Each x As CreateObjectScripts.SchemaObjectNameType In Filter
@@ -194,7 +194,7 @@ Partial Friend Class CompareDatabases
                         End If
                         ' Older versions do not return these columns, and reading a column name
                         ' the reader lacks throws.
-                        If version > 9 Then 'sparse cols start to appear on 10+ only
+                        If version > SQL2005_VN Then 'sparse cols start to appear on 10+ only
                             colData.is_sparse = srResults("is_sparse")
                             colData.is_column_set = srResults("is_column_set")
                             colData.is_filestream = srResults("is_filestream")
@@ -232,7 +232,7 @@ Partial Friend Class CompareDatabases
                             i += 1
                             colData.ordinal_position = i
 
-                            If version < 9 Then
+                            If version < SQL2005_VN Then
                                 'if a computed col depends on previous computed cols, we can't necessaliry add it
                                 'as the last col as the check is returning cols that are at different levels!!!!
 

@@ -17,13 +17,13 @@ Partial Friend Class CompareDatabases
         Dim sp As New CompAndSync.SPProperties
         Dim Key As String
         Dim ServerVersion As Integer = IIf(Server = TSQL.Server.Source, mvarServerSourceMajorVersion, mvarServerTargetMajorVersion)
-        Dim Id As String = IIf(ServerVersion >= 9, "o.[object_id]", "o.id")
+        Dim Id As String = IIf(ServerVersion >= SQL2005_VN, "o.[object_id]", "o.id")
         Dim SQL As String
         Dim colDefinitions As New Dictionary(Of String, CompAndSync.SPProperties)
 
         ' From version 9 each object has one row in sys.sql_modules (no text when encrypted). Earlier
         ' servers split the text into syscomments rows numbered by colid.
-        If ServerVersion >= 9 Then
+        If ServerVersion >= SQL2005_VN Then
             SQL = "select [schema]=schema_name(o.[schema_id]),o.[name],[text]=isnull(m.definition,''),colid=1"
         Else
             SQL = "select [schema]=user_name(o.uid),o.[name],[text]=isnull(c.[text],''),c.colid"
@@ -31,7 +31,7 @@ Partial Friend Class CompareDatabases
         SQL &= ",startup=isnull(objectproperty(" & Id & ",'ExecIsStartup'),0),encrypted=isnull(objectproperty(" & Id & ",'IsEncrypted'),0)" & _
             ",ansi=isnull(objectproperty(" & Id & ",'ExecIsAnsiNullsOn'),0),quoted=isnull(objectproperty(" & Id & ",'ExecIsQuotedIdentOn'),0)" & _
             ",bound=isnull(objectproperty(" & Id & ",'IsSchemaBound'),0)" & _
-            IIf(ServerVersion >= 9, " from sys.objects o left join sys.sql_modules m on m.[object_id]=o.[object_id]", " from sysobjects o join syscomments c on c.id=o.id") & _
+            IIf(ServerVersion >= SQL2005_VN, " from sys.objects o left join sys.sql_modules m on m.[object_id]=o.[object_id]", " from sysobjects o join syscomments c on c.id=o.id") & _
             " where " & SPorUDFWhereClause(IsFunction, ServerVersion)
         ' For the encrypt task, objects that are already encrypted are left out.
         If g_oUserSettings.Task = CompAndSync.ProcessTasks.EncryptDatabase Then SQL &= " and objectproperty(" & Id & ",'IsEncrypted')=0"
@@ -98,7 +98,7 @@ Partial Friend Class CompareDatabases
         Dim colDefinitions As New Dictionary(Of String, CompAndSync.SPProperties)
         Try
             If Not mvarTSQL.ExecuteWithRs(TSQL.Server.Target, _
-                IIf(mvarServerTargetMajorVersion >= 9, "select schema_name(o.[schema_id]),o.[name] from sys.objects o", "select user_name(o.uid),o.[name] from sysobjects o") & _
+                IIf(mvarServerTargetMajorVersion >= SQL2005_VN, "select schema_name(o.[schema_id]),o.[name] from sys.objects o", "select user_name(o.uid),o.[name] from sysobjects o") & _
                 " where " & SPorUDFWhereClause(IsFunction, mvarServerTargetMajorVersion), ErrMsg, ors) Then
                 Throw New Exception(ErrMsg)
             End If
@@ -121,7 +121,7 @@ Partial Friend Class CompareDatabases
     ''' </summary>
     Private Shared Function SPorUDFWhereClause(ByVal IsFunction As Boolean, ByVal ServerVersion As Integer) As String
         Dim Clause As String
-        If ServerVersion >= 9 Then
+        If ServerVersion >= SQL2005_VN Then
             Clause = "o.is_ms_shipped=0 and o.[type] in (" & IIf(IsFunction, "'FN','IF','TF'", "'P'") & ")" & _
                 " and not exists(select 1 from sys.extended_properties e where e.major_id=o.[object_id] and e.minor_id=0 and e.[name]='microsoft_database_tools_support')"
             If Not IsFunction Then Clause &= " and objectproperty(o.[object_id],'IsReplProc')=0 and o.[name] not like 'sp_MSupd_%' and o.[name] not like 'sp_MSdel_%'" & _

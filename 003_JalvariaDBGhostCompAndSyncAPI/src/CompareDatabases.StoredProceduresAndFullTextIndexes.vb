@@ -103,7 +103,7 @@ Partial Friend Class CompareDatabases
             g_dicStoredProcsSource = GetSPorUDFDefinitions(False, TSQL.Server.Source, Filter)
             ' CLR procedures are added only from major version 9 onward and never for the
             ' EncryptDatabase task.
-            If mvarServerSourceMajorVersion >= 9 And Not CBool(g_oUserSettings.Task = CompAndSync.ProcessTasks.EncryptDatabase) Then
+            If mvarServerSourceMajorVersion >= SQL2005_VN And Not CBool(g_oUserSettings.Task = CompAndSync.ProcessTasks.EncryptDatabase) Then
                 If Filter.Count Then
                     ' If the definitions found already equal the filter in number, the CLR query
                     ' is skipped.
@@ -229,7 +229,7 @@ Partial Friend Class CompareDatabases
             Dim strCat As String
             ' Before major version 9, a database with full-text disabled yields an empty result
             ' without further queries.
-            If intServerVersion <= 8 Then
+            If intServerVersion <= SQL2000_VN Then
                 strSQL = "select isnull(DATABASEPROPERTY(db_name(),'IsFulltextEnabled'),0)"
                 If Not mvarTSQL.ExecuteWithRs(Server, strSQL, errMsg, rdr) Then Throw New Exception(errMsg)
                 rdr.Read()
@@ -243,7 +243,7 @@ Partial Friend Class CompareDatabases
             ' same connection is dropped before SELECT INTO.
             If Not mvarTSQL.ExecuteNoRs(Server, "if object_id('tempdb..#a')is not null drop table #a", errMsg) Then Throw New Exception(errMsg)
             Dim sb As New Text.StringBuilder
-            If intServerVersion >= 9 Then
+            If intServerVersion >= SQL2005_VN Then
                 sb.Append("select [name] into #a from sys.fulltext_catalogs")
             Else
                 sb.Append("select [name] into #a from sysfulltextcatalogs")
@@ -260,7 +260,7 @@ Partial Friend Class CompareDatabases
             If Filter.Count Then
                 If FTcatCount <> Filter.Count Then
                     If Not mvarTSQL.ExecuteNoRs(Server, "if object_id('tempdb..#a')is not null drop table #a", errMsg) Then Throw New Exception(errMsg)
-                    If intServerVersion >= 9 Then
+                    If intServerVersion >= SQL2005_VN Then
                         ' "where 1=2" recreates #a with the same column type and no rows.
                         strSQL = "select [name] into #a from sys.fulltext_catalogs where 1=2"
                     Else
@@ -304,7 +304,7 @@ Partial Friend Class CompareDatabases
                 ' exception.
                 strSQL = "create unique clustered index ix on #a([name])"
                 If Not mvarTSQL.ExecuteNoRs(Server, strSQL, errMsg) Then Throw New Exception(errMsg)
-                If intServerVersion >= 9 Then
+                If intServerVersion >= SQL2005_VN Then
                     ' Rows are ordered by catalog, schema and table.
                     strSQL = "select full_text_catalog_name=ftc.name,table_schema=schema_name(so.[schema_id]),table_name=so.name,fti.is_enabled,fti.change_tracking_state,key_index_name=si.name from sys.fulltext_catalogs ftc " & _
                     "join sys.fulltext_indexes fti on fti.fulltext_catalog_id=ftc.fulltext_catalog_id" & vbTab & _
@@ -363,7 +363,7 @@ Partial Friend Class CompareDatabases
                 If g_oUserSettings.StopProcessing Then Throw New Exception("Stopped by request.")
                 ' Column definitions are read only when at least one full-text index was found.
                 If rResult.Count Then
-                    If intServerVersion >= 9 Then
+                    If intServerVersion >= SQL2005_VN Then
                         strSQL = "select full_text_catalog_name=ftc.name,table_schema=schema_name(so.[schema_id]),table_name=so.name,c_name=sc.name,ctype_name=sc1.name,[language]=ftl.name,lcid=ftic.language_id from sys.fulltext_catalogs ftc " & _
                         "join sys.fulltext_indexes fti on fti.fulltext_catalog_id=ftc.fulltext_catalog_id " & _
                         "join sys.objects so on so.[object_id]=fti.[object_id] " & _
@@ -441,7 +441,7 @@ Partial Friend Class CompareDatabases
             ' Temporary tables are dropped here whether the method returns or throws. Errors from
             ' these drops are not checked.
             mvarTSQL.ExecuteNoRs(Server, "if object_id('tempdb..#a')is not null drop table #a", errMsg)
-            If intServerVersion < 9 Then
+            If intServerVersion < SQL2005_VN Then
                 mvarTSQL.ExecuteNoRs(Server, "if object_id('tempdb..#ftc_cats')is not null drop table #ftc_cats", errMsg)
                 mvarTSQL.ExecuteNoRs(Server, "if object_id('tempdb..#ftc_catcols')is not null drop table #ftc_catcols", errMsg)
             End If

@@ -563,7 +563,7 @@ Partial Friend Class CompareDatabases
         s.Append(",sxs.xml_collection_schema,sxs.xml_collection_name,cc_def=null,is_persisted=null,uses_ansi_trim=columnproperty(sc.object_id, sc.name,'UsesAnsiTrim')")
         s.Append(",st.data_type_has_default,sc.column_id")
         ' Versions above 9 have sparse, column-set and filestream flags in sys.columns.
-        If Version > 9 Then
+        If Version > SQL2005_VN Then
             s.Append(",sc.is_sparse,sc.is_column_set,sc.is_filestream")
         End If
         ' From major version 13, sys.columns adds generated_always_type and is_hidden.
@@ -586,7 +586,7 @@ Partial Friend Class CompareDatabases
         s.Append(",sc.collation_name,[ident_incr]=null,[ident_seed]=null")
         s.Append(",sxs.xml_collection_schema,sxs.xml_collection_name,cc_def=sc.definition,sc.is_persisted")
         s.Append(",uses_ansi_trim=columnproperty(sc.object_id, sc.name,'UsesAnsiTrim'),st.data_type_has_default,sc.column_id")
-        If Version > 9 Then
+        If Version > SQL2005_VN Then
             s.Append(",sc.is_sparse,sc.is_column_set,sc.is_filestream")
         End If
         If Version >= SQL2016_VN Then
@@ -608,7 +608,7 @@ Partial Friend Class CompareDatabases
         s.Append(",[ident_incr]=null,[ident_seed]=null")
         s.Append(",sxs.xml_collection_schema,sxs.xml_collection_name,cc_def=null,is_persisted=null")
         s.Append(",uses_ansi_trim=columnproperty(sc.object_id, sc.name,'UsesAnsiTrim'),st.data_type_has_default,sc.column_id")
-        If Version > 9 Then
+        If Version > SQL2005_VN Then
             s.Append(",sc.is_sparse,sc.is_column_set,sc.is_filestream")
         End If
         If Version >= SQL2016_VN Then

@@ -191,7 +191,7 @@ Partial Friend Class CompareDatabases
 
           ' Versions 8 and below have no sys.indexes, so sysindexes with INDEXPROPERTY is used
           ' instead.
-          If IIf(Server = TSQL.Server.Source, ServerSourceMajorVersion, ServerTargetMajorVersion) <= 8 Then
+          If IIf(Server = TSQL.Server.Source, ServerSourceMajorVersion, ServerTargetMajorVersion) <= SQL2000_VN Then
             'SQL Server 7,2000
             sTSQL = "if exists(select 1 " & _
             "from sysindexes where indexproperty(object_id('[" & _

@@ -323,7 +323,7 @@ Partial Friend Class CompareDatabases
       ' for column count) in its DataAccess module. If this code is changed in any way between versions of DBG
       ' the change must also be made there.
       '************************************************************************************************************************
-      If ServerTargetMajorVersion >= 9 Then
+      If ServerTargetMajorVersion >= SQL2005_VN Then
         '************************************************************************************************************
         'SQL 2005 version. compiles against target database only, which is ok, because we have already ensured that the objects 
         'on which the index depends are identical.

@@ -71,7 +71,7 @@ Partial Friend Class CompareDatabases
                     If Not mvarTSQL.ExecuteNoRs(Server, "if object_id('tempdb..#a')is not null drop table #a", mvarStrTSQL) Then
                         Throw New Exception(mvarStrTSQL)
                     End If
-                    If intServerVersion >= 9 Then
+                    If intServerVersion >= SQL2005_VN Then
                         ' Merge replication triggers are left out by their name prefixes.
                         sb.Append("select id=[object_id] into #a from sys.triggers where parent_class=1 and name not like 'MSmerge_upd_%' and name not like 'MSmerge_del_%' and name not like 'MSmerge_ins_%'")
                         ' When encrypting, triggers that are already encrypted are skipped.
@@ -170,7 +170,7 @@ Partial Friend Class CompareDatabases
             ' The column order must match the reader ordinals 0 to 17 used below. The constant 0
             ' stands in for the syscomments number column. sys.sql_modules gives one row per
             ' trigger, so no colid column is needed.
-            If intServerVersion >= 9 Then
+            If intServerVersion >= SQL2005_VN Then
                 sb.Append("select sch.name,tr.[name],0,sm.definition,so.name,objectproperty(tr.[object_id],'IsExtendedProc')")
                 sb.Append(",tr.is_disabled,objectproperty(tr.[object_id],'IsExecuted'),objectproperty(tr.[object_id],'ExecIsFirstDeleteTrigger'),objectproperty(tr.[object_id],'ExecIsFirstInsertTrigger')")
                 sb.Append(",objectproperty(tr.[object_id],'ExecIsFirstUpdateTrigger'),objectproperty(tr.[object_id],'ExecIsLastDeleteTrigger'),objectproperty(tr.[object_id],'ExecIsLastInsertTrigger')")
@@ -241,7 +241,7 @@ Partial Friend Class CompareDatabases
                     Else
                         ' colid is a column of the pre-2005 query only, and reading it by name
                         ' from the other result set throws.
-                        If intServerVersion < 9 Then
+                        If intServerVersion < SQL2005_VN Then
                             tmpDefinition.colid = reader("colid")
                         End If
                         tmpDefinition.Schema = reader(0)
@@ -303,7 +303,7 @@ Partial Friend Class CompareDatabases
 
         Try
             'get the list of object(s) in the database
-            If mvarTSQL.TargetServerVersion >= 9 Then
+            If mvarTSQL.TargetServerVersion >= SQL2005_VN Then
                 mvarStrSQLCount = "select count(*) from sys.triggers tr where type='TR' and tr.parent_class=1"
                 mvarStrSQLList = "select schema_name(convert(int,objectpropertyex(tr.[object_id],'SchemaId'))),tr.[name],object_name(tr.parent_id) from sys.triggers tr where tr.type='TR' and tr.parent_class=1"
             Else
@@ -379,7 +379,7 @@ Partial Friend Class CompareDatabases
         g_dicTriggersSource = GetTriggerDefinitions(TSQL.Server.Source, String.Empty, String.Empty, Filter)
 
         ' CLR triggers are read only for source version 9 or later, and not when encrypting.
-        If mvarServerSourceMajorVersion >= 9 And g_oUserSettings.Task <> ProcessTasks.EncryptDatabase Then
+        If mvarServerSourceMajorVersion >= SQL2005_VN And g_oUserSettings.Task <> ProcessTasks.EncryptDatabase Then
             '2) The list of triggers read from the source database only contains
             '   T-SQL triggers, so we need to read CLR triggers as well.
             If Filter.Count <> 0 Then

@@ -21,7 +21,7 @@ Partial Friend Class CompareDatabases
 
             ' Only versions above 9 select is_table_type; others get a constant 0, so the reader
             ' column exists for every version.
-            Dim UserTypeSQL As String = CStr("select [schema]=schema_name(st1.[schema_id]),st1.[name],system_name=st2.[name],[owner]=dp.name,st1.max_length,st1.precision,st1.scale,st1.collation_name,st1.is_nullable,st1.is_assembly_type,[default_schema]=schema_name(objectproperty(st1.default_object_id,'SchemaId')),default_name=object_name(st1.default_object_id),rule_schema=schema_name(objectproperty(st1.rule_object_id,'SchemaId')),rule_name=object_name(st1.rule_object_id),assembly_name=ass.[name],sa.assembly_class" & IIf(SQLServerVersion > 9, ",st1.is_table_type", ",is_table_type=0") & _
+            Dim UserTypeSQL As String = CStr("select [schema]=schema_name(st1.[schema_id]),st1.[name],system_name=st2.[name],[owner]=dp.name,st1.max_length,st1.precision,st1.scale,st1.collation_name,st1.is_nullable,st1.is_assembly_type,[default_schema]=schema_name(objectproperty(st1.default_object_id,'SchemaId')),default_name=object_name(st1.default_object_id),rule_schema=schema_name(objectproperty(st1.rule_object_id,'SchemaId')),rule_name=object_name(st1.rule_object_id),assembly_name=ass.[name],sa.assembly_class" & IIf(SQLServerVersion > SQL2005_VN, ",st1.is_table_type", ",is_table_type=0") & _
                     " from sys.types st1 left join sys.types st2 on st2.system_type_id=st1.system_type_id and st2.is_user_defined=0 and st2.system_type_id=st2.user_type_id" & _
                     " left join sys.database_principals dp on dp.principal_id=st1.principal_id left join sys.assembly_types sa on sa.user_type_id=st1.user_type_id" & _
                     " left join sys.assemblies ass on ass.assembly_id=sa.assembly_id where st1.is_user_defined=1")
@@ -34,12 +34,12 @@ Partial Friend Class CompareDatabases
             ' Below version 9 the legacy systypes query is used. It returns the same column names,
             ' so one reading loop serves both. Both queries end in a where clause, so the filter
             ' below appends with "and".
-            Dim sql As New StringBuilder(IIf(SQLServerVersion >= 9, UserTypeSQL, "select [schema]=user_name(st1.uid),st1.[name],system_name=st2.[name],[owner]=null,max_length=st1.length,[precision]=st1.xprec,scale=st1.xscale,collation_name=st1.collation,is_nullable=st1.allownulls,is_assembly_type=0,[default_schema]=user_name(objectproperty(st1.tdefault,'OwnerId')),default_name=object_name(st1.tdefault),rule_schema=user_name(objectproperty(st1.domain,'OwnerId')),rule_name=object_name(st1.domain),assembly_name=null,assembly_class=null,is_table_type=0 from systypes st1 join systypes st2 on st1.xtype=st2.xusertype where st1.xtype<>st1.xusertype and st1.xusertype=st1.usertype").ToString)
+            Dim sql As New StringBuilder(IIf(SQLServerVersion >= SQL2005_VN, UserTypeSQL, "select [schema]=user_name(st1.uid),st1.[name],system_name=st2.[name],[owner]=null,max_length=st1.length,[precision]=st1.xprec,scale=st1.xscale,collation_name=st1.collation,is_nullable=st1.allownulls,is_assembly_type=0,[default_schema]=user_name(objectproperty(st1.tdefault,'OwnerId')),default_name=object_name(st1.tdefault),rule_schema=user_name(objectproperty(st1.domain,'OwnerId')),rule_name=object_name(st1.domain),assembly_name=null,assembly_class=null,is_table_type=0 from systypes st1 join systypes st2 on st1.xtype=st2.xusertype where st1.xtype<>st1.xusertype and st1.xusertype=st1.usertype").ToString)
 
             ' The filter applies only when both Schema and DataTypeName are non-empty; otherwise
             ' all user-defined types are returned, sorted by schema and name.
             If (Not String.IsNullOrEmpty(Schema) And Not String.IsNullOrEmpty(DataTypeName)) Then
-                If (SQLServerVersion < 9) Then
+                If (SQLServerVersion < SQL2005_VN) Then
                     sql.Append(" and user_name(st1.uid)='" & Schema.Replace("'", "''") & "' and st1.[name]='" & DataTypeName.Replace("'", "''") & "'")
                 Else
                     sql.Append(" and schema_name(st1.[schema_id])='" & Schema.Replace("'", "''") & "' and st1.[name]='" & DataTypeName.Replace("'", "''") & "'")

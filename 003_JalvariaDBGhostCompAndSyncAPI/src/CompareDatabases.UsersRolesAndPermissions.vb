@@ -16,7 +16,7 @@ Partial Friend Class CompareDatabases
 
       ' Catalog views such as sys.database_principals exist only from major version 9 on, so older
       ' servers keep every user.
-      If IIf(InTarget, Me.ServerTargetMajorVersion, Me.ServerSourceMajorVersion) < 9 Then
+      If IIf(InTarget, Me.ServerTargetMajorVersion, Me.ServerSourceMajorVersion) < SQL2005_VN Then
         Exit Sub
       End If
 
@@ -176,7 +176,7 @@ Partial Friend Class CompareDatabases
 
       dicUserAndRolePermissions = New Dictionary(Of String, List(Of UserAndRolePermissionProperties))
 
-      If intMajorVersion >= 9 Then
+      If intMajorVersion >= SQL2005_VN Then
         sCommand = "select name from sys.database_principals where"
       Else
         sCommand = "select name from sysusers where"
@@ -185,7 +185,7 @@ Partial Friend Class CompareDatabases
       If Not String.IsNullOrEmpty(UserOrRoleName) Then
         ' Doubling quotes keeps the name inside the literal, e.g. a'b becomes 'a''b'.
         sCommand = sCommand & " name='" & UserOrRoleName.Replace("'", "''") & "'"
-      ElseIf intMajorVersion >= 9 Then
+      ElseIf intMajorVersion >= SQL2005_VN Then
         If GetRoles Then
           sCommand = sCommand & " type in ('A','R')"
         Else
@@ -211,7 +211,7 @@ Partial Friend Class CompareDatabases
       Loop
       rsSysObjects.Close()
 
-      If intMajorVersion >= 9 Then
+      If intMajorVersion >= SQL2005_VN Then
         ' class=0 limits rows to database-level permissions. The ORDER BY is required because the
         ' lists are later compared position by position.
         sCommand = "select dp.[name],dpm.permission_name,dpm.state_desc from sys.database_principals dp join sys.database_permissions dpm on dpm.grantee_principal_id = dp.principal_id where dpm.class=0 and dp.[name]<>'dbo' order by 1,2,3"
@@ -290,7 +290,7 @@ Partial Friend Class CompareDatabases
     ' sides grant it, all guest rows are compared unchanged. If neither grants it, guest is
     ' dropped from both sides. If only the target grants it, each side keeps just its CONNECT row.
     ' If only the source grants it, nothing is changed.
-    If ServerSourceMajorVersion >= 9 And ServerTargetMajorVersion <= 8 Then
+    If ServerSourceMajorVersion >= SQL2005_VN And ServerTargetMajorVersion <= SQL2000_VN Then
       strUser = "guest"
       If dicUserAndRolePermsSource.ContainsKey(strUser) Then
         For Each PermsAndState In dicUserAndRolePermsSource(strUser)

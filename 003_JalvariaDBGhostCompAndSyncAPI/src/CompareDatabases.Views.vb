@@ -50,7 +50,7 @@ Friend Partial Class CompareDatabases
                 ' below fail, so it is dropped first.
                 If Not mvarTSQL.ExecuteNoRs(Server, "if object_id('tempdb..#a')is not null drop table #a", strResult) Then _
                     Throw New Exception(strResult)
-                If lngServerMajorVersion >= 9 Then
+                If lngServerMajorVersion >= SQL2005_VN Then
                     sbSQLText.Append("select id=[object_id] into #a from sys.views where is_ms_shipped=0")
                     ' For the encrypt task, views that are already encrypted are left out.
                     If g_oUserSettings.Task = ProcessTasks.EncryptDatabase Then
@@ -153,7 +153,7 @@ Friend Partial Class CompareDatabases
             ' From version 9 each view has one row with its full definition. Earlier servers split
             ' the text across syscomments rows numbered by colid, and only that query returns
             ' colid.
-            If lngServerMajorVersion >= 9 Then
+            If lngServerMajorVersion >= SQL2005_VN Then
                 sbSQLText.Append("select sch.name,sv.[name],isnull(sm.definition,''),isnull(objectproperty(sv.[object_id],'IsSchemaBound'),0),isnull(objectproperty(sv.[object_id],'IsEncrypted'),0)")
                 sbSQLText.Append(",isnull(objectproperty(sv.[object_id],'ExecIsAnsiNullsOn'),0),isnull(objectproperty(sv.[object_id],'ExecIsQuotedIdentOn'),0)")
                 sbSQLText.Append(" from sys.views sv join sys.schemas sch on sch.[schema_id]=sv.[schema_id] join sys.sql_modules sm on sm.[object_id]=sv.[object_id]")
@@ -196,7 +196,7 @@ Friend Partial Class CompareDatabases
                         colViews(strKey) = objProp
                     Else
                         ' Only the pre-9 query has a colid column.
-                        If lngServerMajorVersion < 9 Then objProp.colid = CInt(objRes("colid"))
+                        If lngServerMajorVersion < SQL2005_VN Then objProp.colid = CInt(objRes("colid"))
                         ' Column name lookups follow the database's case sensitivity.
                         If mvarDBIsCaseSensitive Then
                             objProp.Columns = New Dictionary(Of String, Integer)
@@ -233,7 +233,7 @@ Friend Partial Class CompareDatabases
             If g_oUserSettings.Task = ProcessTasks.EncryptDatabase Then Return colViews
 
             ' Load dependencies
-            If lngServerMajorVersion >= 9 And g_oUserSettings.CreatingTargetCopyForDelta Then
+            If lngServerMajorVersion >= SQL2005_VN And g_oUserSettings.CreatingTargetCopyForDelta Then
                 Dim strSchemaViewKey As String = String.Empty
                 Dim strOldSchemaViewKey As String = String.Empty
                 '
@@ -306,7 +306,7 @@ Friend Partial Class CompareDatabases
 
             If Not GetColumns Then Return colViews
 
-            If lngServerMajorVersion >= 9 Then
+            If lngServerMajorVersion >= SQL2005_VN Then
                 If lngEdition = TSQL.ServerEdition.SQLAzure Then
                     ' On Azure the columns of every object are read, tables included. Names that
                     ' are not views are dropped by the ContainsKey check below.
@@ -370,7 +370,7 @@ Friend Partial Class CompareDatabases
         Dim strResult As String = String.Empty
 
         Try
-            If Not mvarTSQL.ExecuteWithRs(server, CStr(IIf(mvarServerTargetMajorVersion >= 9, "select schema_name(schema_id),[name] from sys.views where is_ms_shipped=0", "select user_name(objectproperty(id,'OwnerID')),object_name(id) from sysobjects where objectproperty(id,'IsView')=1 and objectproperty(id,'IsMSShipped')=0")), strResult, objRes) Then _
+            If Not mvarTSQL.ExecuteWithRs(server, CStr(IIf(mvarServerTargetMajorVersion >= SQL2005_VN, "select schema_name(schema_id),[name] from sys.views where is_ms_shipped=0", "select user_name(objectproperty(id,'OwnerID')),object_name(id) from sysobjects where objectproperty(id,'IsView')=1 and objectproperty(id,'IsMSShipped')=0")), strResult, objRes) Then _
                     Throw New Exception(strResult)
             '
             While objRes.Read

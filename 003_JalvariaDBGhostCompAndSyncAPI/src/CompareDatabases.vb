@@ -130,7 +130,7 @@ Partial Friend Class CompareDatabases
                 Throw New Exception(err)
             End If
             'get list of all the user tables
-            If mvarServerSourceMajorVersion >= 9 Then
+            If mvarServerSourceMajorVersion >= SQL2005_VN Then
                 ' The identity gives #a rows ids 1..n. The loop walks them one at a time and stops
                 ' at the first missing id.
                 SQLStr = "select id=identity(int,1,1)," & _
@@ -208,7 +208,7 @@ Partial Friend Class CompareDatabases
 
         Try
             ' Versions below 9 (SQL Server 2000) only have syscolumns and systypes.
-            If sourceorTargetMajorVersion < 9 Then      'SQL 2000
+            If sourceorTargetMajorVersion < SQL2005_VN Then      'SQL 2000
                 SQLStr = "select sc.[name]" & _
                     "from syscolumns sc join systypes st" & _
                         " on st.xtype=sc.xtype and sc.xtype=sc.xusertype" & _
@@ -248,7 +248,7 @@ Partial Friend Class CompareDatabases
         Dim IDColName As String
         Dim SQLStr As String
         Try
-            If sourceorTargetMajorVersion < 9 Then          'SQL 2000
+            If sourceorTargetMajorVersion < SQL2005_VN Then          'SQL 2000
                 SQLStr = "select [name] from syscolumns" & _
                     " where columnproperty(id,[name],'IsIdentity')=1" & _
                     " and id=object_id('[" & Replace(Schema, "'", "''") & "].[" & Replace(TableName, "'", "''") & "]')"
