@@ -149,12 +149,13 @@ Partial Friend Class AddDropOrChange
                    ' of the next batch.
                    Dim arstr() As String = sSCRIPT.Split(ControlChars.Cr)
 
-                   ' The CLR path opens the transaction itself; the BEGIN TRANSACTION queued in
-                   ' oDBOpsTarget is never run here but is still removed before capture.
-                   sSCRIPT = "BEGIN TRANSACTION"
-                   If Not g_oTSQL.ExecuteNoRs(TSQL.Server.Target, sSCRIPT, sErr) Then
-                       Throw New System.Exception(sErr)
-                   End If
+                   ' The CLR path runs the queued BEGIN TRANSACTION and, in the encrypt task, the
+                   ' queued drop first; the BEGIN is still removed before capture.
+                   For Each sSCRIPT In oDBOpsTarget
+                       If Not g_oTSQL.ExecuteNoRs(TSQL.Server.Target, sSCRIPT, sErr) Then
+                           Throw New System.Exception(sErr)
+                       End If
+                   Next
 
                    For Each sSCRIPT In arstr
                        If Not g_oTSQL.ExecuteNoRs(TSQL.Server.Target, sSCRIPT, sErr) Then
@@ -563,7 +564,7 @@ Partial Friend Class AddDropOrChange
            oRealatedObjects = GetRelatedSchemaBoundObjects(schema, objectname)
            For Each arrObjectReference In oRealatedObjects
                oRetryRecord.FullObjectName = "[" & arrObjectReference(0) & "].[" & arrObjectReference(1) & "]"
-               If Not ObjectExistsInSourceAndIsNotEncrypted(schema, objectname) Then
+               If Not ObjectExistsInSourceAndIsNotEncrypted(arrObjectReference(0), arrObjectReference(1)) Then
                    Throw New System.Exception("The related object " & _
                                    oRetryRecord.FullObjectName & _
                                    " cannot be dropped and replaced from the source database as it either doesn't exist or is encrypted.")
