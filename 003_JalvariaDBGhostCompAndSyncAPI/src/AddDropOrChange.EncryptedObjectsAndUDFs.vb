@@ -246,7 +246,6 @@ Partial Class AddDropOrChange
             End If
 
             If bolIsSQLCLR Then
-                g_UDFProps = g_dicFunctionsSource(strObjectKey)
                 If bolSQL2005Format Then
                     sUDFText = g_UDFProps.SQLText.ToString
                 Else
