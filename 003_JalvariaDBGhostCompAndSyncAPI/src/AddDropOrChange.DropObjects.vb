@@ -611,7 +611,7 @@ Partial Friend Class AddDropOrChange
                SQLBuilder.Append(SqlDataReader(0))
                If g_oTSQL.TargetServerVersion >= 9 Then
                   ' If several rows came back, PC takes the value from the last one.
-                  PC = (SqlDataReader(1) = 1)
+                  PC = CBool(SqlDataReader(1))
                End If
 
             End While
