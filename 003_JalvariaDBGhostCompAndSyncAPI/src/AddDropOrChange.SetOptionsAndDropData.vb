@@ -20,7 +20,7 @@ Partial Friend Class AddDropOrChange
                 sSQL = "declare @textsize int,@language nvarchar(128),@dateformat nvarchar(3),@datefirst smallint,@lock_timeout int,@quoted_identifier bit,@ansi_defaults bit,@arithabort bit,@ansi_null_dflt_on bit,@ansi_warnings bit,@ansi_padding bit,@ansi_nulls bit,@concat_null_yields_null bit,@isolation_level varchar(16) " & _
                    "select @textsize=text_size,@language=[language],@dateformat=date_format,@datefirst=date_first,@lock_timeout=[lock_timeout],@quoted_identifier=[quoted_identifier],@arithabort=[arithabort],@ansi_null_dflt_on=[ansi_null_dflt_on],@ansi_warnings=[ansi_warnings],@ansi_padding=[ansi_padding],@ansi_nulls=[ansi_nulls],@concat_null_yields_null=[concat_null_yields_null],@isolation_level = CASE transaction_isolation_level WHEN 1 THEN 'READ UNCOMMITTED' WHEN 2 THEN 'READ COMMITTED' WHEN 3 THEN 'REPEATABLE READ' WHEN 4 THEN 'SERIALIZABLE' WHEN 5 THEN 'SNAPSHOT' ELSE 'READ COMMITTED' END,@ansi_defaults=[ansi_defaults] FROM sys.dm_exec_sessions where session_id = @@SPID " & _
                    "declare @setopts table([Set Option] nvarchar(128),Value nvarchar(128)) " & _
-                   "insert into @setopts([Set Option],Value)select 'textsize',convert(nvarchar(128),@textsize) union all select 'language',@language union all select 'dateformat',@dateformat union all select 'datefirst',convert(nvarchar(128),@datefirst) union all select 'lock_timeout',convert(nvarchar(128),@lock_timeout) union all select 'isolation_level',@isolation_level " & _
+                   "insert into @setopts([Set Option],Value)select 'textsize',convert(nvarchar(128),@textsize) union all select 'language',@language union all select 'dateformat',@dateformat union all select 'datefirst',convert(nvarchar(128),@datefirst) union all select 'lock_timeout',convert(nvarchar(128),@lock_timeout) union all select 'isolation level',@isolation_level " & _
                    "if @quoted_identifier=1 insert into @setopts([Set Option],Value)values('quoted_identifier','set') " & _
                    "if @arithabort=1 insert into @setopts([Set Option],Value)values('arithabort','set') " & _
                    "if @ansi_null_dflt_on=1 insert into @setopts([Set Option],Value)values('ansi_null_dflt_on','set') " & _
@@ -351,13 +351,12 @@ Partial Friend Class AddDropOrChange
                                     Case "nchar", "char", "nvarchar", "varchar", "sql_variant", "ntext", "text", _
                                     "uniqueidentifier", "date", "datetime", "smalldatetime", "timestamp", "xml", "datetime2", "time", "datetimeoffset"
 
-                                        sTemp = RS(X).ToString.Trim
+                                        sTemp = RS(X).ToString
 
                                         ' Quotes are doubled before ReplaceNonDisplayableChars
                                         ' runs.
                                         sTemp = Replace(sTemp, "'", "''")
-                                        sTemp = ReplaceNonDisplayableChars(sTemp)
-                                        sTemp = "='" & sTemp & "' AND "
+                                        sTemp = "=" & ReplaceNonDisplayableChars(If(RS.GetDataTypeName(X).StartsWith("n"), "N'", "'") & sTemp & "'") & " AND "
 
                                         SB.Append(sTemp)
 
