@@ -95,7 +95,7 @@ Partial Friend Class AddDropOrChange
                         ' convert to ISO string to get a consistent format to avoid 'Cannot create a row of size nnnn which is greater than the allowable maximum row size of 8060'
                         sCommandText = sCommandText & "convert(varchar,property_value,126)"
                     Case "smallint", "int", "money", "smallmoney", "float", "real", "decimal", "numeric", "bigint", _
-                    "varchar", "char", "uniqueidentifier"
+                    "tinyint", "bit", "varchar", "char", "uniqueidentifier"
                         ' 8000 bytes is the longest non-max varchar and varbinary, and
                         ' nvarchar(4000) is the same number of bytes.
                         sCommandText = sCommandText & "convert(varchar(8000),property_value)"
