@@ -250,9 +250,9 @@ Partial Friend Class CompareDatabases
                             sTDColsString.Append("[" & cvSource.name & "_Scale]=convert(int,sql_variant_property(x.[" & cvSource.name & "],'Scale')),")
                             sTDColsString.Append("[" & cvSource.name & "_Collation]=convert(sysname,sql_variant_property(x.[" & cvSource.name & "],'Collation')),")
                             sTDColsString.Append("[" & cvSource.name & "_MaxLength]=convert(int,sql_variant_property(x.[" & cvSource.name & "],'MaxLength')),")
-                        ElseIf cvSource.data_type = "real" Then
+                        ElseIf sDataType = "real" Then
                             sTDColsString.Append("[" & cvSource.name & "]=ltrim(str(x.[" & cvSource.name & "],400,8)),")
-                        ElseIf cvSource.data_type = "float" Then
+                        ElseIf sDataType = "float" Then
                             sTDColsString.Append("[" & cvSource.name & "]=ltrim(str(x.[" & cvSource.name & "],400,16)),")
                         Else
                             sTDColsString.Append("x.[" & cvSource.name & "],")
