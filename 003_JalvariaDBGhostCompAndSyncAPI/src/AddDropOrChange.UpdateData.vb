@@ -9,7 +9,8 @@ Partial Friend Class AddDropOrChange
 
     ''' <summary>
     ''' Returns a T-SQL literal for the column value. With UseCollectionForLargeData set, long text
-    ''' and binary values give back only their first chunk. Each later chunk is added to
+    ''' and binary values give back only their first chunk, or '' with that chunk queued too when
+    ''' the row already holds 8060 bytes. Each later chunk is added to
     ''' colUpdateData as {column name, chunk literal, type name}.
     ''' </summary>
     Private Function GetColumnValueAsString(ByRef rs As SqlDataReader, ByVal iCurrentFldIndex As Integer, ByRef colUpdateData As List(Of String()), ByVal UseCollectionForLargeData As Boolean, ByVal lCurrentRowSize As Integer, ByVal TreatColumnAsVariant As Boolean) As String
@@ -88,6 +89,8 @@ Partial Friend Class AddDropOrChange
                                         sLargeValue = sBuff
                                     Else
                                         sLargeValue = "''"
+                                        oError(1) = sBuff
+                                        colUpdateData.Add(CType(oError.Clone, String()))
                                     End If
 
                                     bIsFirstChunk = False
