@@ -25,6 +25,8 @@ Partial Class AddDropOrChange
         ' be on and Finally must send sIdentityOff, so it is cleared wherever that is not needed.
         Dim bIdentityVaries As Boolean
         Dim sIdentityOff As String = ""
+        ' True once IDENTITY_INSERT has been turned on in the target session instead.
+        Dim bIdentityOnTarget As Boolean
         Dim oTSQLServerForData As TSQL.Server = TSQL.Server.Target
         ' Finally sends this whenever it is non-empty. Clearing it is how later steps stop that.
         Dim sSetNoCountOff As String = ""
@@ -446,6 +448,8 @@ Partial Class AddDropOrChange
             ' make sure temporary tables don't exist.
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
 
+            If Not bFoundLinks Then Return True
+
             sTemp = "if object_id('tempdb..#a')is not null drop table #a"
 
             g_oTSQL.ExecuteNoRs(oTSQLServerForData, sTemp, sErr)
@@ -673,6 +677,7 @@ Partial Class AddDropOrChange
                         If Not g_oTSQL.ExecuteNoRs(TSQL.Server.Target, sSetIdentityOn, sErr) Then
                             bIdentityVaries = False : Throw New Exception(sErr)
                         End If
+                        bIdentityOnTarget = True
                     End If
 
                     ' Move the set options to the target server
@@ -721,7 +726,7 @@ Partial Class AddDropOrChange
             ' Runs on every exit, including the early returns after StopProcessing.
             If oDataReader IsNot Nothing Then If oDataReader.IsClosed = False Then oDataReader.Close()
             If oDataSet IsNot Nothing Then oDataSet.Dispose()
-            If bIdentityVaries Then g_oTSQL.ExecuteNoRs(oTSQLServerForData, sIdentityOff, sErr)
+            If bIdentityVaries Then g_oTSQL.ExecuteNoRs(If(bIdentityOnTarget, TSQL.Server.Target, oTSQLServerForData), sIdentityOff, sErr)
             If sSetNoCountOff.Length <> 0 Then g_oTSQL.ExecuteNoRs(oTSQLServerForData, sSetNoCountOff, sErr)
             ResetSetOptions()
         End Try
