@@ -284,6 +284,19 @@ Partial Friend Class AddDropOrChange
 
 							If sDataType = "char" Or sDataType = "nchar" Or sDataType = "nvarchar" Or sDataType = "varchar" Or sDataType = "uniqueidentifier" Or sDataType = "date" Or sDataType = "datetime" Or sDataType = "smalldatetime" Or sDataType = "timestamp" Or sDataType = "xml" Or sDataType = "datetime2" Or sDataType = "datetimeoffset" Or sDataType = "time" Then
 								sSetVar = rs(i).ToString
+								If TypeOf rs(i) Is DateTime Then
+									If sDataType = "date" Then
+										sSetVar = DirectCast(rs(i), DateTime).ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
+									ElseIf sDataType = "datetime2" Then
+										sSetVar = DirectCast(rs(i), DateTime).ToString("yyyy-MM-ddTHH:mm:ss.fffffff", System.Globalization.CultureInfo.InvariantCulture)
+									ElseIf sDataType = "smalldatetime" Then
+										sSetVar = DirectCast(rs(i), DateTime).ToString("yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
+									Else
+										sSetVar = DirectCast(rs(i), DateTime).ToString("yyyy-MM-ddTHH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture)
+									End If
+								ElseIf TypeOf rs(i) Is DateTimeOffset Then
+									sSetVar = DirectCast(rs(i), DateTimeOffset).ToString("yyyy-MM-ddTHH:mm:ss.fffffffzzz", System.Globalization.CultureInfo.InvariantCulture)
+								End If
 								If sSetVar.Contains("'") Then sSetVar = sSetVar.Replace("'", "''")
 
 								If sDataType.StartsWith("n") Then
