@@ -39,6 +39,8 @@ Partial Friend Class AddDropOrChange
                         Exit For
                     End If
                 End If
+                ' No key was added for this index, so the non-unique index pass stays enabled.
+                bAllColumnsExist = True
             Next
 
             ' Try to find any index (not neccessarily unique) that contains all of the same columns
