@@ -357,7 +357,7 @@ Partial Friend Class AddDropOrChange
             sSQL = sSQL & ",rc.CONSTRAINT_NAME"
             sSQL = sSQL & " from"
             sSQL = sSQL & " INFORMATION_SCHEMA.CONSTRAINT_TABLE_USAGE ctu"
-            sSQL = sSQL & " join INFORMATION_SCHEMA.REFERENTIAL_CONSTRAINTS rc on rc.UNIQUE_CONSTRAINT_NAME=ctu.CONSTRAINT_NAME"
+            sSQL = sSQL & " join INFORMATION_SCHEMA.REFERENTIAL_CONSTRAINTS rc on rc.UNIQUE_CONSTRAINT_SCHEMA=ctu.CONSTRAINT_SCHEMA and rc.UNIQUE_CONSTRAINT_NAME=ctu.CONSTRAINT_NAME"
             sSQL = sSQL & " where"
             sSQL = sSQL & " TABLE_SCHEMA='" & Replace(TableOwner, "'", "''") & "'"
             sSQL = sSQL & " and TABLE_NAME='" & Replace(TableName, "'", "''") & "'"
