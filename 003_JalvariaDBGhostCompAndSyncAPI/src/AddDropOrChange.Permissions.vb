@@ -146,7 +146,7 @@ Partial Friend Class AddDropOrChange
             Next
 
             For Each pair As KeyValuePair(Of String, CompareDatabases.PermissionRecord) In dicAllPermissionsToSecondRound
-                dicAllPermissionsToApply.Add(pair.Key, pair.Value)
+                dicAllPermissionsToApply.Add(pair.Key & "2", pair.Value)
 
             Next
 
