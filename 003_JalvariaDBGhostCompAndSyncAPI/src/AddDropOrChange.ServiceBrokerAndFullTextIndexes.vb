@@ -151,8 +151,10 @@ Partial Friend Class AddDropOrChange
                         If g_oTSQL.ExecuteNoRs(TSQL.Server.Target, SQL, sErr) Then
                             CaptureSQL("Altering Service " & ServiceName, SQL, True)
                             ' update dictionary
-                            ReDim Preserve SvcTarget.Contracts(i)
-                            SvcTarget.Contracts(i) = strContract
+                            Dim n As Integer = If(SvcTarget.HasContracts, SvcTarget.Contracts.Length, 0)
+                            ReDim Preserve SvcTarget.Contracts(n)
+                            SvcTarget.Contracts(n) = strContract
+                            SvcTarget.HasContracts = True
                             g_colServiceBrokerServicesTarget.Remove(ServiceName)
                             g_colServiceBrokerServicesTarget.Add(SvcTarget, ServiceName)
                         Else
