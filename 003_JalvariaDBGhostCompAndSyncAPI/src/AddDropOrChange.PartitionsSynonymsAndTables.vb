@@ -54,17 +54,8 @@ Partial Friend Class AddDropOrChange
             rsSysObjects.Close()
             If AddPartioningSchemeFilegroup = True Then Exit Function
 
-            ' This reruns the source query against the target. If the target has no destination at
-            ' this position, True is returned and nothing is altered.
-            If g_oTSQL.ExecuteWithRs(TSQL.Server.Target, sSQL, sErr, rsSysObjects) = False Then
-                Err.Raise(-2147221504, "AddPartioningSchemeFilegroup()", sErr & vbNewLine & "Error caused by SQL: " & vbNewLine & sSQL)
-            End If
-            AddPartioningSchemeFilegroup = rsSysObjects.HasRows = False
-            rsSysObjects.Close()
-            If AddPartioningSchemeFilegroup = True Then Exit Function
-
-            ' Only reached when the source has a filegroup at this range position, the scheme
-            ' exists on the target, and the target already has a destination at the same position.
+            ' Only reached when the source has a filegroup at this range position and the scheme
+            ' exists on the target. The SPLIT RANGE that follows always needs a NEXT USED filegroup.
             ' NEXT USED then sets the target's next filegroup to match the source's.
             sSQL = "ALTER PARTITION SCHEME [" & sPartitionSchemeName & "] NEXT USED [" & sFilegroupName & "]"
 
