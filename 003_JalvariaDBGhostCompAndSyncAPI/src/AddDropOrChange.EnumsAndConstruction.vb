@@ -112,7 +112,7 @@ Partial Friend Class AddDropOrChange
             sSQL = sSQL & " and fkeyid = object_id('[" & Replace(TableSchema, "'", "''") & "].[" & Replace(TableName, "'", "''") & "]')"
         Else
             sSQL = "select"
-            sSQL = sSQL & " ReferencedTable = '[' + schema_name([schema_id]) + '].[' + object_name(referenced_object_id) + ']'"
+            sSQL = sSQL & " ReferencedTable = '[' + schema_name(objectproperty(referenced_object_id,'SchemaId')) + '].[' + object_name(referenced_object_id) + ']'"
             sSQL = sSQL & ",[key]=[name]"
             sSQL = sSQL & " from"
             sSQL = sSQL & " sys.foreign_keys"
