@@ -130,11 +130,13 @@ Partial Friend Class AddDropOrChange
     Private Sub GetRelatedViewsAndUDFsToDrop(ByVal Schema As String, ByVal TableName As String, ByRef Statements As List(Of String), ByRef retryitems As List(Of CompAndSync.RetryRecord))
         Dim r As CompAndSync.RetryRecord
         Dim lsFullName As String
+        Dim lsQuotedName As String
         Dim asDependency() As String
         For Each asDependency In GetRelatedSchemaBoundViews(Schema, TableName)
             lsFullName = "[" + asDependency(0) + "].[" + asDependency(1) + "]"
+            lsQuotedName = "[" + Replace(asDependency(0), "]", "]]") + "].[" + Replace(asDependency(1), "]", "]]") + "]"
             ' The OBJECTPROPERTY guard turns the drop into a no-op if the view is already gone.
-            Statements.Add("IF OBJECTPROPERTY(OBJECT_ID('" + lsFullName + "'),'IsView')=1 DROP VIEW " + lsFullName)
+            Statements.Add("IF OBJECTPROPERTY(OBJECT_ID('" + Replace(lsQuotedName, "'", "''") + "'),'IsView')=1 DROP VIEW " + lsQuotedName)
             r.FullObjectName = lsFullName
             r.OperationResult = CompAndSync.ProcessStatus.Failed
             r.Message = "The view " + lsFullName + " has to be re-created as it has been dropped due to the dependence on the table [" + Schema + "].[" + TableName + "] where the table required updating."
@@ -143,9 +145,10 @@ Partial Friend Class AddDropOrChange
         Next
         For Each asDependency In GetRelatedSchemaBoundFunctions(Schema, TableName)
             lsFullName = "[" + asDependency(0) + "].[" + asDependency(1) + "]"
+            lsQuotedName = "[" + Replace(asDependency(0), "]", "]]") + "].[" + Replace(asDependency(1), "]", "]]") + "]"
             ' The type list matches the one used to find the functions, so only those object types
             ' are dropped.
-            Statements.Add("IF EXISTS(SELECT 1 FROM sysobjects WHERE [id]=object_id('" + lsFullName + "')AND [type] IN ('AF','FN','FS','FT','IF','TF')) DROP FUNCTION " + lsFullName)
+            Statements.Add("IF EXISTS(SELECT 1 FROM sysobjects WHERE [id]=object_id('" + Replace(lsQuotedName, "'", "''") + "')AND [type] IN ('AF','FN','FS','FT','IF','TF')) DROP FUNCTION " + lsQuotedName)
             r.FullObjectName = lsFullName
             r.OperationResult = CompAndSync.ProcessStatus.Failed
             r.Message = "The user defined function " + lsFullName + " has to be re-created as it has been dropped due to the dependence on the table [" + Schema + "].[" + TableName + "] where the table required updating."
