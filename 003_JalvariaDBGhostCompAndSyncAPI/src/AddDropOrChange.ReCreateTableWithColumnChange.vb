@@ -91,11 +91,6 @@ Partial Friend Class AddDropOrChange
                     dicSourceColDetails.Add(IIf(g_oCompareDBs.ComparisonIsCaseSensitive, oColProp.name, oColProp.name.ToLowerInvariant), oColProp)
                 End If
 
-                ' Set from every source column, including those left out of the copy. It switches
-                ' IDENTITY_INSERT on for the copy.
-                If oColProp.is_identity Then
-                    bHadIdentity = True
-                End If
             Next
             '
             lstSQLCommands.Add("BEGIN TRANSACTION")
@@ -253,10 +248,10 @@ Partial Friend Class AddDropOrChange
                 strDefaultVals.AppendLine()
                 ' Only a table that actually has a history table at run time is decoupled and
                 ' parked.
-                strDefaultVals.AppendLine($"IF EXISTS(SELECT history_table_id FROM SYS.TABLES WHERE object_id = OBJECT_ID('{Schema}.{TableName}', 'U') and history_table_id IS NOT NULL)")
+                strDefaultVals.AppendLine($"IF EXISTS(SELECT history_table_id FROM SYS.TABLES WHERE object_id = OBJECT_ID('[{Schema}].[{TableName}]', 'U') and history_table_id IS NOT NULL)")
                 strDefaultVals.AppendLine("BEGIN")
                 strDefaultVals.AppendLine(vbTab & vbTab & "-- Get the ID of the history table.")
-                strDefaultVals.AppendLine(vbTab & vbTab & $"DECLARE @HistoryTabID integer = (SELECT history_table_id FROM SYS.TABLES WHERE object_id = OBJECT_ID('{Schema}.{TableName}', 'U'))")
+                strDefaultVals.AppendLine(vbTab & vbTab & $"DECLARE @HistoryTabID integer = (SELECT history_table_id FROM SYS.TABLES WHERE object_id = OBJECT_ID('[{Schema}].[{TableName}]', 'U'))")
                 strDefaultVals.AppendLine(vbTab & vbTab & "SET @OriginalHistoryTableName = OBJECT_NAME(@HistoryTabID)")
                 strDefaultVals.AppendLine()
                 strDefaultVals.AppendLine(vbTab & vbTab & "-- Decouple the table from its history table by switching versioning off, so we can rename the history table.")
@@ -413,6 +408,11 @@ Partial Friend Class AddDropOrChange
                             strInsertList.Append("[" & oColProp.name & "],")
                         End If
                         strSelectList.Append("[" & oColProp.name & "],")
+                        ' Set only when the source identity column is part of the copy. It switches
+                        ' IDENTITY_INSERT on for the copy.
+                        If dicSourceColDetails.ContainsKey(strTargetCol) AndAlso dicSourceColDetails.Item(strTargetCol).is_identity Then
+                            bHadIdentity = True
+                        End If
 
                         ' This column exists only in the target. It is added to the holding table
                         ' before the copy so that the INSERT column list resolves. ANSI_PADDING is
@@ -513,7 +513,7 @@ Partial Friend Class AddDropOrChange
                         If bIsClustered Then
                             'Rename the PK on the target as it is going to clash with the index we just created.
                             strRenameSQL = "EXEC sp_rename @objname = '[" & oPKUQ.schema & "].[" & oPKUQ.name & "]', @newname = '" & strTempKeyName & "', @objtype = 'OBJECT'"
-                        Else
+                        ElseIf strTempKeyName.Length <> 0 Then
                             strRenameSQL = "EXEC sp_rename @objname = '[" & oPKUQ.schema & "].[" & oPKUQ.table_view_name & "].[" & oPKUQ.name & "]', @newname = '" & strTempKeyName & "', @objtype = 'INDEX'"
                         End If
                     End If
@@ -602,7 +602,11 @@ Partial Friend Class AddDropOrChange
             If (oSourceRebuildTableProperties.temporal_type = TemporalType.SystemVersioned) Then
                 If (strSelectList.Length <> 0) And (Not String.IsNullOrEmpty(strSourceSysPeriodStart)) And (Not String.IsNullOrEmpty(strSourceSysPeriodENd)) _
                     And (Not String.IsNullOrEmpty(strTargerSysPeriodStart)) And (Not String.IsNullOrEmpty(strTargerSysPeriodEnd)) Then
-                    ' The lists were already trimmed, so the period columns go on with a leading
+                    If Not bTableHasData Then
+                        strSelectList.Length = strSelectList.Length - 1
+                        strInsertList.Length = strInsertList.Length - 1
+                    End If
+                    ' The lists are now trimmed, so the period columns go on with a leading
                     ' comma. Source period names go into the INSERT column list. Target period
                     ' names go into the SELECT list, because the saved history table still has the
                     ' target's column names.
@@ -624,9 +628,9 @@ Partial Friend Class AddDropOrChange
                     strDefaultVals.AppendLine(vbTab & vbTab & vbTab & "-- copy data from saved history.")
                     ' The saved history table name is only known when the script runs, so the
                     ' INSERT is built and run as dynamic SQL.
-                    strDefaultVals.AppendLine(vbTab & vbTab & vbTab & $"DECLARE @stmt nvarchar(max) = CAST('INSERT INTO ' as nvarchar(MAX)) + '[{oSourceRebuildTableProperties.history_table_schema}].[{oSourceRebuildTableProperties.history_table_name}]'")
-                    strDefaultVals.AppendLine(vbTab & vbTab & vbTab & vbTab & "+ ' (" & strSelectList.ToString & ")'")
-                    strDefaultVals.AppendLine(vbTab & vbTab & vbTab & vbTab & $"+ ' SELECT {strInsertList.ToString}'")
+                    strDefaultVals.AppendLine(vbTab & vbTab & vbTab & $"DECLARE @stmt nvarchar(max) = CAST('INSERT INTO ' as nvarchar(MAX)) + '[{oSourceRebuildTableProperties.history_table_schema.Replace("'", "''")}].[{oSourceRebuildTableProperties.history_table_name.Replace("'", "''")}]'")
+                    strDefaultVals.AppendLine(vbTab & vbTab & vbTab & vbTab & "+ ' (" & strSelectList.ToString.Replace("'", "''") & ")'")
+                    strDefaultVals.AppendLine(vbTab & vbTab & vbTab & vbTab & $"+ ' SELECT {strInsertList.ToString.Replace("'", "''")}'")
                     strDefaultVals.AppendLine(vbTab & vbTab & vbTab & vbTab & "+ ' FROM ' + @SavedHistorySchemaAndTableName")
                     strDefaultVals.AppendLine(vbTab & vbTab & vbTab & "EXEC (@stmt)")
                     strDefaultVals.AppendLine(vbTab & vbTab & vbTab & "SET @error = @@error")
