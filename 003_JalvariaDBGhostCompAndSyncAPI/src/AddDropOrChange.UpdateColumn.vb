@@ -479,7 +479,7 @@ Partial Friend Class AddDropOrChange
                     & iTargetColumn.default_name _
                     & "]'),'IsDefault')=1")
 
-                If mvarServerSourceMajorVersion >= 9 Then
+                If mvarServerTargetMajorVersion >= 9 Then
                     sSQLStringBuilder.AppendLine( _
                         vbTab & "AND EXISTS(SELECT 1 FROM sys.columns" _
                         & " WHERE default_object_id=OBJECT_ID('[" & iTargetColumn.default_schema & "].[" _
@@ -641,23 +641,22 @@ Partial Friend Class AddDropOrChange
                         Case "char", "nchar", "nvarchar", "varchar", "binary", "varbinary"
 
                             If bNeedToUpdate = False Then
-                                If sDataType.StartsWith("n") Then
-                                    bNeedToUpdate = (DataLength <> iTargetColumn.max_length)
-                                    If DataLength <= 0 Then
-                                        alterColumnSql.Append("(MAX) ")
-                                    Else
-                                        ' DataLength is taken in bytes like max_length, so it
-                                        ' is halved for the n types. For example, 200 is
-                                        ' written as (100).
-                                        alterColumnSql.Append("(" & (DataLength * 0.5).ToString & ") ")
-                                    End If
+                                bNeedToUpdate = (DataLength <> iTargetColumn.max_length)
+                            End If
+                            If sDataType.StartsWith("n") Then
+                                If DataLength <= 0 Then
+                                    alterColumnSql.Append("(MAX) ")
                                 Else
-                                    bNeedToUpdate = (DataLength <> iTargetColumn.max_length)
-                                    If DataLength <= 0 Then
-                                        alterColumnSql.Append("(MAX) ")
-                                    Else
-                                        alterColumnSql.Append("(" & DataLength & ") ")
-                                    End If
+                                    ' DataLength is taken in bytes like max_length, so it
+                                    ' is halved for the n types. For example, 200 is
+                                    ' written as (100).
+                                    alterColumnSql.Append("(" & (DataLength * 0.5).ToString & ") ")
+                                End If
+                            Else
+                                If DataLength <= 0 Then
+                                    alterColumnSql.Append("(MAX) ")
+                                Else
+                                    alterColumnSql.Append("(" & DataLength & ") ")
                                 End If
                             End If
                         Case "decimal", "numeric"
@@ -695,7 +694,7 @@ Partial Friend Class AddDropOrChange
                             If bNeedToUpdate = False Then
                                 bNeedToUpdate = (Scale <> iTargetColumn.scale)
                             End If
-                            alterColumnSql.Append("(" & iSourceColumn.scale & ") ")
+                            alterColumnSql.Append("(" & Scale & ") ")
                     End Select
                 End If
                 ' User-defined types are skipped, and mvarIgnoreCollations turns the check
@@ -751,7 +750,7 @@ Partial Friend Class AddDropOrChange
                     & iSourceColumn.default_name _
                     & "]'),'IsDefault')=1 EXEC sp_bindefault N'[" & iSourceColumn.default_schema _
                     & "].[" & iSourceColumn.default_name _
-                    & "]', N'[" & sTBLName & "].[" & iTargetColumn.name & "]'" _
+                    & "]', N'[" & sOwner & "].[" & sTBLName & "].[" & iTargetColumn.name & "]'" _
                 )
             Else
                 If iSourceColumn.is_default_cnst Then
