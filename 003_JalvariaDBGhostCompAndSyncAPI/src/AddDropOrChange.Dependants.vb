@@ -265,7 +265,7 @@ Partial Friend Class AddDropOrChange
             While rs.Read
                 rowstr(0) = rs(0)
                 rowstr(1) = rs(1)
-                d.Add("[" & rs(0) & "].[" & rs(1) & "]", CType(rowstr.Clone, String()))
+                If Not d.ContainsKey("[" & rs(0) & "].[" & rs(1) & "]") Then d.Add("[" & rs(0) & "].[" & rs(1) & "]", CType(rowstr.Clone, String()))
             End While
             ' Closed before rs is reassigned, because the Finally only closes the reader that rs
             ' holds last.
