@@ -410,7 +410,7 @@ Partial Public Class CompAndSync
                 For i = 1 To Scripts.Count
                     ' The fixed message prefix is stripped from each entry, leaving only the
                     ' object name.
-                    sb.AppendLine(vbTab & vbTab & "<sp>" & Replace(Scripts.Item(i), "Added stored procedure ", "") & "</sp>")
+                    sb.AppendLine(vbTab & vbTab & "<sp>" & System.Security.SecurityElement.Escape(Replace(Scripts.Item(i), "Added stored procedure ", "")) & "</sp>")
                 Next
                 sb.AppendLine(vbTab & "</SPs>")
                 sb.AppendLine("</root>")
@@ -423,7 +423,7 @@ Partial Public Class CompAndSync
                 sb.AppendLine(vbTab & "<inserts>")
 
                 For i = 1 To Scripts.Count
-                    sb.AppendLine(vbTab & vbTab & "<insert>" & Replace(Scripts.Item(i), "Inserted rows in ", "") & "</insert>")
+                    sb.AppendLine(vbTab & vbTab & "<insert>" & System.Security.SecurityElement.Escape(Replace(Scripts.Item(i), "Inserted rows in ", "")) & "</insert>")
                 Next
                 sb.AppendLine(vbTab & "</inserts>")
                 sb.AppendLine("</root>")
@@ -436,7 +436,7 @@ Partial Public Class CompAndSync
                 sb.AppendLine(vbTab & "<updates>")
 
                 For i = 1 To Scripts.Count
-                    sb.AppendLine(vbTab & vbTab & "<update>" & Replace(Scripts.Item(i), "Updated rows in ", "") & "</update>")
+                    sb.AppendLine(vbTab & vbTab & "<update>" & System.Security.SecurityElement.Escape(Replace(Scripts.Item(i), "Updated rows in ", "")) & "</update>")
                 Next
                 sb.AppendLine(vbTab & "</updates>")
                 sb.AppendLine("</root>")
@@ -449,7 +449,7 @@ Partial Public Class CompAndSync
                 sb.AppendLine(vbTab & "<deletes>")
 
                 For i = 1 To Scripts.Count
-                    sb.AppendLine(vbTab & vbTab & "<delete>" & Replace(Scripts.Item(i), "Deleted rows in ", "") & "</delete>")
+                    sb.AppendLine(vbTab & vbTab & "<delete>" & System.Security.SecurityElement.Escape(Replace(Scripts.Item(i), "Deleted rows in ", "")) & "</delete>")
                 Next
                 sb.AppendLine(vbTab & "</deletes>")
                 sb.AppendLine("</root>")
