@@ -453,7 +453,7 @@ Partial Public Class CompAndSync
 
                 End If
             Catch ex As Exception
-
+                Throw
             Finally
                 g_oUserSettings.CreatingTargetCopyForDelta = False
                 g_oUserSettings.OverRideCheckViewsForDifferences = False
