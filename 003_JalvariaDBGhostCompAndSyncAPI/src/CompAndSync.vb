@@ -344,6 +344,9 @@ Partial Public Class CompAndSync
         Dim iStartNumber As Integer = 1, strToCheck As String = dbTarget.Trim.ToLowerInvariant
 
         strUniqueName = "dbgtmpdb1"
+        While (strToCheck & strUniqueName).ToLowerInvariant.Trim.Length > 128
+            strToCheck = strToCheck.Substring(1)
+        End While
         ' The name is the lowercased target name followed by "dbgtmpdbN", with N rising from 1
         ' until no database on the source server has that name. Names are compared in
         ' lowercase. Example: target "Sales" with "salesdbgtmpdb1" already present gives
