@@ -127,8 +127,8 @@ Partial Friend Class CompareDatabases
             sSQL &= ",[NumericScale] = cast(param.scale as int)"
             sSQL &= ",[XmlSchemaNamespace] = isnull(xscparam.name, N'')"
             sSQL &= ",[XmlSchemaNamespaceSchema] = isnull(s2param.name, N'')"
-            ' 2 marks a DOCUMENT-constrained xml parameter. Only then is the schema collection
-            ' written after the type.
+            ' 2 marks a DOCUMENT-constrained xml parameter, which puts DOCUMENT before the schema
+            ' collection written after the type.
             sSQL &= ",[XmlDocumentConstraint] = isnull((case param.is_xml_document when 1 then 2 else 1 end), 0)"
             sSQL &= ",[IsOutputParameter] = isnull(param.is_output,0)"
             sSQL &= ",param.has_default_value"
@@ -195,8 +195,8 @@ Partial Friend Class CompareDatabases
                                 sbParams.Append("(" & Rs("Length") & ")")
                             End If
                         Case "xml"
-                            If Rs("XmlDocumentConstraint") = 2 Then
-                                sbParams.Append("(" & "[" & Rs("XmlSchemaNamespaceSchema") & "]" & "." & "[" & Rs("XmlSchemaNamespace") & "]" & ")")
+                            If Len(Rs("XmlSchemaNamespace")) <> 0 Then
+                                sbParams.Append("(" & If(CInt(Rs("XmlDocumentConstraint")) = 2, "DOCUMENT ", "") & "[" & Rs("XmlSchemaNamespaceSchema") & "]" & "." & "[" & Rs("XmlSchemaNamespace") & "]" & ")")
                             End If
                     End Select
                     If Rs("has_default_value").Equals(True) Then
@@ -385,8 +385,10 @@ Partial Friend Class CompareDatabases
                         sbSQLBatch.Append("@phystype='" & UDDT.system_name & "(" & CStr(UDDT.max_length * 0.5) & ")', ")
                     Case "char", "varchar", "binary", "varbinary"
                         sbSQLBatch.Append("@phystype='" & UDDT.system_name & "(" & CStr(UDDT.max_length) & ")', ")
-                    Case "real", "float", "decimal", "numeric"
+                    Case "decimal", "numeric"
                         sbSQLBatch.Append("@phystype='" & UDDT.system_name & "(" & CStr(UDDT.precision) & "," & CStr(UDDT.scale) & ")', ")
+                    Case "float"
+                        sbSQLBatch.Append("@phystype='" & UDDT.system_name & "(" & CStr(UDDT.precision) & ")', ")
                     Case Else
                         sbSQLBatch.Append("@phystype='" & UDDT.system_name & "', ")
                 End Select
