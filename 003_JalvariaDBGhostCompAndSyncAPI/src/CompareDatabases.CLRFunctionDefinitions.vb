@@ -54,7 +54,7 @@ Partial Friend Class CompareDatabases
             sSQLCmd &= ",[XmlSchemaNamespaceSchema] = isnull(s2ret_param.name, N'')"
             ' is_xml_document 1 becomes 2 and any other value becomes 1. The result is 0 when
             ' there is no return parameter, because the outer join leaves it NULL. Only 2 adds the
-            ' schema collection to the type.
+            ' DOCUMENT keyword before the schema collection.
             sSQLCmd &= ",[XmlDocumentConstraint] = isnull( (case ret_param.is_xml_document when 1 then 2 else 1 end), 0)"
 
             sSQLCmd &= ",[AssemblyName] = asmbludf.name"
@@ -152,8 +152,8 @@ Partial Friend Class CompareDatabases
 
                         Case "xml"
 
-                            If oReadSP.Item("XmlDocumentConstraint") = 2 Then
-                                sbTemp.Append("([" & oReadSP.Item("XmlSchemaNamespaceSchema") & "].[" & oReadSP.Item("XmlSchemaNamespace") & "]) ")
+                            If Len(oReadSP.Item("XmlSchemaNamespace")) Then
+                                sbTemp.Append("(" & IIf(oReadSP.Item("XmlDocumentConstraint") = 2, "DOCUMENT ", "") & "[" & oReadSP.Item("XmlSchemaNamespaceSchema") & "].[" & oReadSP.Item("XmlSchemaNamespace") & "]) ")
                             Else
                                 sbTemp.Append(" ")
                             End If
@@ -308,8 +308,8 @@ Partial Friend Class CompareDatabases
 
                         Case "xml"
 
-                            If oReadSP.Item("XmlDocumentConstraint") = 2 Then
-                                sbTemp.Append("([" & oReadSP.Item("XmlSchemaNamespaceSchema") & "].[" & oReadSP.Item("XmlSchemaNamespace") & "])")
+                            If Len(oReadSP.Item("XmlSchemaNamespace")) Then
+                                sbTemp.Append("(" & IIf(oReadSP.Item("XmlDocumentConstraint") = 2, "DOCUMENT ", "") & "[" & oReadSP.Item("XmlSchemaNamespaceSchema") & "].[" & oReadSP.Item("XmlSchemaNamespace") & "])")
                             End If
 
                     End Select
@@ -455,8 +455,8 @@ Partial Friend Class CompareDatabases
 
                         Case "xml"
 
-                            If CBool(oReadSP.Item("XmlDocumentConstraint")) Then
-                                sbTemp.Append("([" & oReadSP.Item("XmlSchemaNamespaceSchema") & "].[" & oReadSP.Item("XmlSchemaNamespace") & "])")
+                            If Len(oReadSP.Item("XmlSchemaNamespace")) Then
+                                sbTemp.Append("(" & IIf(CBool(oReadSP.Item("XmlDocumentConstraint")), "DOCUMENT ", "") & "[" & oReadSP.Item("XmlSchemaNamespaceSchema") & "].[" & oReadSP.Item("XmlSchemaNamespace") & "])")
                             End If
 
                     End Select
