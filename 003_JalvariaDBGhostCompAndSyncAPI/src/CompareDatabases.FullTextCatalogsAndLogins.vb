@@ -554,11 +554,11 @@ Partial Friend Class CompareDatabases
                 sb.AppendLine(vbTab & "/* To avoid disclosure of passwords, the password is generated in script. */")
                 sb.AppendLine(vbTab & "DECLARE @idx as int, @randomPwd as nvarchar(64), @rnd as float")
                 sb.AppendLine(vbTab & "SELECT @idx = 0, @randomPwd = N''")
-                ' rand is seeded from CPU and idle counters and the current time. Later rand()
-                ' calls continue that sequence.
-                sb.AppendLine(vbTab & "SELECT @rnd = rand((@@CPU_BUSY % 100) + ((@@IDLE % 100) * 100) + (DATEPART(ss, GETDATE()) * 10000) + ((cast(DATEPART(ms, GETDATE()) as int) % 100) * 1000000))")
+                ' @rnd takes one byte of a new GUID for each character, reduced to the range
+                ' 0 to 82.
+                sb.AppendLine(vbTab & "SELECT @rnd = cast(cast(newid() as binary(1)) as int) % 83")
                 ' Very non-ANSI, not fully random and boring, but works.
-                sb.AppendLine(vbTab & "WHILE @idx < 64 SELECT @randomPwd = @randomPwd + char((cast((@rnd * 83) as int) + 43)), @idx = @idx + 1,@rnd = rand()")
+                sb.AppendLine(vbTab & "WHILE @idx < 64 SELECT @randomPwd = @randomPwd + char((cast(@rnd as int) + 43)), @idx = @idx + 1,@rnd = cast(cast(newid() as binary(1)) as int) % 83")
                 sb.AppendLine(vbTab & "EXEC master.dbo.sp_addlogin @loginame = N'" & SQLSafe & "', @passwd = @randomPwd, @defdb = N'" & LiteralText(login.default_database_name) & "', @deflanguage = N'" & LiteralText(login.default_language_name) & "'")
                 sb.Append("END")
             End If

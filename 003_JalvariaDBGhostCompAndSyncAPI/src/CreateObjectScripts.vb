@@ -1581,24 +1581,21 @@ Public Class CreateObjectScripts
 		If mvarServerSourceMajorVersion >= 9 Then
 			If role.is_application_role Then
 				' No password is taken from the source. Instead the script builds a new
-				' 64-character one each time it runs. rand() gives 0 up to just below 1; times
-				' 83 and truncated that is 0 to 82, and plus 43 it is a character code from 43
-				' to 125. The recreated role therefore never has the source role's password.
+				' 64-character one each time it runs. One byte of a new GUID modulo 83 is 0 to
+				' 82, and plus 43 it is a character code from 43 to 125. The recreated role
+				' therefore never has the source role's password.
 				stmt.AppendLine("/* To avoid disclosure of passwords, the password is generated in script. */")
 				stmt.AppendLine("declare @idx as int")
 				stmt.AppendLine("declare @randomPwd as nvarchar(64)")
 				stmt.AppendLine("declare @rnd as float")
 				stmt.AppendLine("select @idx = 0")
 				stmt.AppendLine("select @randomPwd = N''")
-				' The seed mixes CPU and idle counters with the current second and
-				' millisecond, so runs at different moments produce different passwords. Later
-				' rand() calls continue from that seed.
-				stmt.AppendLine("select @rnd = rand((@@CPU_BUSY % 100) + ((@@IDLE % 100) * 100) + (DATEPART(ss, GETDATE()) * 10000) + ((cast(DATEPART(ms, GETDATE()) as int) % 100) * 1000000))")
+				stmt.AppendLine("select @rnd = cast(cast(newid() as binary(1)) as int) % 83")
 				stmt.AppendLine("while @idx < 64")
 				stmt.AppendLine("begin")
-				stmt.AppendLine(vbTab & "select @randomPwd = @randomPwd + char((cast((@rnd * 83) as int) + 43))")
+				stmt.AppendLine(vbTab & "select @randomPwd = @randomPwd + char((cast(@rnd as int) + 43))")
 				stmt.AppendLine(vbTab & "select @idx = @idx + 1")
-				stmt.AppendLine(vbTab & "select @rnd = rand()")
+				stmt.AppendLine(vbTab & "select @rnd = cast(cast(newid() as binary(1)) as int) % 83")
 				stmt.AppendLine("end")
 				' CREATE APPLICATION ROLE takes its password as a literal, so the statement is
 				' built as text around the generated value and run through sp_executesql.
@@ -1627,12 +1624,12 @@ Public Class CreateObjectScripts
 				stmt.AppendLine("declare @rnd as float")
 				stmt.AppendLine("select @idx = 0")
 				stmt.AppendLine("select @randomPwd = N''")
-				stmt.AppendLine("select @rnd = rand((@@CPU_BUSY % 100) + ((@@IDLE % 100) * 100) + (DATEPART(ss, GETDATE()) * 10000) + ((cast(DATEPART(ms, GETDATE()) as int) % 100) * 1000000))")
+				stmt.AppendLine("select @rnd = cast(cast(newid() as binary(1)) as int) % 83")
 				stmt.AppendLine("while @idx < 64")
 				stmt.AppendLine("begin")
-				stmt.AppendLine(vbTab & "select @randomPwd = @randomPwd + char((cast((@rnd * 83) as int) + 43))")
+				stmt.AppendLine(vbTab & "select @randomPwd = @randomPwd + char((cast(@rnd as int) + 43))")
 				stmt.AppendLine(vbTab & "select @idx = @idx + 1")
-				stmt.AppendLine(vbTab & "select @rnd = rand()")
+				stmt.AppendLine(vbTab & "select @rnd = cast(cast(newid() as binary(1)) as int) % 83")
 				stmt.AppendLine("end")
 				' sp_addapprole takes the password as a procedure parameter, so the variable
 				' is passed directly without dynamic SQL.
