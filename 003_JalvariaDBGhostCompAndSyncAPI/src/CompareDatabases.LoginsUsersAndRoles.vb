@@ -62,17 +62,15 @@ Partial Friend Class CompareDatabases
                 Throw New Exception(sError)
             End If
 
-            ' Evaluate the filter. It comes in as a list of strings, but if the count is the 
-            '  same as the total # of logins, then don't bother using it.
+            ' Evaluate the filter. It comes in as a list of strings, and when it is not empty
+            '  it replaces the candidate list.
             ' 
             dtrData.Read()
             iCount = dtrData.Item(0)
             dtrData.Close()
             If Filter.Count <> 0 Then
-                ' Only the counts are compared, not the names. A filter with as many names as
-                ' there are candidate logins is treated as "all logins", and #a keeps the full
-                ' list.
-                If iCount <> Filter.Count Then
+                ' Any non-empty filter replaces the candidate list in #a, even when it has as
+                ' many names as there are candidate logins.
                     If Not mvarTSQL.ExecuteNoRs(Server, "if object_id('tempdb..#a')is not null drop table #a", sError) Then
                         Throw New Exception(sError)
                     End If
@@ -126,7 +124,6 @@ Partial Friend Class CompareDatabases
                     ' queries below.
                     iCount = Filter.Count
 
-                End If
             End If
 
             ' With no candidate logins, no further queries run and an empty dictionary is
@@ -192,13 +189,17 @@ Partial Friend Class CompareDatabases
                     Else
                         binPasswordHash.default_language_name = dtrData.Item("default_language_name")
                     End If
-                    ' A null flag leaves the field at whatever value binPasswordHash already
-                    ' holds; it is not reset.
+                    ' A null flag resets the field to False, so no value carries over from the
+                    ' previous row.
                     If Not IsDBNull(dtrData.Item("is_expiration_checked")) Then
                         binPasswordHash.is_expiration_checked = dtrData.Item("is_expiration_checked")
+                    Else
+                        binPasswordHash.is_expiration_checked = False
                     End If
                     If Not IsDBNull(dtrData.Item("is_policy_checked")) Then
                         binPasswordHash.is_policy_checked = dtrData.Item("is_policy_checked")
+                    Else
+                        binPasswordHash.is_policy_checked = False
                     End If
                     binPasswordHash.is_windows = dtrData.Item("is_windows")
                     If Not IsDBNull(dtrData.Item("is_disabled")) Then
@@ -238,6 +239,7 @@ Partial Friend Class CompareDatabases
                     ' rather than as membership rows.
                     sSQL = "select distinct sl.name,sysadmin,securityadmin,setupadmin,processadmin,diskadmin,dbcreator,bulkadmin " &
                            "from master.dbo.syslogins sl " &
+                           "join sysusers su on su.sid=sl.sid " &
                            "join #a on #a.name=sl.name"
                 End If
                 If Not mvarTSQL.ExecuteWithRs(Server, sSQL, sError, dtrData) Then
@@ -421,14 +423,13 @@ Partial Friend Class CompareDatabases
                 Throw New Exception(sError)
             End If
 
-            ' Evaluate the filter. It comes in as a list of strings, but if the count is the 
-            '  same as the total # of objects, then don't bother using it.
+            ' Evaluate the filter. It comes in as a list of strings, and when it is not empty
+            '  it is always applied.
             ' 
             dtrData.Read()
             iCount = dtrData.Item(0)
             dtrData.Close()
             If Filter.Count <> 0 Then
-                If iCount <> Filter.Count Then
                     If bIsAzure Then
                         ' Azure users live inside the database and apply only to that database.
                         '  
@@ -486,7 +487,6 @@ Partial Friend Class CompareDatabases
                         End If
                     End If
                     iCount = Filter.Count
-                End If
             End If
 
             If iCount <> 0 Then
