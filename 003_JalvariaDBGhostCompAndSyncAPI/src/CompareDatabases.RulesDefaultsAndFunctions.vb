@@ -250,8 +250,10 @@ Partial Friend Class CompareDatabases
 						key = dr(0).ToString.ToLowerInvariant
 					End If
 					' The member name is keyed with the same case rule as the role keys, so it
-					' finds the entry added above.
-					col(key).role_membership.Add(dr(1))
+					' finds the entry added above when that role was included.
+					If col.ContainsKey(key) Then
+						col(key).role_membership.Add(dr(1))
+					End If
 				Loop
 				dr.Close()
 
@@ -521,10 +523,9 @@ Partial Friend Class CompareDatabases
 						Else
 							Sql.Append(" union all")
 						End If
-						' object_id yields NULL for a name that does not resolve, and such a
-						' row matches nothing in the later join. Duplicate filter entries, or
-						' two unresolved names (two NULLs), make the unique index below fail,
-						' and the method throws.
+						' object_id yields NULL for a name that does not resolve, and such
+						' rows are deleted after the inserts. Duplicate filter entries make
+						' the unique index below fail, and the method throws.
 						Sql.Append(" select object_id(N'[" + t.Schema.Replace("'", "''") + "].[" + t.ObjectName.Replace("'", "''") + "]')")
 						cnt += 1
 
@@ -543,6 +544,10 @@ Partial Friend Class CompareDatabases
 						If Not mvarTSQL.ExecuteNoRs(Server, unformattedSql, sOut) Then
 							Throw New Exception(sOut)
 						End If
+					End If
+
+					If Not mvarTSQL.ExecuteNoRs(Server, "delete from #a where id is null", sOut) Then
+						Throw New Exception(sOut)
 					End If
 
 				End If
@@ -568,9 +573,11 @@ Partial Friend Class CompareDatabases
 					unformattedSql = "SELECT SCHEMA_NAME(obj.[schema_id]),obj.name,smobj.[definition]FROM sys.objects obj JOIN sys.sql_modules smobj ON smobj.[object_id]=obj.[object_id]"
 					If ServerEdition <> TSQL.ServerEdition.SQLAzure Then
 						unformattedSql += " join #a on #a.id=obj.[object_id]"
+					Else
+						unformattedSql += " WHERE obj.[type]=N'" & type & "' and obj.parent_object_id=0"
 					End If
 				Else
-					unformattedSql = "select user_name(so.[uid]),so.name,sc.[text],sc.colid from sysobjects so join syscomments sc on sc.id=so.id join #a on #a.id=so.id"
+					unformattedSql = "select user_name(so.[uid]),so.name,sc.[text],sc.colid from sysobjects so join syscomments sc on sc.id=so.id join #a on #a.id=so.id order by so.id,sc.colid"
 				End If
 
 				If Not mvarTSQL.ExecuteWithRs(Server, unformattedSql, sOut, dr) Then
@@ -600,7 +607,7 @@ Partial Friend Class CompareDatabases
 							sp = col(key)
 
 							' Before version 9, syscomments splits a definition into chunks
-							' numbered by colid, and they can arrive in any order. A chunk
+							' numbered by colid, and the query returns them in colid order. A chunk
 							' with a higher colid than the highest seen so far is appended;
 							' otherwise it is prepended. For example, colid 2 "B" and then
 							' colid 1 "A" give "AB".
