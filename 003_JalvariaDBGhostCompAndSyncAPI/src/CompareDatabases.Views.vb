@@ -115,8 +115,8 @@ Friend Partial Class CompareDatabases
                         Else
                             sbSQLText.Append(" union all")
                         End If
-                        ' object_id yields NULL for a name that does not resolve. The unique index
-                        ' built below then needs every entry to give a distinct id.
+                        ' object_id yields NULL for a name that does not resolve. Such rows are
+                        ' removed before the unique index below is built.
                         Call sbSQLText.Append(" select object_id(N'[" & xItem.Schema.Replace("'", "''") & "].[" & xItem.ObjectName.Replace("'", "''") & "]')")
                         lngViews += 1
                         ' Each insert holds at most 1000 unioned selects, so the batch size stays
@@ -136,6 +136,8 @@ Friend Partial Class CompareDatabases
                         If Not mvarTSQL.ExecuteNoRs(Server, strSQL, strResult) Then _
                             Throw New Exception(strResult)
                     End If
+                    If Not mvarTSQL.ExecuteNoRs(Server, "delete from #a where id is null", strResult) Then _
+                        Throw New Exception(strResult)
                 End If
                 ' adjust counting for new filter
                 lngViews = Filter.Count
@@ -165,7 +167,7 @@ Friend Partial Class CompareDatabases
             Else
                 sbSQLText.Append("select user_name(objectproperty(c.id,'OwnerID')),object_name(c.id),isnull(c.text,''),isnull(objectproperty(c.id,'IsSchemaBound'),0),isnull(objectproperty(c.id,'IsEncrypted'),0)")
                 sbSQLText.Append(",isnull(objectproperty(c.id,'ExecIsAnsiNullsOn'),0),isnull(objectproperty(c.id,'ExecIsQuotedIdentOn'),0),c.colid")
-                sbSQLText.Append(" from syscomments c join #a on #a.id=c.id")
+                sbSQLText.Append(" from syscomments c join #a on #a.id=c.id order by c.id,c.colid")
             End If
 
             strSQL = sbSQLText.ToString
@@ -290,7 +292,7 @@ Friend Partial Class CompareDatabases
                                 End If
                             End If
                             '
-                            If blnPassFilter Then
+                            If blnPassFilter AndAlso colViews.ContainsKey(strSchemaViewKey) Then
                                 objProp.ObjectsThatTheViewReference.Add("[" & objRes(2).ToString & "].[" & objRes(3).ToString & "]")
                             End If
                         End If
