@@ -169,7 +169,14 @@ Partial Friend Class CompareDatabases
         ' same session that created it.
         If mvarTSQL2 Is Nothing Then mvarTSQL2 = New TSQL
 
-        For Each kvp In dicKeys
+        ' With no differing rows, a filter that matches nothing still creates an empty #a for
+        ' this table.
+        Dim kvpFilters As IEnumerable(Of KeyValuePair(Of String, String)) = dicKeys
+        If dicKeys.Count = 0 Then
+            kvpFilters = New KeyValuePair(Of String, String)() {New KeyValuePair(Of String, String)("1=0", "1=0")}
+        End If
+
+        For Each kvp In kvpFilters
             If UseSource Then
                 WhFilter = kvp.Key
             Else
