@@ -260,9 +260,9 @@ Partial Friend Class CompareDatabases
 			ors.Read()
 			ect = CType(ors(0), System.Int32)
 			ors.Close()
-			' Same filter handling as for message types. The route query below runs whatever
+			' A non-empty filter always rebuilds #a from Filter. The route query below runs whatever
 			' count the batching leaves in ect.
-			If Filter.Count <> 0 AndAlso ect <> Filter.Count Then
+			If Filter.Count <> 0 Then
 				If Not mvarTSQL.ExecuteNoRs(ExecuteOnServer, "if object_id('tempdb..#a')is not null drop table #a", ErrMsg) Then Throw New System.Exception(ErrMsg)
 				If Not mvarTSQL.ExecuteNoRs(ExecuteOnServer, "select name into #a from sys.routes where 1=2", ErrMsg) Then Throw New System.Exception(ErrMsg)
 				ect = 0
