@@ -61,9 +61,9 @@ Partial Friend Class CompareDatabases
             nSchemas = CType(ms(0), Integer)
             ms.Close()
 
-            ' When the filter is empty, or its count equals the number of services, #a keeps all
+            ' When the filter is empty, #a keeps all
             ' names. Otherwise #a is rebuilt from the filter alone.
-            If Filter.Count AndAlso nSchemas <> Filter.Count Then
+            If Filter.Count Then
 
                 If Not mvarTSQL.ExecuteNoRs(ExecuteOnServer, "if object_id('tempdb..#a')is not null drop table #a", sql) Then
                     Throw New Exception(sql)
@@ -299,7 +299,7 @@ Partial Friend Class CompareDatabases
             nSchemas = CType(ms(0), Integer)
             ms.Close()
 
-            If Filter.Count AndAlso nSchemas <> Filter.Count Then
+            If Filter.Count Then
 
                 If Not mvarTSQL.ExecuteNoRs(ExecuteOnServer, "if object_id('tempdb..#a')is not null drop table #a", sql) Then
                     Throw New Exception(sql)
