@@ -62,10 +62,9 @@ Partial Friend Class CompareDatabases
                 oSqlReader.Close()
             End If
 
-            ' The filter is applied only when it is non-empty and its size differs from the number
-            ' of collections found. If the counts are equal, the unfiltered rows already in #a are
-            ' kept.
-            If Filter.Count <> 0 AndAlso iCount <> Filter.Count Then
+            ' The filter is applied whenever it is non-empty. Otherwise the unfiltered rows already
+            ' in #a are kept.
+            If Filter.Count <> 0 Then
                 'yes we need to filter before populating the temp table
                 If mvarTSQL.ExecuteNoRs(Server, "if object_id('tempdb..#a')is not null drop table #a", sErrorMessage) = False Then
                     Throw New Exception(sErrorMessage)
