@@ -533,7 +533,7 @@ Partial Friend Class CompareDatabases
 
 		Def = Def.Trim
 
-		While Def.StartsWith("(") And Def.EndsWith(")")
+		While OuterBracketsEnclose(Def)
 			Def = Def.Substring(1, Def.Length - 2).Trim
 		End While
 
@@ -577,7 +577,7 @@ Partial Friend Class CompareDatabases
 			End If
 
 			If IsLoop Then
-				While StripDef.StartsWith("(") And StripDef.EndsWith(")")
+				While OuterBracketsEnclose(StripDef)
 					StripDef = StripDef.Substring(1, StripDef.Length - 2).Trim
 				End While
 			End If
@@ -591,6 +591,21 @@ Partial Friend Class CompareDatabases
 
 		Return Def
 
+	End Function
+
+	''' <summary>
+	''' Returns True when the text starts with ( and ends with ) and those two form one pair
+	''' around the whole text.
+	''' </summary>
+	Private Function OuterBracketsEnclose(ByVal s As String) As Boolean
+		If Not (s.StartsWith("(") AndAlso s.EndsWith(")")) Then Return False
+		Dim Depth As Integer = 0
+		For i As Integer = 0 To s.Length - 2
+			If s(i) = "("c Then Depth += 1
+			If s(i) = ")"c Then Depth -= 1
+			If Depth = 0 Then Return False
+		Next
+		Return True
 	End Function
 
 	''' <summary>
