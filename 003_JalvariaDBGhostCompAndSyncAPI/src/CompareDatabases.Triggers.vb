@@ -152,10 +152,10 @@ Partial Friend Class CompareDatabases
                 End If
 
                 If edition <> TSQL.ServerEdition.SQLAzure Then
-                    ' SQL Server treats two NULLs as duplicates in a unique index, so this fails,
-                    ' and the call throws, if #a holds the same id twice or more than one filter
-                    ' name that object_id could not resolve.
-                    mvarStrSQL = "create unique clustered index ix on #a(id)"
+                    ' SQL Server treats two NULLs as duplicates in a unique index, so the NULL ids
+                    ' of filter names that object_id could not resolve are removed first. The index
+                    ' still fails, and the call throws, if #a holds the same id twice.
+                    mvarStrSQL = "delete from #a where id is null" & vbCrLf & "create unique clustered index ix on #a(id)"
                     If Not mvarTSQL.ExecuteNoRs(Server, mvarStrSQL, mvarStrTSQL) Then
                         Throw New Exception(mvarStrTSQL)
                     End If
@@ -205,6 +205,7 @@ Partial Friend Class CompareDatabases
                 Else
                     sb.Append(" join #a on #a.id=so.id")
                 End If
+                sb.Append(" order by sc.id,sc.colid")
             End If
 
             mvarStrSQL = sb.ToString
