@@ -340,6 +340,7 @@ Partial Friend Class CompareDatabases
 					Dim strQuery = sb.ToString
 					If Not mvarTSQL.ExecuteNoRs(Server, strQuery, strError) Then Throw New Exception(strError)
 				End If
+				If Not mvarTSQL.ExecuteNoRs(Server, "delete from #a where id is null", strError) Then Throw New Exception(strError)
 
 			Else
 				'If an errant schema only contains tables, views, sprocs, functions and inline functions, than the following does not require TSQL Statements for SQL2005
