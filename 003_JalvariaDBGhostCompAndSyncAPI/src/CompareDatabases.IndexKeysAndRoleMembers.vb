@@ -75,6 +75,7 @@ ByVal IsTable As Boolean, ByVal IsConstraint As Boolean, ByVal Filter As List(Of
 
                 Else
                     'Create temp table to hold our object list
+                    bCleanUpTempTab = True
                     CreateTempTableForTableFilter(Server, nVN, Filter)
                 End If
             End If
@@ -104,7 +105,7 @@ ByVal IsTable As Boolean, ByVal IsConstraint As Boolean, ByVal Filter As List(Of
                         .Append(" left join sys.stats ss on ss.stats_id = si.index_id and ss.[object_id] = si.[object_id] and ss.user_created=0")
                         ' Supplies data_compression_desc, which reports NONE when no partition row
                         ' matches.
-                        .Append(" left join sys.partitions p on p.object_id = si.object_id and p.index_id = si.index_id")
+                        .Append(" left join sys.partitions p on p.object_id = si.object_id and p.index_id = si.index_id and p.partition_number = 1")
                         ' Type 0 rows are heaps, which carry no index definition.
                         .Append(" where si.is_hypothetical=0 and si.[type]!=0 and so.is_ms_shipped=0")
                         If IsConstraint Then
@@ -237,7 +238,7 @@ ByVal IsTable As Boolean, ByVal IsConstraint As Boolean, ByVal Filter As List(Of
                         End If
                         .Append(",data_compression_desc=isnull(data_compression_desc,'NONE')")
                         .Append(" from #tbl5 si left join sys.stats ss on ss.stats_id = si.index_id and ss.[object_id] = si.[object_id] and ss.user_created=0")
-                        .Append(" left join sys.partitions p on p.object_id = si.object_id and p.index_id = si.index_id")
+                        .Append(" left join sys.partitions p on p.object_id = si.object_id and p.index_id = si.index_id and p.partition_number = 1")
                         ' For constraints, both the XML joins and the statistics union are left
                         ' out.
                         If IsConstraint Then
