@@ -439,7 +439,7 @@ Partial Friend Class AddDropOrChange
                 If bUpdate Then
                     ' Any other state string is used as the statement verb, for example GRANT or
                     ' DENY, so it must be valid T-SQL.
-                    If kvp.Value = "GRANT_W_GRANT" Then
+                    If kvp.Value = "GRANT_WITH_GRANT_OPTION" Then
                         sSql = "GRANT " & kvp.Key.ToUpperInvariant.Trim & " TO [" & UserOrRoleName & "] WITH GRANT OPTION"
                     Else
                         If UserOrRoleName = "guest" And g_oTSQL.TargetServerVersion <= 8 Then

@@ -219,7 +219,7 @@ Partial Friend Class CompareDatabases
         ' Older servers keep database-level rights in sysprotects with id=0. The action codes are
         ' mapped to the names used from version 9 on, and revoke rows are left out. Guest's
         ' CONNECT is built from hasdbaccess so it can be compared with a newer server.
-        sCommand = "select user_name(uid),case [action]when 178 then 'CREATE FUNCTION'when 198 then 'CREATE TABLE'when 203 then 'CREATE DATABASE'when 207 then 'CREATE VIEW'when 222 then 'CREATE PROCEDURE'when 228 then 'BACKUP DATABASE'when 233 then 'CREATE DEFAULT'when 235 then 'BACKUP LOG'when 236 then 'CREATE RULE'else 'UNKNOWN' end,state_desc = case protecttype when 204 then 'GRANT_W_GRANT'when 205 then 'GRANT'when 206 then 'REVOKE'else 'UNKNOWN' end from sysprotects where [id]=0 and protecttype<>206 and user_name(uid)<>'dbo' union select user_name(uid),'CONNECT',case when hasdbaccess=1 then 'GRANT' else 'DENY' end from sysusers where user_name(uid)='guest' order by 1,2,3"
+        sCommand = "select user_name(uid),case [action]when 178 then 'CREATE FUNCTION'when 198 then 'CREATE TABLE'when 203 then 'CREATE DATABASE'when 207 then 'CREATE VIEW'when 222 then 'CREATE PROCEDURE'when 228 then 'BACKUP DATABASE'when 233 then 'CREATE DEFAULT'when 235 then 'BACKUP LOG'when 236 then 'CREATE RULE'else 'UNKNOWN' end,state_desc = case protecttype when 204 then 'GRANT_WITH_GRANT_OPTION'when 205 then 'GRANT'when 206 then 'REVOKE'else 'UNKNOWN' end from sysprotects where [id]=0 and protecttype<>206 and user_name(uid)<>'dbo' union select user_name(uid),'CONNECT',case when hasdbaccess=1 then 'GRANT' else 'DENY' end from sysusers where user_name(uid)='guest' order by 1,2,3"
       End If
 
       If Not mvarTSQL.ExecuteWithRs(Server, sCommand, sError, rsSysObjects) Then
@@ -274,6 +274,11 @@ Partial Friend Class CompareDatabases
     If g_oUserSettings.StopProcessing Then Return False
 
     dicUserAndRolePermsSource = GetUserAndRolePermissions(TSQL.Server.Source, GetRoles)
+    If GetRoles Then
+      g_dicRoleTargetPermissions.Clear()
+    Else
+      g_dicUserTargetPermissions.Clear()
+    End If
     dicUserAndRolePermsTarget = GetUserAndRolePermissions(TSQL.Server.Target, GetRoles)
 
     Dim SourcePermsAndStateNotGuest_CONNECT As UserAndRolePermissionProperties = Nothing
@@ -292,6 +297,8 @@ Partial Friend Class CompareDatabases
     ' If only the source grants it, nothing is changed.
     If ServerSourceMajorVersion >= SQL2005_VN And ServerTargetMajorVersion <= SQL2000_VN Then
       strUser = "guest"
+      dicUserAndRolePermsSource = New Dictionary(Of String, List(Of UserAndRolePermissionProperties))(dicUserAndRolePermsSource)
+      dicUserAndRolePermsTarget = New Dictionary(Of String, List(Of UserAndRolePermissionProperties))(dicUserAndRolePermsTarget)
       If dicUserAndRolePermsSource.ContainsKey(strUser) Then
         For Each PermsAndState In dicUserAndRolePermsSource(strUser)
           If PermsAndState.permission_name.ToUpperInvariant = "CONNECT" Then
