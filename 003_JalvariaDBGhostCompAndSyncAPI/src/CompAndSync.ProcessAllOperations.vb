@@ -458,7 +458,9 @@ Partial Public Class CompAndSync
                 If mvarlVersionCompatibility >= 11 Then
                     ProcessAnOperation(OperationType.SequenceObjectExtPropCreate, OverallProcessResult)
                 End If
-                ProcessAnOperation(OperationType.AggFuncExtPropCreate, OverallProcessResult)
+                If mvarlVersionCompatibility >= 9 Then
+                    ProcessAnOperation(OperationType.AggFuncExtPropCreate, OverallProcessResult)
+                End If
                 ProcessAnOperation(OperationType.SPExtPropCreate, OverallProcessResult)
                 ProcessAnOperation(OperationType.DBExtPropDiffer, OverallProcessResult)
                 ProcessAnOperation(OperationType.RuleExtPropDiffer, OverallProcessResult)
@@ -471,7 +473,9 @@ Partial Public Class CompAndSync
                 If mvarlVersionCompatibility >= 11 Then
                     ProcessAnOperation(OperationType.SequenceObjectExtPropDiffer, OverallProcessResult)
                 End If
-                ProcessAnOperation(OperationType.AggFuncExtPropDiffer, OverallProcessResult)
+                If mvarlVersionCompatibility >= 9 Then
+                    ProcessAnOperation(OperationType.AggFuncExtPropDiffer, OverallProcessResult)
+                End If
                 ProcessAnOperation(OperationType.SPExtPropDiffer, OverallProcessResult)
                 ProcessAnOperation(OperationType.DBExtPropDrop, OverallProcessResult)
                 ProcessAnOperation(OperationType.RuleExtPropDrop, OverallProcessResult)
@@ -480,7 +484,9 @@ Partial Public Class CompAndSync
                 If mvarlVersionCompatibility >= 11 Then
                     ProcessAnOperation(OperationType.SequenceObjectExtPropDrop, OverallProcessResult)
                 End If
-                ProcessAnOperation(OperationType.AggFuncExtPropDrop, OverallProcessResult)
+                If mvarlVersionCompatibility >= 9 Then
+                    ProcessAnOperation(OperationType.AggFuncExtPropDrop, OverallProcessResult)
+                End If
                 ProcessAnOperation(OperationType.TableExtPropDrop, OverallProcessResult)
                 ProcessAnOperation(OperationType.TableSubObjExtPropDrop, OverallProcessResult)
                 ProcessAnOperation(OperationType.ViewExtPropDrop, OverallProcessResult)
