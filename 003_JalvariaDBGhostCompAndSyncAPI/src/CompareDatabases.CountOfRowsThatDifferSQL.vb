@@ -500,13 +500,9 @@ Partial Friend Class CompareDatabases
                     sOrigColumnsString.Length = 0
 
 
-                    For Each chkCol As String In Split(sKEYSELECTList, ",")
+                    For Each chkCol As String In colKeys
 
-                        If chkCol.Contains("]=[") Then
-                            sOrigColumnsString.Append(chkCol.Replace("]=[", "]=x.["))
-                        Else
-                            sOrigColumnsString.Append(chkCol.Replace("[", "x.["))
-                        End If
+                        sOrigColumnsString.Append("[" & chkCol & "]=x.[" & chkCol & "]")
 
                         sOrigColumnsString.Append(",")
 
@@ -638,13 +634,9 @@ Partial Friend Class CompareDatabases
 
 
                     sOrigColumnsString.Length = 0
-                    For Each chkCol As String In Split(sKEYSELECTList, ",")
+                    For Each chkCol As String In colKeys
 
-                        If chkCol.Contains("]=[") Then
-                            sOrigColumnsString.Append(chkCol.Replace("]=[", "]=y.["))
-                        Else
-                            sOrigColumnsString.Append(chkCol.Replace("[", "y.["))
-                        End If
+                        sOrigColumnsString.Append("[" & chkCol & "]=y.[" & chkCol & "]")
 
                         sOrigColumnsString.Append(",")
 
