@@ -376,7 +376,7 @@ Partial Class CompareDatabases
 				dr.Close()
 
 				'Assemblies (Managed Objects)
-				If mvarTSQL.SourceServerVersion >= SQL2008_VN Then
+				If version >= SQL2008_VN Then
 					cn = "select name from sys.assemblies where is_user_defined=1 order by 1"
 				Else
 					cn = "select name from sys.assemblies order by 1"
