@@ -16,8 +16,8 @@ Partial Friend Class CompareDatabases
 #Region "Permisssions Functions"
 
     ''' <summary>
-    ''' Compares only objects that have a permission key in the target, so permissions found only in
-    ''' the source for an unseen key are never reported. Returns False when processing is stopped,
+    ''' Compares every object that has a permission key on either side. A key missing on one side
+    ''' counts as an empty list there. Returns False when processing is stopped,
     ''' leaving oErrors unassigned if it stops before the first check.
     ''' </summary>
     Friend Function NoPermissionsDiffer2000(ByRef oErrors As Collection, ByVal ObjectType As ObjectWithPermissions) As Boolean
@@ -34,8 +34,22 @@ Partial Friend Class CompareDatabases
         Dim blnFound As Boolean
         Dim objPermProperty As ObjectPremissionProperties
         Dim objBasePermProperty As ObjectPremissionProperties
+        Dic2000SourcePermissions = New Dictionary(Of String, List(Of ObjectPremissionProperties))(Dic2000SourcePermissions, Dic2000SourcePermissions.Comparer)
+        Dim Dic2000TargetPermissions As Dictionary(Of String, List(Of ObjectPremissionProperties))
+        Dic2000TargetPermissions = GetPermissions(ObjectType, TSQL.Server.Target)
+        Dic2000TargetPermissions = New Dictionary(Of String, List(Of ObjectPremissionProperties))(Dic2000TargetPermissions, Dic2000TargetPermissions.Comparer)
+        For Each strKey As String In Dic2000SourcePermissions.Keys
+            If Dic2000TargetPermissions.ContainsKey(strKey) = False Then
+                Dic2000TargetPermissions.Add(strKey, New List(Of ObjectPremissionProperties))
+            End If
+        Next
+        For Each strKey As String In Dic2000TargetPermissions.Keys
+            If Dic2000SourcePermissions.ContainsKey(strKey) = False Then
+                Dic2000SourcePermissions.Add(strKey, New List(Of ObjectPremissionProperties))
+            End If
+        Next
 
-        For Each BaseObject As KeyValuePair(Of String, List(Of ObjectPremissionProperties)) In GetPermissions(ObjectType, TSQL.Server.Target)
+        For Each BaseObject As KeyValuePair(Of String, List(Of ObjectPremissionProperties)) In Dic2000TargetPermissions
             If Dic2000SourcePermissions.ContainsKey(BaseObject.Key) Then
                 ' Lists of different lengths count as a difference at once. Equal lengths are
                 ' compared entry by entry at the same index, so both lists must come back in the
