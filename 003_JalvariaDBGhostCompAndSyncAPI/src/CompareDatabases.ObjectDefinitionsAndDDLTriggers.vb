@@ -449,8 +449,8 @@ Partial Friend Class CompareDatabases
 
         Try
 
-            sSQL = "select ToPrincipal = schema_name(p.grantee_principal_id)," & _
-                   "AsPrincipal = schema_name(p.grantor_principal_id)," & _
+            sSQL = "select ToPrincipal = user_name(p.grantee_principal_id)," & _
+                   "AsPrincipal = user_name(p.grantor_principal_id)," & _
                    "ColumnName = isnull(sc.[name],'')," & _
                    "p.permission_name,p.state"
 
