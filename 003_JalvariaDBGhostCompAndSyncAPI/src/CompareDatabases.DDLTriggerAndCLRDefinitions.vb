@@ -160,7 +160,7 @@ Partial Friend Class CompareDatabases
                 tmpStr.Append(" assembly_name = ass.[name]")
                 tmpStr.Append(",asm.assembly_class")
                 tmpStr.Append(",asm.assembly_method")
-                tmpStr.Append(",execute_as_principal=isnull(schema_name(asm.execute_as_principal_id),'')")
+                tmpStr.Append(",execute_as_principal=isnull(user_name(asm.execute_as_principal_id),'')")
                 tmpStr.Append(",tr.is_disabled")
                 tmpStr.Append(",tr.is_not_for_replication")
                 tmpStr.Append(",tr.[object_id]")
@@ -400,7 +400,7 @@ Partial Friend Class CompareDatabases
             sSQL.Append(",assembly_name = ass.[name]")
             sSQL.Append(",asm.assembly_class")
             sSQL.Append(",asm.assembly_method")
-            sSQL.Append(",execute_as_principal=isnull(schema_name(asm.execute_as_principal_id),'')")
+            sSQL.Append(",execute_as_principal=isnull(user_name(asm.execute_as_principal_id),'')")
             sSQL.Append(",tr.is_disabled")
             sSQL.Append(",tr.is_not_for_replication")
             sSQL.Append(",tr.[object_id]")
@@ -454,7 +454,7 @@ Partial Friend Class CompareDatabases
                 ' AFTER INSERT, UPDATE AS.
                 sSQL.Append("CREATE TRIGGER [" & sSchema & "].[" & sName & "] ON [" & sSchema & "].[" & oRs("parent_name") & "]")
                 If oRs("execute_as_principal") <> "" Then
-                    sSQL.Append(" EXECUTE AS '" & oRs("execute_as_principal").ToString.Replace("'", "''") & "'")
+                    sSQL.Append(" WITH EXECUTE AS '" & oRs("execute_as_principal").ToString.Replace("'", "''") & "'")
                 End If
                 If oRs("is_instead_of_trigger") Then
                     sSQL.Append(" INSTEAD OF")
