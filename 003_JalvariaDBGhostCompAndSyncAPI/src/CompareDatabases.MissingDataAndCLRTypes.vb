@@ -318,16 +318,16 @@ Partial Class CompareDatabases
                     Dim RowBuilder As Text.StringBuilder
                     RowBuilder = New Text.StringBuilder
                     Do While drMissingRows.Read
-                        ' The key text is each column's string value followed by a comma, so a row
-                        ' (1, "a") becomes "1,a,". A NULL column adds nothing before its comma and
-                        ' gives the same text as an empty string.
+                        ' The key text is each column's string value, prefixed by its length and
+                        ' followed by a comma, so a row (1, "a") becomes "1:1,1:a,". A NULL column
+                        ' adds nothing before its comma, so it differs from an empty string.
                         RowBuilder.Length = 0
 
                         'col names and values
                         For nColCounter = 0 To drMissingRows.FieldCount - 1
                             sColValue = ""
                             If drMissingRows.IsDBNull(nColCounter) = False Then
-                                sColValue = drMissingRows.Item(nColCounter).ToString
+                                sColValue = drMissingRows.Item(nColCounter).ToString.Length & ":" & drMissingRows.Item(nColCounter).ToString
                             End If
                             RowBuilder.Append(sColValue)
                             RowBuilder.Append(",")
@@ -363,7 +363,7 @@ Partial Class CompareDatabases
                         For nColCounter = 0 To drMissingRows.FieldCount - 1
                             sColValue = ""
                             If drMissingRows.IsDBNull(nColCounter) = False Then
-                                sColValue = drMissingRows.Item(nColCounter).ToString
+                                sColValue = drMissingRows.Item(nColCounter).ToString.Length & ":" & drMissingRows.Item(nColCounter).ToString
                             End If
                             RowBuilder2.Append(sColValue)
                             RowBuilder2.Append(",")

@@ -391,7 +391,7 @@ Partial Friend Class CompareDatabases
                 Throw New Exception(err)
             End If
 
-            Dim src As New Dictionary(Of Integer, String)
+            Dim src As New Dictionary(Of String, String)
 
             While rs.Read
                 If g_oUserSettings.StopProcessing Then Throw New Exception("Stopped by request.")
@@ -401,18 +401,20 @@ Partial Friend Class CompareDatabases
                         FieldsListSB.Append(",")
                     Else
                         If IsArray(rs(i)) Then      'binary data
-                            FieldsListSB.Append(BinaryToHex(rs(i)) & ",")
+                            TempValue = BinaryToHex(rs(i))
+                            FieldsListSB.Append(TempValue.Length & ":" & TempValue & ",")
                         Else
-                            FieldsListSB.Append(rs(i).ToString & ",")
+                            TempValue = rs(i).ToString
+                            FieldsListSB.Append(TempValue.Length & ":" & TempValue & ",")
                         End If
                     End If
                 Next
                 'trim last comma
                 FieldsListSB.Length -= 1
-                ' Rows are matched by the hash of the joined key text, not by the text itself. A
-                ' null value adds an empty field, so "a,,b" means the middle key is null or empty.
-                If Not src.ContainsKey(FieldsListSB.ToString.GetHashCode) Then
-                    src.Add(FieldsListSB.ToString.GetHashCode, FieldsListSB.ToString)
+                ' Rows are matched by the joined key text, each value prefixed by its length. A
+                ' null value adds a bare comma, so it stays distinct from an empty value.
+                If Not src.ContainsKey(FieldsListSB.ToString) Then
+                    src.Add(FieldsListSB.ToString, FieldsListSB.ToString)
                 End If
             End While
 
@@ -439,12 +441,12 @@ Partial Friend Class CompareDatabases
                     Else
                         If IsArray(rs(i)) Then      'binary data
                             TempValue = BinaryToHex(rs(i))
-                            FieldsListSB.Append(TempValue & ",")
+                            FieldsListSB.Append(TempValue.Length & ":" & TempValue & ",")
                             ' Binary keys are compared through varbinary(8000) against the hex
                             ' literal from BinaryToHex.
                             WhereListSB.Append("convert(varbinary(8000),[" & ColName & "]) = " & TempValue & " and ")
                         Else
-                            FieldsListSB.Append(rs(i).ToString & ",")
+                            FieldsListSB.Append(rs(i).ToString.Length & ":" & rs(i).ToString & ",")
                             ' Every non-binary key is compared as quoted text, with single quotes
                             ' doubled. For example, O'Neil becomes [col]='O''Neil'.
                             WhereListSB.Append("[" & ColName & "]='" & Replace(rs(i).ToString, "'", "''") & "' and ")
@@ -456,10 +458,10 @@ Partial Friend Class CompareDatabases
                 'trim last 5 chars from where clause
                 WhereListSB.Length -= 5
 
-                ' A row from the second side is kept only when its key hash was not seen on the
+                ' A row from the second side is kept only when its key text was not seen on the
                 ' first side. The result is the rows present on the other side and absent on the
                 ' InTarget side.
-                If Not src.ContainsKey(FieldsListSB.ToString.GetHashCode) Then
+                If Not src.ContainsKey(FieldsListSB.ToString) Then
                     DerivedTableStringList.Add(WhereListSB.ToString)
                 End If
             End While
@@ -660,7 +662,9 @@ Partial Friend Class CompareDatabases
 
 
             'append relevant information to sql and return as rs with order by clause
-            If DerivedTableStringList.Count <> 1 Then
+            If DerivedTableStringList.Count = 0 Then
+                qualifiedTableName = FieldsListSB.ToString & FromWhereClause & "1=0"
+            ElseIf DerivedTableStringList.Count <> 1 Then
                 SQLStr.Length = 0
                 SQLStr.Append("select ")
                 SQLStr.Append(ListOfFieldNamesSB)
