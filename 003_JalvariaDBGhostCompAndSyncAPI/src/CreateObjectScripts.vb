@@ -263,6 +263,8 @@ Public Class CreateObjectScripts
 			' they stand.
 			RaiseEvent ScriptsCreated(ScriptingObjectType.All, ScriptingStatus.Info, String.Empty, mvarCurrentCount, NumberOfObjects, "Initializing...")
 			CompDB = New CompareDatabases
+			' Marks that the connection was opened, so the Finally block disconnects.
+			objectsLoaded = True
 
 			' The key comparer follows the database's case sensitivity. On a case-insensitive
 			' database "[dbo].[T]" and "[dbo].[t]" are one key, so passing both makes Add
@@ -282,9 +284,6 @@ Public Class CreateObjectScripts
 			For Each tmpObj As DBObject In DBObjects
 				mvarDBObjects.Add(tmpObj.FullyQualifiedNameWithDelimiters & ";" & tmpObj.Type, tmpObj)
 			Next
-			' Marks that the connection was opened and the list loaded, so the Finally block
-			' disconnects.
-			objectsLoaded = True
 
 			' Builders read this version to choose between the sys catalog views (9 and later)
 			' and the older system tables and procedures, so it is set before any of them
@@ -898,7 +897,7 @@ Public Class CreateObjectScripts
 
 			'Create XSC here.
 			.Append("CREATE XML SCHEMA COLLECTION [" & xmlsc.schema & "].[" & xmlsc.name & "] AS N'")
-			.Append(xmlsc.xml_schema_namespace)
+			.Append(xmlsc.xml_schema_namespace.Replace("'", "''"))
 			.AppendLine("'")
 			.AppendLine(BATCH_TERMINATOR)
 			.AppendLine()
@@ -1024,7 +1023,7 @@ Public Class CreateObjectScripts
 			' parent_class 0 limits the check to database-level DDL triggers, so a table
 			' trigger with the same name is left alone.
 			.AppendLine("IF EXISTS(SELECT 1 FROM sys.triggers WHERE [name] = N'" & trigger.Name.Replace("'", "''") & "' AND parent_class=0)")
-			.AppendLine("DROP TRIGGER " & trigger.Name)
+			.AppendLine("DROP TRIGGER " & trigger.Name & " ON DATABASE")
 			.AppendLine(BATCH_TERMINATOR)
 			.AppendLine()
 
