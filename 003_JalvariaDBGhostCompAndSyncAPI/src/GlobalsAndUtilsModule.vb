@@ -350,16 +350,17 @@ Module GlobalsAndUtilsModule
 
         Try
             If g_oUserSettings.CreateRpt = True Then
-                Dim outFile As New System.IO.StreamWriter(FileUtils.ResolveOutputFilePath(g_oUserSettings.ReportFileName, g_oUserSettings.CurrentSelectionsFileName), True)
-                outFile.AutoFlush = True
-                If Msg.EndsWith(Environment.NewLine) Then
-                    outFile.Write(Msg)
-                Else
-                    outFile.WriteLine(Msg)
-                End If
-                outFile.Flush()
-                outFile.Close()
-                outFile.Dispose()
+                Using outFile As New System.IO.StreamWriter(FileUtils.ResolveOutputFilePath(g_oUserSettings.ReportFileName, g_oUserSettings.CurrentSelectionsFileName), True)
+                    outFile.AutoFlush = True
+                    If Msg.EndsWith(Environment.NewLine) Then
+                        outFile.Write(Msg)
+                    Else
+                        outFile.WriteLine(Msg)
+                    End If
+                    outFile.Flush()
+                    outFile.Close()
+                    outFile.Dispose()
+                End Using
             End If
         Catch ex As Exception
             ' The path is resolved again here, so a failure inside ResolveOutputFilePath is raised
