@@ -7,7 +7,7 @@ Friend Module Hostname_IP
         Dim entry As System.Net.IPAddress
         Try
             sIPAddress = String.Empty
-            If sServerName.Contains(".") AndAlso Split(sServerName, ".").Length = 4 Then
+            If sServerName.Contains(".") AndAlso Split(sServerName, ".").Length = 4 AndAlso System.Net.IPAddress.TryParse(sServerName, entry) Then
                 'Assume ServerName is an IP Address
                 Return (sServerName)
             Else
