@@ -22,6 +22,10 @@ Public Class BatchSplitTests
         Assert.Equal(2, Statements.Count)
         Assert.Equal("CREATE TABLE t(i int)", Statements(0).Trim)
         Assert.Equal("SELECT 1", Statements(1).Trim)
+
+        ' A bracketed name may run over a line end.
+        Statements = SplitBatch("SELECT [first" & vbCrLf & "name], [last" & vbCrLf & "name] FROM t" & vbCrLf & "GO" & vbCrLf & "SELECT 2")
+        Assert.Equal(2, Statements.Count)
     End Sub
 
     <Fact>

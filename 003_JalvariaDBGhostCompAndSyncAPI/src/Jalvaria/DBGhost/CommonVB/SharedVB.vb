@@ -407,7 +407,7 @@ StartOfRemoveGoLoop:
         End Function
 
         ''' <summary>
-        ''' Expects a ] after the first [. The caller only checks that both characters are present.
+        ''' When no ] follows the first [, the text from [ to the end of the line is removed. The caller only checks that both characters are present.
         ''' </summary>
         Private Function RemoveSquareBracketsFromLine(ByVal sLineWorking As String) As String
             Dim lAposIndex As Integer
@@ -416,6 +416,7 @@ StartOfRemoveGoLoop:
             ' could be column name so remove all chars in between [ and ]
             lAposIndex = sLineWorking.IndexOf("[")
             lMatchingAposIndex = sLineWorking.IndexOf("]", lAposIndex)
+            If lMatchingAposIndex < 0 Then lMatchingAposIndex = sLineWorking.Length - 1
             sStringLiteral = sLineWorking.Substring(lAposIndex, lMatchingAposIndex - lAposIndex + 1)
             ' Replace removes every occurrence of the bracketed text, not just the first.
             sLineWorking = sLineWorking.Replace(sStringLiteral, "")
