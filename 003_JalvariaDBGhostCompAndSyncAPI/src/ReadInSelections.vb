@@ -1330,6 +1330,7 @@ Friend Class ReadInSelections
         Select Case g_oUserSettings.Task
             Case CompAndSync.ProcessTasks.BuildDatabase, CompAndSync.ProcessTasks.BuildDatabaseAndCompare,
                  CompAndSync.ProcessTasks.BuildDatabaseAndCompareAndSynchronize, CompAndSync.ProcessTasks.ScriptDatabaseAndBuildDatabase,
+                 CompAndSync.ProcessTasks.BuildDatabaseAndCompareAndCreateDelta,
                  CompAndSync.ProcessTasks.ScriptDatabaseAndBuildDatabaseAndCompare, CompAndSync.ProcessTasks.ScriptDatabaseAndBuildDatabaseAndCompareAndSynchronize,
                  CompAndSync.ProcessTasks.ScriptDatabaseAndBuildDatabaseAndCompareAndCreateDelta
                 ' Build tasks keep the setting

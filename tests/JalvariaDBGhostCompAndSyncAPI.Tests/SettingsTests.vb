@@ -41,6 +41,13 @@ Public Class SettingsTests
             Assert.True(.SQLCreate)
             Assert.Equal("delta.sql", .SQLCreateFile)
             Assert.Equal(FileName, .CurrentSelectionsFileName)
+
+            ' A build task keeps its choice to drop the new database.
+            .Task = CompAndSync.ProcessTasks.BuildDatabaseAndCompareAndCreateDelta
+            .DropDBAfterProcessing = True
+            Assert.True(New ReadInSelections().WriteOutSettingsXML(FileName))
+            Assert.True(New ReadInSelections().ReadSettingsXML(FileName))
+            Assert.True(.DropDBAfterProcessing)
         End With
     End Sub
 
