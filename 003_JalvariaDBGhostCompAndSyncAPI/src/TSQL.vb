@@ -273,7 +273,9 @@ ByVal ServerRef As Server) As DataSet
             cn.Dispose()
             cn = New SqlConnection
 
-            Me.TestConnection(cn, mvarConnectionStrings.Item(ServerRef), cmd)
+            If Not Me.TestConnection(cn, mvarConnectionStrings.Item(ServerRef), cmd) Then
+                Throw New Exception("Failed to reconnect to the database.")
+            End If
         End If
         If Not Me.mvarDatabaseCanChange Then
             If cn.Database <> Database Then
