@@ -288,7 +288,7 @@ Partial Public Class CompAndSync
                         ' changes below apply to the first pass's list. Each table is set to
                         ' missing rows only, with no filter and all columns.
                         Dim tablesToClear As New List(Of DataComparisonOptionsForTables)(g_oUserSettings.DataCompareOptions.CheckFor.UserSuppliedTableList)
-                        g_oUserSettings.DataCompareOptions.CheckFor.UserSuppliedTableList.Clear()
+                        g_oUserSettings.ClearTablesToCompareCollection()
                         For Each dc As DataComparisonOptionsForTables In tablesToClear
                             dc.checkforMissingRows = True
                             dc.FilterWhereClause = String.Empty

@@ -191,7 +191,8 @@ Friend Class clsUserSettings
     Private _dataCompareOptions As DataComparisonOptions
     ''' <summary>
     ''' Nothing means "not built yet". GetDataTableRules builds it on demand, and the
-    ''' DataCompareOptions setter resets it to Nothing.
+    ''' DataCompareOptions setter, ClearTablesToCompareCollection and AddDataTableToCompare
+    ''' reset it to Nothing.
     ''' </summary>
     Private _dataTableRules As Dictionary(Of String, DataComparisonOptionsForTables) = Nothing
     Private _objectFilter As String = String.Empty
@@ -240,7 +241,7 @@ Friend Class clsUserSettings
     ''' </summary>
     Friend Function GetDataTableRules(ByVal schema As String, ByVal tablename As String, ByVal ComparisonIsCaseSensitive As Boolean, ByRef tbl As DataComparisonOptionsForTables) As Boolean
         'Caters for keys which havent been entered with any casing
-        If _dataTableRules Is Nothing Then
+        If _dataTableRules Is Nothing OrElse (_dataTableRules.Comparer Is StringComparer.InvariantCultureIgnoreCase) = ComparisonIsCaseSensitive Then
             If ComparisonIsCaseSensitive Then
                 _dataTableRules = New Dictionary(Of String, DataComparisonOptionsForTables)
             Else
@@ -1948,8 +1949,9 @@ Friend Class clsUserSettings
     End Sub
     Public Sub ClearTablesToCompareCollection()
         ' This empties the options' table list in place. A cached GetDataTableRules lookup is
-        ' not dropped by this, so it still holds the old tables.
+        ' dropped too, so the next call rebuilds it from the emptied list.
         _dataCompareOptions.CheckFor.UserSuppliedTableList.Clear()
+        _dataTableRules = Nothing
     End Sub
     Public Sub AddTableToCompare(ByVal sItem As String)
         ' The defaults for a table added by name only are: check additional, differing and
@@ -1980,6 +1982,7 @@ Friend Class clsUserSettings
         t.SuppliedColumnList.AddRange(SuppliedColumnList)
         t.RuleForMissingColumnsOnInsert = RuleForMissingColumnsOnInsert
         _dataCompareOptions.CheckFor.UserSuppliedTableList.Add(t)
+        _dataTableRules = Nothing
     End Sub
     ''' <summary>
     ''' Returns a new list built on each call in the same "[schema].[name]" form that

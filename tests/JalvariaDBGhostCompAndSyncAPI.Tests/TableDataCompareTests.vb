@@ -26,6 +26,10 @@ Public Class TableDataCompareTests
         Assert.Equal({True, True, True, True, False, True}, {Rules.checkforAdditionalRows, Rules.checkforDifferencesWithinRows, Rules.checkforMissingRows, Rules.DisableForeignKeys, Rules.IgnoreIdentityColumn, Rules.FireTriggers})
         Assert.Empty(Rules.SuppliedColumnList)
         Assert.False(g_oUserSettings.GetDataTableRules("dbo", "Invoices", False, Rules))
+
+        ' A table added after a lookup is found too.
+        g_oUserSettings.AddTableToCompare("dbo.Invoices")
+        Assert.True(g_oUserSettings.GetDataTableRules("dbo", "Invoices", False, Rules))
     End Sub
 
 End Class
