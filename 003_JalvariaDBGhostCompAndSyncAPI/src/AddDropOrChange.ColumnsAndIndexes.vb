@@ -539,7 +539,7 @@ Partial Friend Class AddDropOrChange
                 iExists = dr(0)
                 dr.Close()
                 ' Any open transaction is committed here, not rolled back, whatever opened it.
-                ' This includes one that DropColumn began and left open when a step failed. An
+                ' A step that failed has already rolled its transaction back in ExecuteNoRs. An
                 ' open transaction also forces SET IMPLICIT_TRANSACTIONS OFF below.
                 If iExists <> 0 Then
                     bImplicit_Transactions_Enabled = True

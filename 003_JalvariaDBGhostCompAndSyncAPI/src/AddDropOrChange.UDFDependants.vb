@@ -222,7 +222,8 @@ Partial Friend Class AddDropOrChange
             ' we are now reversing the list and using these droppings and recreation as a second pass of the sync process
 
             If g_oUserSettings.Task = CompAndSync.ProcessTasks.EncryptDatabase And g_oUserSettings.EncryptFunctions Then
-                ' Functions are being encrypted, don't allow dependent object enlistment
+                ' Functions are encrypted in place (the source is the target), so dependents are
+                ' enlisted: they are scripted from the target before they are dropped.
                 DependentsAreEnlisted = True
             ElseIf g_oUserSettings.CheckSchemaForDifferencesWithinObjects And g_oUserSettings.CheckTables And g_oUserSettings.UpdateDBAutomatically Then
                 ' We should not enlist the next pass items as they will be dealt with the 2nd round
