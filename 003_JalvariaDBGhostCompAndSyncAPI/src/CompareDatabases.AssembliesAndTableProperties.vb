@@ -46,10 +46,9 @@ Partial Friend Class CompareDatabases
             vlFilterSize = CInt(rs(0))
             rs.Close()
 
-            ' The name list is rebuilt only when Filter is non-empty and its size differs from the
-            ' assembly count. Example: with 12 assemblies, a Filter of 12 names keeps all 12,
-            ' while a Filter of 3 names replaces the list.
-            If Filter.Count And Not vlFilterSize = Filter.Count Then
+            ' A non-empty Filter replaces the name list. Example: with 12 assemblies, a Filter
+            ' of 3 names replaces the list.
+            If Filter.Count Then
                 If Not mvarTSQL.ExecuteNoRs(Server, "if object_id('tempdb..#a')is not null drop table #a", vsErrorMessage) Then
                     Throw New Exception(vsErrorMessage)
                 End If

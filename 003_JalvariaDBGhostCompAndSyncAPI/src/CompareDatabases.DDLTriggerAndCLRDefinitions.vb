@@ -87,12 +87,10 @@ Partial Friend Class CompareDatabases
             Dim c As Integer = CInt(oRs(0))
             oRs.Close()
 
-            ' The filter is applied only when it is non-empty and its size differs from the
-            ' number of database-level triggers. When the sizes match, dicFilter stays empty
-            ' and #a keeps every trigger name, so all triggers load. On Azure the filter is
+            ' The filter is applied whenever it is non-empty. On Azure the filter is
             ' checked per row through dicFilter. Elsewhere #a is refilled with the filter
             ' names and the queries join on it.
-            If Filter.Count AndAlso c <> Filter.Count Then
+            If Filter.Count Then
                 If ServerEdition = TSQL.ServerEdition.SQLAzure Then
                     For Each n As String In Filter
                         dicFilter.Add(n, 1)

@@ -318,10 +318,8 @@ Partial Friend Class CompareDatabases
 
             drReader.Close()
 
-            ' A non-empty filter whose count differs from the catalog count rebuilds #a from
-            ' the filter names only. When the counts match, every catalog in the database is
-            ' read and the filter names are not compared.
-            If Filter.Count AndAlso iTotalActual <> Filter.Count Then
+            ' A non-empty filter rebuilds #a from the filter names only.
+            If Filter.Count Then
                 If Not mvarTSQL.ExecuteNoRs(Server, "if object_id('tempdb..#a')is not null drop table #a", strError) Then
                     Throw New Exception(strError)
                 End If

@@ -140,7 +140,7 @@ Partial Friend Class CompareDatabases
                 End If
             End If
             'if filter is empty get all elements
-            If Filter.Count <> 0 AndAlso TotalFilteredElements <> Filter.Count Then
+            If Filter.Count <> 0 Then
                 If SrvEdition = TSQL.ServerEdition.SQLAzure Then
                     ' Azure has no #a. The filter names go into Dic, and the column rows are
                     ' matched against it in the read loop.

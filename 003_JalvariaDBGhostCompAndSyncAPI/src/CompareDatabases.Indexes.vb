@@ -294,12 +294,9 @@ Partial Friend Class CompareDatabases
 				dtrQuery.Close()
 			End If
 
-			' Filter.Count = 1 leaves intTables at -1, so a single entry always goes through
-			' #a. An empty filter skips the count query and falls to the branch that loads
-			' every user table. A filter whose size equals the table count is treated as
-			' covering all tables, so the count queries must exclude the same tables as the
-			' select-into queries for that version.
-			If intTables <> Filter.Count And Not Filter.Count = 0 Then
+			' A non-empty filter always goes through #a. An empty filter skips the count query
+			' and falls to the branch that loads every user table.
+			If Filter.Count <> 0 Then
 				'If not all tables are getting filled then a temptable has to be used
 				If Not mvarTSQL.ExecuteNoRs(Server, "create table #a(id int)", strError) Then Throw New Exception(strError)
 				'Studio objects fail on object_id, meaning, we need to add them for Metadata

@@ -84,9 +84,9 @@ Partial Friend Class CompareDatabases
 			cnt = dr(0)
 			dr.Close()
 
-			' When the filter is empty, or has as many entries as there are roles, #a keeps
-			' every role and hsFilter stays empty, so no filtering is applied.
-			If Filter.Count <> 0 AndAlso cnt <> Filter.Count Then
+			' When the filter is empty, #a keeps every role and hsFilter stays empty, so no
+			' filtering is applied.
+			If Filter.Count <> 0 Then
 
 				If ServerEdition = TSQL.ServerEdition.SQLAzure Then
 
@@ -155,7 +155,7 @@ Partial Friend Class CompareDatabases
 				' that the fetch below runs.
 				cnt = Filter.Count
 
-			End If ' If Filter.Count <> 0 AndAlso cnt <> Filter.Count Then
+			End If ' If Filter.Count <> 0 Then
 
 			' A count of zero means nothing is left to read, so an empty dictionary is
 			' returned.
@@ -489,9 +489,9 @@ Partial Friend Class CompareDatabases
 			cnt = dr(0)
 			dr.Close()
 
-			' When the filter is empty, or has as many entries as there are objects, #a keeps
-			' every object and hsFilter stays empty, so no filtering is applied.
-			If Filter.Count <> 0 AndAlso cnt <> Filter.Count Then
+			' When the filter is empty, #a keeps every object and hsFilter stays empty, so no
+			' filtering is applied.
+			If Filter.Count <> 0 Then
 
 				If ServerEdition = TSQL.ServerEdition.SQLAzure Then
 
@@ -556,7 +556,7 @@ Partial Friend Class CompareDatabases
 				' that the fetch below runs.
 				cnt = Filter.Count
 
-			End If ' If Filter.Count <> 0 AndAlso cnt <> Filter.Count Then
+			End If ' If Filter.Count <> 0 Then
 
 			If cnt <> 0 Then
 

@@ -86,9 +86,8 @@ Partial Friend Class CompareDatabases
 			ors.Read()
 			ect = CType(ors(0), System.Int32)
 			ors.Close()
-			' When Filter holds exactly as many names as the server has rows, #a keeps every
-			' name and the filter is not applied. Otherwise #a is rebuilt from Filter alone.
-			If Filter.Count <> 0 AndAlso ect <> Filter.Count Then
+			' A non-empty Filter always rebuilds #a from Filter alone.
+			If Filter.Count <> 0 Then
 				If Not mvarTSQL.ExecuteNoRs(Server, "if object_id('tempdb..#a')is not null drop table #a", ErrMsg) Then Throw New System.Exception(ErrMsg)
 				' WHERE 1=2 creates an empty #a whose name column has the same type as the
 				' catalog view's.
@@ -447,7 +446,7 @@ Partial Friend Class CompareDatabases
 			ors.Read()
 			ect = CType(ors(0), System.Int32)
 			ors.Close()
-			If Filter.Count <> 0 AndAlso ect <> Filter.Count Then
+			If Filter.Count <> 0 Then
 				If Not mvarTSQL.ExecuteNoRs(ExecuteOnServer, "if object_id('tempdb..#a')is not null drop table #a", ErrMsg) Then Throw New System.Exception(ErrMsg)
 				If Not mvarTSQL.ExecuteNoRs(ExecuteOnServer, "select name into #a from sys.service_contracts where 1=2", ErrMsg) Then Throw New System.Exception(ErrMsg)
 				ect = 0

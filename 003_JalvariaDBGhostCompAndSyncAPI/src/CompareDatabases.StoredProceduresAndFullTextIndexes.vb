@@ -255,10 +255,8 @@ Partial Friend Class CompareDatabases
             rdr.Read()
             Dim FTcatCount As Integer = rdr(0)
             rdr.Close()
-            ' When the filter has as many names as the database has catalogs, #a keeps every
-            ' catalog and the filter names are not used.
+            ' A non-empty filter rebuilds #a from its names.
             If Filter.Count Then
-                If FTcatCount <> Filter.Count Then
                     If Not mvarTSQL.ExecuteNoRs(Server, "if object_id('tempdb..#a')is not null drop table #a", errMsg) Then Throw New Exception(errMsg)
                     If intServerVersion >= SQL2005_VN Then
                         ' "where 1=2" recreates #a with the same column type and no rows.
@@ -296,7 +294,6 @@ Partial Friend Class CompareDatabases
                     ' FTcatCount now holds the number of filter names, so the check below stays
                     ' nonzero and the query runs.
                     FTcatCount = Filter.Count
-                End If
             End If
             ' With no catalogs to read, nothing is queried and an empty dictionary is returned.
             If FTcatCount Then

@@ -97,10 +97,9 @@ Partial Friend Class CompareDatabases
                 intObjectCount = reader(0)
                 reader.Close()
 
-                ' The filter is applied only when it is non-empty and its size differs from the
-                ' trigger count. For example, 5 names over 40 triggers rebuild #a with those 5
-                ' ids, while 40 names over 40 triggers keep #a as read.
-                If Filter.Count <> 0 AndAlso Filter.Count <> intObjectCount Then
+                ' A non-empty filter rebuilds #a with the ids of its names. For example, 5 names
+                ' over 40 triggers rebuild #a with those 5 ids.
+                If Filter.Count <> 0 Then
                     If edition = TSQL.ServerEdition.SQLAzure Then
                         For Each tmpFilter As SchemaObjectNameType In Filter
                             ' On Azure no #a is used. The names go into dicFilter and are matched

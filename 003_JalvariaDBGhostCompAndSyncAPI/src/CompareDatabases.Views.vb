@@ -14,8 +14,8 @@ Friend Partial Class CompareDatabases
     ''' <summary>
     ''' Reads every user view on Server into a dictionary keyed "[schema].[name]". The key is
     ''' lowercased when the database is not case sensitive. The result holds the definition text and
-    ''' flags, and may also hold the objects each view references and its columns. An empty Filter,
-    ''' or one with as many entries as there are views, means all views.
+    ''' flags, and may also hold the objects each view references and its columns. An empty Filter
+    ''' means all views.
     ''' </summary>
     Friend Function GetViewDefinitions(ByVal Server As TSQL.Server, ByVal Filter As List(Of CreateObjectScripts.SchemaObjectNameType), ByVal GetColumns As Boolean) As Dictionary(Of String, ViewProperties)
 
@@ -86,7 +86,7 @@ Friend Partial Class CompareDatabases
             End If
             '
             ' Process filter
-            If Filter.Count = 0 OrElse Filter.Count = lngViews Then
+            If Filter.Count = 0 Then
                 ' no need to add filter
             Else
                 ' On Azure the filter is applied in memory against each row read. On other
