@@ -596,7 +596,7 @@ Partial Friend Class AddDropOrChange
                               " from syscomments sco" & _
                               " join syscolumns sc on sc.id=sco.id and sco.number=sc.colid" & _
                               " where sco.id=object_id('[" & Schema.Replace("'", "''") & "].[" & TableName.Replace("'", "''") & "]')" & _
-                              " and sc.name='" & ColumnName.Replace("'", "''") & "'")
+                              " and sc.name='" & ColumnName.Replace("'", "''") & "' order by sco.colid")
          Else
             SQLBuilder.Append("select definition,is_persisted from sys.computed_columns" & _
                               " where object_id=object_id('[" & Schema.Replace("'", "''") & "].[" & TableName.Replace("'", "''") & "]')" & _

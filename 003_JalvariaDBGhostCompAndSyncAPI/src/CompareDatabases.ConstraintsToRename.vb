@@ -60,7 +60,7 @@ Partial Friend Class CompareDatabases
 						   "from sysconstraints sc" & " " & _
 						   "join syscomments scm on scm.id=sc.constid" & " " & _
 						   "join syscolumns sco on sco.id=sc.id and sc.colid=sco.colid" & " " & _
-						   "where objectproperty(sc.constid,'IsDefaultCnst')=1"
+						   "where objectproperty(sc.constid,'IsDefaultCnst')=1 order by sc.constid,scm.colid"
 				End If
 			End If
 
@@ -159,7 +159,7 @@ Partial Friend Class CompareDatabases
 						   "from sysconstraints sc" & " " & _
 						   "join syscomments scm on scm.id=sc.constid" & " " & _
 						   "join syscolumns sco on sco.id=sc.id and sc.colid=sco.colid" & " " & _
-						   "where objectproperty(sc.constid,'IsDefaultCnst')=1"
+						   "where objectproperty(sc.constid,'IsDefaultCnst')=1 order by sc.constid,scm.colid"
 				End If
 			End If
 
@@ -277,7 +277,7 @@ Partial Friend Class CompareDatabases
 						   "and name not like 'repl_identity_range_tran_%'"
 				Else
 					sSQL = "select user_name(so.uid),object_name(parent_obj),name,sc.text,sc.colid" & " " & _
-						   "from sysobjects so join syscomments sc on sc.id=so.id where xtype='C'"
+						   "from sysobjects so join syscomments sc on sc.id=so.id where xtype='C' order by so.id,sc.colid"
 				End If
 			End If
 
@@ -371,7 +371,7 @@ Partial Friend Class CompareDatabases
 						   "and name not like 'repl_identity_range_tran_%'"
 				Else
 					sSQL = "select user_name(so.uid),object_name(parent_obj),name,sc.text,sc.colid" & " " & _
-						   "from sysobjects so join syscomments sc on sc.id=so.id where xtype='C'"
+						   "from sysobjects so join syscomments sc on sc.id=so.id where xtype='C' order by so.id,sc.colid"
 				End If
 			End If
 

@@ -196,9 +196,9 @@ Partial Friend Class CompareDatabases
             ' functions. The result is then an empty dictionary.
             If (TotalFilteredElements <> 0) Then
                 If SrvEdition <> TSQL.ServerEdition.SQLAzure Then
-                    ' Filter entries must resolve to distinct object ids. A duplicate, or more
-                    ' than one unresolved name, makes this index creation throw.
-                    SQL = "create unique clustered index ix on #a(id)"
+                    ' The NULL ids of filter names that do not resolve are removed first. A
+                    ' duplicate id still makes this index creation throw.
+                    SQL = "delete from #a where id is null" & vbCrLf & "create unique clustered index ix on #a(id)"
                     If Not mvarTSQL.ExecuteNoRs(Server, SQL, SQLError) Then
                         Throw New System.Exception(SQLError)
                     End If
