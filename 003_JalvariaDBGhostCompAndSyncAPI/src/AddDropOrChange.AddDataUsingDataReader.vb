@@ -354,7 +354,7 @@ Partial Friend Class AddDropOrChange
 								' pieces, so the whole value goes inline.
 								If Not bSourceTableHasPKorUQ Then
 									If sDataType.StartsWith("n") Then
-										sSetVar = "N'" & ReplaceNonDisplayableChars(rs(i).ToString.Replace("'", "''")) & "'"
+										sSetVar = ReplaceNonDisplayableChars("N'" & rs(i).ToString.Replace("'", "''") & "'")
 									Else
 										sSetVar = "'" & ReplaceNonDisplayableChars(rs(i).ToString.Replace("'", "''")) & "'"
 									End If

@@ -111,7 +111,7 @@ Partial Friend Class AddDropOrChange
                     End If
                 Else
                     If sFldType.StartsWith("n") Then
-                        sValue = "N'" & ReplaceNonDisplayableChars(rs.Item(iCurrentFldIndex).ToString.Replace("'", "''")) & "'"
+                        sValue = ReplaceNonDisplayableChars("N'" & rs.Item(iCurrentFldIndex).ToString.Replace("'", "''") & "'")
                     Else
                         sValue = "'" & ReplaceNonDisplayableChars(rs.Item(iCurrentFldIndex).ToString.Replace("'", "''")) & "'"
                     End If
