@@ -429,10 +429,12 @@ after_add_key_300:
                     ElseIf _
                     rs("physical_data_type") = "datetime" Or _
                     rs("physical_data_type") = "smalldatetime" Or _
-                    rs("physical_data_type") = "date" Then
+                    rs("physical_data_type") = "date" Or _
+                    rs("physical_data_type") = "datetime2" Or _
+                    rs("physical_data_type") = "datetimeoffset" Then
                         'need to convert date values to a format that
                         'makes the order by consistant across servers
-                        .Append("[" & vsColumn & "]=convert(varchar,[" & vsColumn & "],126)" & ",")
+                        .Append("[" & vsColumn & "]=convert(varchar(33),[" & vsColumn & "],126)" & ",")
 
                     ElseIf rs("physical_data_type") = "real" Then
                         'need to convert float values to ensure that 
