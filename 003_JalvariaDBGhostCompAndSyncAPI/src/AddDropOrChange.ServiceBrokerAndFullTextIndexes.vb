@@ -141,7 +141,6 @@ Partial Friend Class AddDropOrChange
             End If
 
             If SvcSource.HasContracts Then
-                i = 0
                 For Each strContract In SvcSource.Contracts
                     ' colTargetContracts now holds only the contracts kept after the drops, so
                     ' only source contracts the target lacks are added.
@@ -151,9 +150,9 @@ Partial Friend Class AddDropOrChange
                         If g_oTSQL.ExecuteNoRs(TSQL.Server.Target, SQL, sErr) Then
                             CaptureSQL("Altering Service " & ServiceName, SQL, True)
                             ' update dictionary
-                            Dim n As Integer = If(SvcTarget.HasContracts, SvcTarget.Contracts.Length, 0)
-                            ReDim Preserve SvcTarget.Contracts(n)
-                            SvcTarget.Contracts(n) = strContract
+                            i = If(SvcTarget.HasContracts, SvcTarget.Contracts.Length, 0)
+                            ReDim Preserve SvcTarget.Contracts(i)
+                            SvcTarget.Contracts(i) = strContract
                             SvcTarget.HasContracts = True
                             g_colServiceBrokerServicesTarget.Remove(ServiceName)
                             g_colServiceBrokerServicesTarget.Add(SvcTarget, ServiceName)
@@ -162,7 +161,6 @@ Partial Friend Class AddDropOrChange
                         End If
 
                     End If
-                    i += 1
                 Next
             End If
 
