@@ -625,7 +625,7 @@ Partial Friend Class AddDropOrChange
             ' column statement. Persisted computed columns need these SET options in effect when
             ' they are created.
             If PC Then
-               'special processing can be removed with fix 97194, scr:133775 and with recent additions of SET requirements for certain operations to SQL Server as of ver 7
+               'special processing for the SET requirements that SQL Server has for certain operations
                CreateStatements.Insert(0, "SET QUOTED_IDENTIFIER,ARITHABORT,CONCAT_NULL_YIELDS_NULL,ANSI_NULLS,ANSI_PADDING,ANSI_WARNINGS ON SET NUMERIC_ROUNDABORT OFF")
             End If
          End If
