@@ -98,7 +98,7 @@ Partial Friend Class AddDropOrChange
             'Check for get rid of related triggers. THey have to be added to the retry list in order to ensure that they are recreated.
             For Each strRelTrig As String() In GetRelatedTriggers(Schema, TableName)
                 Dim strFullTrigName As String = "[" & strRelTrig(0) & "].[" & strRelTrig(1) & "]"
-                lstSQLCommands.Add("DROP TRIGGER [" & Replace(strRelTrig(0), "]", "]]") & "].[" & Replace(strRelTrig(1), "]", "]]") & "]")
+                lstSQLCommands.Add("DROP TRIGGER " & BracketIdentifier(strRelTrig(0)) & "." & BracketIdentifier(strRelTrig(1)))
                 oRetryRecord.FullObjectName = strFullTrigName
                 oRetryRecord.OperationResult = ProcessStatus.Failed
                 oRetryRecord.Message = "The trigger " & strFullTrigName & " has to be re-created as it has been dropped due to the dependence on the table [" & Schema & "].[" & TableName & "] where the table required re-creating."

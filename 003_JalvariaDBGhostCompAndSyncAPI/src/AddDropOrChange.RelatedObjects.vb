@@ -134,7 +134,7 @@ Partial Friend Class AddDropOrChange
         Dim asDependency() As String
         For Each asDependency In GetRelatedSchemaBoundViews(Schema, TableName)
             lsFullName = "[" + asDependency(0) + "].[" + asDependency(1) + "]"
-            lsQuotedName = "[" + Replace(asDependency(0), "]", "]]") + "].[" + Replace(asDependency(1), "]", "]]") + "]"
+            lsQuotedName = BracketIdentifier(asDependency(0)) + "." + BracketIdentifier(asDependency(1))
             ' The OBJECTPROPERTY guard turns the drop into a no-op if the view is already gone.
             Statements.Add("IF OBJECTPROPERTY(OBJECT_ID('" + Replace(lsQuotedName, "'", "''") + "'),'IsView')=1 DROP VIEW " + lsQuotedName)
             r.FullObjectName = lsFullName
@@ -145,7 +145,7 @@ Partial Friend Class AddDropOrChange
         Next
         For Each asDependency In GetRelatedSchemaBoundFunctions(Schema, TableName)
             lsFullName = "[" + asDependency(0) + "].[" + asDependency(1) + "]"
-            lsQuotedName = "[" + Replace(asDependency(0), "]", "]]") + "].[" + Replace(asDependency(1), "]", "]]") + "]"
+            lsQuotedName = BracketIdentifier(asDependency(0)) + "." + BracketIdentifier(asDependency(1))
             ' The type list matches the one used to find the functions, so only those object types
             ' are dropped.
             Statements.Add("IF EXISTS(SELECT 1 FROM sysobjects WHERE [id]=object_id('" + Replace(lsQuotedName, "'", "''") + "')AND [type] IN ('AF','FN','FS','FT','IF','TF')) DROP FUNCTION " + lsQuotedName)

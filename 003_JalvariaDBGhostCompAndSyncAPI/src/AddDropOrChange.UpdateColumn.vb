@@ -643,21 +643,15 @@ Partial Friend Class AddDropOrChange
                             If bNeedToUpdate = False Then
                                 bNeedToUpdate = (DataLength <> iTargetColumn.max_length)
                             End If
-                            If sDataType.StartsWith("n") Then
-                                If DataLength <= 0 Then
-                                    alterColumnSql.Append("(MAX) ")
-                                Else
-                                    ' DataLength is taken in bytes like max_length, so it
-                                    ' is halved for the n types. For example, 200 is
-                                    ' written as (100).
-                                    alterColumnSql.Append("(" & (DataLength * 0.5).ToString & ") ")
-                                End If
+                            If DataLength <= 0 Then
+                                alterColumnSql.Append("(MAX) ")
+                            ElseIf sDataType.StartsWith("n") Then
+                                ' DataLength is taken in bytes like max_length, so it
+                                ' is halved for the n types. For example, 200 is
+                                ' written as (100).
+                                alterColumnSql.Append("(" & (DataLength * 0.5).ToString & ") ")
                             Else
-                                If DataLength <= 0 Then
-                                    alterColumnSql.Append("(MAX) ")
-                                Else
-                                    alterColumnSql.Append("(" & DataLength & ") ")
-                                End If
+                                alterColumnSql.Append("(" & DataLength & ") ")
                             End If
                         Case "decimal", "numeric"
                             If bNeedToUpdate = False Then

@@ -327,7 +327,8 @@ Partial Class CompareDatabases
                         For nColCounter = 0 To drMissingRows.FieldCount - 1
                             sColValue = ""
                             If drMissingRows.IsDBNull(nColCounter) = False Then
-                                sColValue = drMissingRows.Item(nColCounter).ToString.Length & ":" & drMissingRows.Item(nColCounter).ToString
+                                sColValue = drMissingRows.Item(nColCounter).ToString
+                                sColValue = sColValue.Length & ":" & sColValue
                             End If
                             RowBuilder.Append(sColValue)
                             RowBuilder.Append(",")
@@ -363,7 +364,8 @@ Partial Class CompareDatabases
                         For nColCounter = 0 To drMissingRows.FieldCount - 1
                             sColValue = ""
                             If drMissingRows.IsDBNull(nColCounter) = False Then
-                                sColValue = drMissingRows.Item(nColCounter).ToString.Length & ":" & drMissingRows.Item(nColCounter).ToString
+                                sColValue = drMissingRows.Item(nColCounter).ToString
+                                sColValue = sColValue.Length & ":" & sColValue
                             End If
                             RowBuilder2.Append(sColValue)
                             RowBuilder2.Append(",")
