@@ -23,9 +23,8 @@ namespace BancoDados
             IList<string> 	Adhocresources_beforesync   = get_adhoc_batch_resource_names_from_installer_resource    (BEFORESYNC_ADHOC);
             IList<string> 	Adhocresources_aftersync    = get_adhoc_batch_resource_names_from_installer_resource    (AFTERSYNC_ADHOC);
     		
-            // Main scripts are kept only as resource sets; they are never turned into batches
-            // here.
             resourcesets  = get_batch_resources_from_assembly_manifest (Batchresources);
+            _sqlbatches   = create_decompressed_batch_from_assembly_resource_sets        (resourcesets, iscompressed);
 
             IList<System.Resources.ResourceSet>			bssqlsets			        = get_batch_resources_from_assembly_manifest (Adhocresources_beforesync);
             IList<System.Resources.ResourceSet> 		assqlsets			        = get_batch_resources_from_assembly_manifest (Adhocresources_aftersync );
@@ -37,7 +36,6 @@ namespace BancoDados
 
         public IEnumerable<string> get_sql()
         {
-            // _sqlbatches is never filled in the shown code, so this yields nothing.
             return get_sql_from(_sqlbatches      )	;
         }
 

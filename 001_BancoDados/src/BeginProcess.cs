@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.ComponentModel;
 using System.Data.SqlClient;
 using System.IO;
-using System.Resources;
 using System.Windows.Forms;
 using Jalvaria.DBGhost.Common;
 using Jalvaria.DBGhost.CompAndSyncAPI;
@@ -87,10 +86,10 @@ namespace BancoDados
             switch (settings.InstallType)
             {
                 case InstallerEnums.InstallType.BuildOnly:
-                    Build(target, package, compressed);
+                    Build(target, package);
                     return CompAndSync.ProcessStatus.Succeeded;
                 case InstallerEnums.InstallType.BuildAndSync:
-                    return BuildAndSync(target, package, compressed, options);
+                    return BuildAndSync(target, package, options);
                 default:
                     foreach (string sql in package.get_before_sync_sql()) Execute(target, sql, "Before-sync script run", -1);
                     foreach (string sql in package.get_after_sync_sql()) Execute(target, sql, "After-sync script run", -1);
@@ -102,14 +101,12 @@ namespace BancoDados
         /// Creates the database with the new-database settings, then runs every schema batch of the
         /// package in it, in order.
         /// </summary>
-        private void Build(DBLoginSettings database, BatchFacade package, bool compressed)
+        private void Build(DBLoginSettings database, BatchFacade package)
         {
             Execute(new DBLoginSettings(database.DBServer, database.DBUserName, database.DBPassword, "master", false), CreateDatabaseSql(database.DBName), "Database " + database.DBName + " created", 0);
             long count = package.get_batch_count(), done = 0;
-            int file = 0;
-            foreach (ResourceSet set in package.ResourceSets)
-                foreach (string batch in package.get_string_batch_file_from_compressed_resource_sets(set, ++file, compressed).batch)
-                    Execute(database, batch, "Schema batch " + ++done + " of " + count + " run", (int)(done * 100 / count));
+            foreach (string batch in package.get_sql())
+                Execute(database, batch, "Schema batch " + ++done + " of " + count + " run", (int)(done * 100 / count));
         }
 
         /// <summary>
@@ -135,13 +132,13 @@ namespace BancoDados
         /// Builds the package into a temporary database on the target server and synchronises the target
         /// with it through CompAndSync; the temporary database is dropped at the end, also on failure.
         /// </summary>
-        private CompAndSync.ProcessStatus BuildAndSync(DBLoginSettings target, BatchFacade package, bool compressed, PackagerOptions options)
+        private CompAndSync.ProcessStatus BuildAndSync(DBLoginSettings target, BatchFacade package, PackagerOptions options)
         {
             DBLoginSettings source = new DBLoginSettings(target.DBServer, target.DBUserName, target.DBPassword, target.DBName + "_" + RandomUtil.GetShortAlmostUniqueString(), false);
             List<string> scripts = new List<string>();
             try
             {
-                Build(source, package, compressed);
+                Build(source, package);
                 CompAndSync sync = new CompAndSync();
                 sync.ServerSource = source.DBServer;
                 sync.dbSource = source.DBName;
