@@ -389,7 +389,7 @@ Partial Friend Class CompareDatabases
                         sb.Append(" from sys.extended_properties ep join sys.key_constraints kc on kc.[object_id]=ep.major_id")
                         ' This filter applies only when all three names are given, and ChildName
                         ' is compared with the constraint name.
-                        If Schema.Length <> 0 And ObjectName.Length <> 0 And ChildName.Length <> 0 Then sb.Append(" where kc.name='" & ChildName & "' and ep.major_id=object_id('[" & Schema & "].[" & ObjectName & "]')")
+                        If Schema.Length <> 0 And ObjectName.Length <> 0 And ChildName.Length <> 0 Then sb.Append(" where kc.name='" & ChildName & "' and kc.parent_object_id=object_id('[" & Schema & "].[" & ObjectName & "]')")
                         sb.Append(" union all")
                         sb.Append(" select epname=ep.name,bin=convert(varbinary(8000),ep.value),nvar=convert(varchar(8000),ep.value),[var]=convert(nvarchar(4000),ep.value)")
                         sb.Append(",[schema]=schema_name(sp.[schema_id]),sp.name,cname=si.name,dtype=sql_variant_property(ep.value,'BaseType'),ep.class")
