@@ -608,15 +608,15 @@ Partial Friend Class CompareDatabases
                 If IsDBNull(dr("dtype")) Then
                     sb.Append("NULL")
                 Else
-                    ' Binary values go through BinaryToHex and character values are quoted. Every
-                    ' other base type is written from its nvarchar text without quotes, so an int
-                    ' value 42 gives @value=42.
+                    ' Binary values go through BinaryToHex; character, date and time, and
+                    ' uniqueidentifier values are quoted. Every other base type is written from
+                    ' its nvarchar text without quotes, so an int value 42 gives @value=42.
                     Select Case dr("dtype")
                         Case "binary", "varbinary"
                             sb.Append(BinaryToHex(dr("bin")))
-                        Case "nvarchar", "nchar", "varchar", "char"
+                        Case "nvarchar", "nchar", "varchar", "char", "date", "time", "datetime", "smalldatetime", "datetime2", "datetimeoffset", "uniqueidentifier"
                             ' Unicode types take var, the nvarchar(4000) copy, and get an N
-                            ' prefix. varchar and char take nvar, the varchar(8000) copy. An
+                            ' prefix. The others take nvar, the varchar(8000) copy. An
                             ' nvarchar value O'Neil becomes N'O''Neil'.
                             If dr("dtype").ToString.StartsWith("n") Then
                                 sb.Append("N")
